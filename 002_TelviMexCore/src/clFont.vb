@@ -1,0 +1,30 @@
+Imports System.Drawing
+Imports DevExpress.XtraRichEdit
+Imports DevExpress.XtraRichEdit.API.Native
+Imports TelviMex.Basic
+
+Public Class clFont
+    Private Shared Pfad As String = ""
+
+    Public Shared Sub Save(ByVal f As Font, ByVal c As Color)
+        PublicSettings.Instance.DefaultFont = TelviMex.Basic.DTO.Settings.SerializableFont.FromFont(f, c)
+        PublicSettings.Instance.SaveSettings()
+    End Sub
+    Public Shared Function Load(ByRef c As Color) As Font
+        Try
+            Return PublicSettings.Instance.DefaultFont.FromSerializableFont
+        Catch ex As Exception
+
+        End Try
+
+
+        Return Nothing
+    End Function
+    Public Shared Sub SetFontToRichEdit(ByVal rec As RichEditDocumentServer)
+
+        rec.Document.DefaultCharacterProperties.FontName = PublicSettings.Instance.DefaultFont.FamilyName
+        rec.Document.DefaultCharacterProperties.FontSize = PublicSettings.Instance.DefaultFont.Size
+    End Sub
+
+
+End Class
