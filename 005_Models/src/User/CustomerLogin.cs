@@ -33,15 +33,4 @@ namespace Models.User
         /// </summary>
         public int TicketArt { get; set; }
     }
-
-    /// <summary>
-    /// Controls mailing the chosen recipients when a customer sends a message: never, by the
-    /// default rule, or always.
-    /// </summary>
-    public enum CustomerLoginMailSendState
-    {
-        Never,
-        Default,
-        Always,
-    }
 }

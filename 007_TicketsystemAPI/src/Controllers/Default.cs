@@ -98,7 +98,7 @@ public class Default : ControllerBase
         webConfig.hasManagerConnection = !string.IsNullOrEmpty(this.Configuration.GetValue<string>("ConnectionStrings:manager"));
         webConfig.hasDesktopPfad = !string.IsNullOrEmpty(AppSettingsHelper.ReadAppSetting<string>("TicketsystemDesktopPath", ""));
         webConfig.OpenAiActive = PublicSettings.Instance.OpenAI.Aktiviert;
-        webConfig.CustomerMailSend = AppSettingsHelper.ReadAppSetting<Models.User.CustomerLoginMailSendState>("CustomerLogin:SendMail", Models.User.CustomerLoginMailSendState.SendIfNewTicket);
+        webConfig.CustomerMailSend = AppSettingsHelper.ReadAppSetting<Models.User.CustomerLoginMailSendState>("CustomerLogin:SendMail", Models.User.CustomerLoginMailSendState.REQUEST);
         // Standalone installations depend on the licence feature alone. Otherwise
         // CustomerLogin:withLogin must also be true, and GetValue<bool> reads a missing key as
         // false.

@@ -1,9 +1,9 @@
 using TelviMex.Basic.DTO;
 using TelviMex.Basic.DTO.Settings;
-using OpenAI;
-using OpenAI.Managers;
-using OpenAI.ObjectModels;
-using OpenAI.ObjectModels.RequestModels;
+using Betalgo.Ranul.OpenAI;
+using Betalgo.Ranul.OpenAI.Managers;
+using Betalgo.Ranul.OpenAI.ObjectModels;
+using Betalgo.Ranul.OpenAI.ObjectModels.RequestModels;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -42,7 +42,7 @@ namespace TelviMex.Basic.Helper
 
                 // A new client is built for each call, so any change to the key in
                 // PublicSettings.Instance applies on the next call.
-                var openAiService = new OpenAIService(new OpenAiOptions()
+                var openAiService = new OpenAIService(new OpenAIOptions()
                 {
                     ApiKey = PublicSettings.Instance.OpenAI.ApiKey,
                     Organization = PublicSettings.Instance.OpenAI.OrganizationId
@@ -113,7 +113,7 @@ namespace TelviMex.Basic.Helper
         {
             try
             {
-                var openAiService = new OpenAIService(new OpenAiOptions()
+                var openAiService = new OpenAIService(new OpenAIOptions()
                 {
                     ApiKey = PublicSettings.Instance.OpenAI.ApiKey,
                     Organization = PublicSettings.Instance.OpenAI.OrganizationId

@@ -1,6 +1,5 @@
 using TelviMex.Basic.DTO.Scheduling;
 using TelviMex.Basic.Helper;
-using TelviMex.Basic.Managers;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -156,7 +156,7 @@ public class TicketNumberManager
 	{
 		string sJahr = Jahr == 0 ? "Null" : Jahr.ToString();
 		
-		if (db.Ticket.ConnectionType == db.ConnType.MySQL)
+		if (db.Ticket.ConnectionType == Database.ConnectionTypes.MySQL)
 		{
 			var dtNr = await db.Ticket.SelectAsync($"Call SYRINEX_GetNextNumber({sJahr})");
 			if (dtNr.Rows.Count > 0)
@@ -179,7 +179,7 @@ public class TicketNumberManager
 	string GetNextTickerNumber(int Jahr = 0)
 	{
 		string sJahr = Jahr == 0 ? "Null" : Jahr.ToString();
-		var dtNr = db.Ticket.ConnectionType == db.ConnType.MySQL ? db.Ticket.Select($"Call SYRINEX_GetNextNumber({sJahr})") : db.Ticket.Select($"execute	[SYRINEX_GetNextNumber] {sJahr}");
+		var dtNr = db.Ticket.ConnectionType == Database.ConnectionTypes.MySQL ? db.Ticket.Select($"Call SYRINEX_GetNextNumber({sJahr})") : db.Ticket.Select($"execute	[SYRINEX_GetNextNumber] {sJahr}");
 		if (dtNr.Rows.Count > 0)
 		{
 			return dtNr.Rows[0][0].ToString();
