@@ -14,12 +14,12 @@ Public Class clTicketSpeichern
                     ' below is saved as an insert.
                     sql = "Select {0} from ticket where ID=0"
                     sql = String.Format(sql, felderT)
-                    ds = db.Ticket.Dataset(sql, ds, "Ticket")
+                    ds = db.Ticket.get_Dataset(sql, ds, "Ticket")
                     ds.Tables(0).Rows.Add()
                 Else
                     sql = "Select {0} from ticket where ID=" & Ticket.ID.ToString
                     sql = String.Format(sql, felderT)
-                    ds = db.Ticket.Dataset(sql, ds, "Ticket")
+                    ds = db.Ticket.get_Dataset(sql, ds, "Ticket")
 
                 End If
                 If ds.Tables(0).Rows.Count > 0 Then
@@ -77,11 +77,11 @@ Public Class clTicketSpeichern
                                 Dim felderTT As String = "ID,TICKETID,Typ,Adresse,Email_empfaenger,Email_CC,Kontaktart,Berechnen"
                                 If ut.ID = 0 Then
                                     sqlT = String.Format("Select {0} from tickets where ID=0", felderTT)
-                                    dsT = db.Ticket.Dataset(sqlT, dsT, "Tickets")
+                                    dsT = db.Ticket.get_Dataset(sqlT, dsT, "Tickets")
                                     dsT.Tables(0).Rows.Add()
                                 Else
                                     sqlT = String.Format("Select {0} from tickets where ID={1}", felderTT, ut.ID)
-                                    dsT = db.Ticket.Dataset(sqlT, dsT, "Tickets")
+                                    dsT = db.Ticket.get_Dataset(sqlT, dsT, "Tickets")
                                 End If
                                 If dsT.Tables(0).Rows.Count > 0 Then
                                     dsT.Tables(0).Rows(0)("TICKETID") = Ticket.ID
@@ -173,7 +173,7 @@ Public Class clTicketSpeichern
                                         ' Texte must not be Nothing here. Otherwise the exception
                                         ' is logged and 0 is returned after the log rows are
                                         ' written.
-                                        For Each Text In ut.Texte
+                                        For Each Text As clTemplateTicketText In ut.Texte
                                             Dim sqlT2 As String = "Insert Into TicketTexteHTML ([TicketID],[TicketsID],[Mitarbeiter],[Datum],[PlainText],[HTMLText],[Uebernommen],[Art],[VonAdresse],[Von],[Mail],[MailID]) VALUES (@TicketID,@TicketsID,@Mitarbeiter,@Datum,@PlainText,@HTMLText,@Uebernommen,@Art,@VonAdresse,@Von,@Mail,@MailID)"
                                             Dim sqlPara As New List(Of SqlParameter)
                                             sqlPara.Add(New SqlParameter With {.ParameterName = "@TicketID", .Value = Ticket.ID})

@@ -1,0 +1,62 @@
+Imports TelviMex.Core.Models
+
+Public Class LibraryJobTests
+    Public Sub New()
+        TestDatabase.Use()
+    End Sub
+
+    Private Shared Function Insert(sql As String) As Integer
+        Return TelviMex.Basic.Daten.db.Ticket.Insert(sql)
+    End Function
+
+    <Fact>
+    Public Sub BillableTimesAreRoundedToTheTypesInterval()
+        Dim art = Insert("Insert into Ticket_Art (Bezeichnung, Intervall) values ('Support', 15)")
+        Dim mb = Insert("Insert into Mitarbeiter (Vorname, Name) values ('Tom', 'Zeit')")
+        Dim adresse = Insert("Insert into adressen (Firma1) values ('Zeit AG')")
+        Dim ticket = Insert($"Insert into ticket (Bezeichnung, Adresse) values ('Zeiten', {adresse})")
+        Dim tickets = Insert($"Insert into tickets (TICKETID, Typ) values ({ticket}, {art})")
+        Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis, Berechnet) values ({ticket}, {tickets}, {mb}, '2030-01-01 10:00', '2030-01-01 10:20', 0)")
+        Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis, Berechnet) values ({ticket}, {tickets}, {mb}, '2030-01-01 11:00', '2030-01-01 11:10', 1)")
+
+        Dim zeiten = New clZeitenLaden().LoadTimesTicket(ticket, True)
+
+        Assert.Equal(2, zeiten.Length)
+        Assert.All(zeiten, Sub(z) Assert.Equal(adresse, z.Adresse))
+        Dim position As New TicketsBrechnen.clTemplatePosition()
+        For Each z In zeiten
+            position.AddZeit(z)
+        Next
+        Assert.Equal(TimeSpan.FromMinutes(30), position.MinutenOffen)
+        Assert.Equal(2.0, zeiten(0).Einheiten)
+    End Sub
+
+    <Fact>
+    Public Sub OnlineAccountLogsInWithItsNewPassword()
+        Dim manager As New clOnlineAccountManager()
+        Dim name = "kunde-" & Guid.NewGuid().ToString("N")
+        Dim id = manager.UserSpeichern(0, 0, 0, True, name, True)
+        Assert.True(id > 0)
+        ' The same name can't be taken twice.
+        Assert.Equal(0, manager.UserSpeichern(0, 0, 0, True, name, True))
+
+        manager.ChangePasswort(id, "geheim", False)
+        Assert.True(manager.LoginAdresse(name, "geheim").Erfolgreich)
+        Assert.False(manager.LoginAdresse(name, "falsch").Erfolgreich)
+    End Sub
+
+    <Fact>
+    Public Sub TicketTextsAreBuiltIntoOneHtmlDocument()
+        Dim tickets = Insert("Insert into tickets (Bezeichnung) values ('Texte')")
+        Insert($"Insert into TicketTexteHTML (TicketsID, Datum, Von, HTMLText, PlainText, Art) values ({tickets}, '2030-01-01 09:00', 'Eva', '<p>Erster &amp; Text</p>', 'Erster & Text', 0)")
+        Insert($"Insert into TicketTexteHTML (TicketsID, Datum, Von, HTMLText, PlainText, Art) values ({tickets}, '2030-01-02 09:00', 'Tom', '<p>Zweiter Text</p>', 'Zweiter Text', 0)")
+
+        Dim html = New cl_TicketTexteFunktionen().AllesNeuAufBauen(tickets, True)
+
+        Assert.StartsWith("<html>", html)
+        Assert.Contains("Erster &amp; Text", html)
+        Assert.True(html.IndexOf("Zweiter Text") < html.IndexOf("Erster &amp; Text"))
+        Dim doc As New DevExpress.XtraRichEdit.RichEditDocumentServer With {.HtmlText = html}
+        Assert.Contains("Erster & Text", doc.Text)
+    End Sub
+End Class

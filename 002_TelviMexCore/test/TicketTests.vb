@@ -1,0 +1,45 @@
+Imports TelviMex.Core.Models
+
+Public Class TicketTests
+    Public Sub New()
+        TestDatabase.Use()
+    End Sub
+
+    <Fact>
+    Public Sub NewTicketIsSavedWithNumberAndLoadedBack()
+        Dim mitarbeiter = db.Ticket.SQLausführen("Insert into Mitarbeiter (Vorname, Name) VALUES ('Eva', 'Muster')")
+        Dim mbID = CInt(db.Ticket.SQLausführen("Select max(ID) from Mitarbeiter")(0)(0))
+        Dim adresse = CInt(TelviMex.Basic.Daten.db.Ticket.Insert("Insert into adressen (Firma1) values ('Kunde GmbH')"))
+        Dim ticket As New clTemplateTicket With {.Bezeichnung = "Drucker defekt", .AdresseID = adresse, .LetzterBearbeiter = mbID, .Datum = Now}
+        ticket.Unterticket = {New clTemplateUnterticket With {
+            .Bezeichnung = "Erster Schritt", .Mitarbeiter = {mbID}, .Gruppen = {},
+            .Texte = {New clTemplateTicketText With {.Datum = Now, .VonHeader = "Eva", .PlainText = "Papierstau", .HTMLText = "<p>Papierstau</p>", .Mitarbeiter = mbID}},
+            .Anhaenge = {New clTemplateTicketsAnhang With {.Identifikation = "log.txt", .Data = Text.Encoding.UTF8.GetBytes("inhalt")}}}}
+
+        Dim id = New clTicketSpeichern().TicketSpeichern(ticket)
+
+        Assert.True(id > 0)
+        Dim loaded = New clTicketLaden().LoadTicket(id)
+        Assert.Equal("Drucker defekt", loaded.Bezeichnung)
+        Assert.False(String.IsNullOrEmpty(loaded.TicketNR))
+        Dim ut = Assert.Single(loaded.Unterticket)
+        Assert.Equal({mbID}, ut.Mitarbeiter)
+        Assert.Equal("Papierstau", Assert.Single(ut.Texte).PlainText)
+        Dim pfad = CStr(db.Ticket.SQLausführen("Select Identifikation from Ticket_Anhaenge where Ticket_ID=" & id)(0)(0))
+        Assert.Equal("inhalt", IO.File.ReadAllText(pfad))
+    End Sub
+
+    <Fact>
+    Public Sub StatesAreSavedLoadedAndDeleted()
+        Dim status As New clTicketStatus()
+        Dim name = "Warten-" & Guid.NewGuid().ToString("N")
+        Assert.True(status.Save(New List(Of clTemplateTicketStatus) From {New clTemplateTicketStatus With {.Bezeichnung = name, .Sort = 3, .Reaktionszeit = TimeSpan.FromHours(2)}}))
+
+        Dim saved = status.Load().Single(Function(s) s.Bezeichnung = name)
+        Assert.Equal(TimeSpan.FromHours(2), saved.Reaktionszeit)
+        Assert.Null(saved.AutomatischAbschliessen)
+
+        status.Delete(saved)
+        Assert.DoesNotContain(status.Load(), Function(s) s.Bezeichnung = name)
+    End Sub
+End Class
