@@ -6,7 +6,8 @@ tools/mariadb.sh || exit 1
 mariadb -e "DROP DATABASE IF EXISTS ticketsystem_test; DROP DATABASE IF EXISTS manager_test"
 tools/setup-db.sh _test || exit 1
 log=$(mktemp)
-dotnet test TicketSystem.slnx 2>&1 | tee "$log"
+# -m:1 runs the test assemblies one after another: they share the test database.
+dotnet test TicketSystem.slnx -m:1 2>&1 | tee "$log"
 status=${PIPESTATUS[0]}
 passed=$(grep -oE 'Passed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE 'Failed: +[0-9]+' "$log" | awk '{s+=$2} END {print s+0}')

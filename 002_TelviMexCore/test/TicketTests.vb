@@ -7,8 +7,7 @@ Public Class TicketTests
 
     <Fact>
     Public Sub NewTicketIsSavedWithNumberAndLoadedBack()
-        Dim mitarbeiter = db.Ticket.SQLausführen("Insert into Mitarbeiter (Vorname, Name) VALUES ('Eva', 'Muster')")
-        Dim mbID = CInt(db.Ticket.SQLausführen("Select max(ID) from Mitarbeiter")(0)(0))
+        Dim mbID = TelviMex.Basic.Daten.db.Ticket.Insert("Insert into Mitarbeiter (Vorname, Name) VALUES ('Eva', 'Muster')")
         Dim adresse = CInt(TelviMex.Basic.Daten.db.Ticket.Insert("Insert into adressen (Firma1) values ('Kunde GmbH')"))
         Dim ticket As New clTemplateTicket With {.Bezeichnung = "Drucker defekt", .AdresseID = adresse, .LetzterBearbeiter = mbID, .Datum = Now}
         ticket.Unterticket = {New clTemplateUnterticket With {
