@@ -32,6 +32,23 @@ Public Class LibraryJobTests
     End Sub
 
     <Fact>
+    Public Async Function ReportOfAnAddressListsItsRoundedTimes() As Task
+        Dim art = Insert("Insert into Ticket_Art (Bezeichnung, Intervall) values ('Vor Ort', 15)")
+        Dim mb = Insert("Insert into Mitarbeiter (Vorname, Name) values ('Ida', 'Bericht')")
+        Dim adresse = Insert("Insert into adressen (Firma1) values ('Bericht KG')")
+        Dim ticket = Insert($"Insert into ticket (Bezeichnung, Adresse, TicketNR) values ('Server', {adresse}, 'T-9')")
+        Dim tickets = Insert($"Insert into tickets (TICKETID, Typ, Bezeichnung) values ({ticket}, {art}, 'Update')")
+        Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {tickets}, {mb}, '2030-02-03 10:00', '2030-02-03 10:20')")
+
+        Dim bericht = Await New TicketberichtManager().GetBericht(adresse, New Date(2030, 2, 1), New Date(2030, 2, 28))
+
+        Dim zeit = Assert.Single(bericht.Zeiten)
+        Assert.Equal("T-9: Server Update", zeit.Bezeichnung)
+        Assert.Equal(TimeSpan.FromMinutes(30), zeit.Dauer)
+        Assert.Equal("Ida Bericht", zeit.MitarbeiterName)
+    End Function
+
+    <Fact>
     Public Sub OnlineAccountLogsInWithItsNewPassword()
         Dim manager As New clOnlineAccountManager()
         Dim name = "kunde-" & Guid.NewGuid().ToString("N")

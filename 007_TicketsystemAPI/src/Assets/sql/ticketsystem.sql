@@ -167,7 +167,7 @@ CREATE TABLE IF NOT EXISTS Ticket_Zeiten (
 CREATE TABLE IF NOT EXISTS Telefon_log (
   ID INT AUTO_INCREMENT PRIMARY KEY,
   Ticket_ID INT NULL, Tickets_ID INT NULL, Adresse INT NULL, Mitarbeiter INT NULL, TicketArt INT NULL,
-  Datum_von DATETIME NULL, Datum_bis DATETIME NULL, Notiz TEXT NULL
+  Datum_von DATETIME NULL, Datum_bis DATETIME NULL, Notiz TEXT NULL, Bemerkung TEXT NULL, Bemerkung_Ueberschrift VARCHAR(255) NULL
 )$$
 
 CREATE TABLE IF NOT EXISTS Taetigkeiten (
