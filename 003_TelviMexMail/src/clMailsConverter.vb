@@ -147,7 +147,7 @@ Public Class clMailsConverter
                 Dim mail As Limilabs.Mail.IMail = builder.CreateFromEmlFile(Pfad)
 
                 Dim Anhänge As ReadOnlyCollection(Of MimeData) = mail.ExtractAttachmentsFromInnerMessages
-                For Each mime In Anhänge
+                For Each mime As MimeData In Anhänge
                     ' Attached messages are matched by subject against Dateiname without its
                     ' extension. Example: "Angebot.eml" matches subject "Angebot". Dateiname must
                     ' contain a dot, or Remove throws.

@@ -1,5 +1,4 @@
 Imports TelviMex.Core.db
-Imports iSYRINEXMailReceiver
 Imports TelviMex.Core
 
 ''' <summary>
@@ -61,7 +60,7 @@ Public Class clMailsEmpfangen
 				Next
 				RaiseEvent WorkEvents(Anmeldung.Bezeichnung & " - Neue E-Mails:" & uids.Count.ToString)
 				Dim ImportList As New List(Of iSYRINEXMailReceiver.MailimportList)
-				For Each Mail In uids
+				For Each Mail As String In uids
 					' Each UID is checked again on its own before it is queued.
 					dtVorhandene = Ticket.SQLausführen(String.Format("Select UID from emails where Postfach={0} and UID =@UID", Anmeldung.ID), New SqlClient.SqlParameter() {New SqlClient.SqlParameter With {.ParameterName = "UID", .Value = If(Mail, "")}})
 					If dtVorhandene.Rows.Count = 0 Then
@@ -99,7 +98,7 @@ Public Class clMailsEmpfangen
 	''' <summary>
 	''' The dbg trail is logged only when the outer catch is reached.
 	''' </summary>
-	Private Sub ImportMails(anmeldung As cl_Mail_Postfach, ImportList() As MailimportList)
+	Private Sub ImportMails(anmeldung As cl_Mail_Postfach, ImportList() As iSYRINEXMailReceiver.MailimportList)
 		Dim dbg As New List(Of String)
 		dbg.Add("Start")
 		Try

@@ -47,9 +47,8 @@ Public Class clMailsSenden
                 ordner = IO.Path.Combine(ordner, "Offen")
             End If
             If Not IO.Directory.Exists(ordner) Then IO.Directory.CreateDirectory(ordner)
-            ' The file name is the current time with dots, colons and spaces removed, so its
-            ' format follows the culture's date and time format.
-            ordner = IO.Path.Combine(ordner, Now.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_") & ".eml")
+            ' The file name is the current time with dots, colons and spaces removed.
+            ordner = IO.Path.Combine(ordner, Now.ToString("dd.MM.yyyy HH:mm:ss").Replace(".", "").Replace(":", "").Replace(" ", "_") & ".eml")
 
             Mail.GesamteEmail.Save(ordner)
 

@@ -55,7 +55,7 @@ Partial Public Class cl_MailIMAPV2
                 ConnectAndAuthenticate(imap, anmeldung)
                 imap.Inbox.Open(FolderAccess.ReadOnly)
 
-                Dim Suchbegriff As MailKit.Search.SearchQuery = MailKit.Search.SearchQuery.New
+                Dim Suchbegriff As MailKit.Search.SearchQuery = MailKit.Search.SearchQuery.[New]
 
                 If Startdatum <> Nothing Then
                     Suchbegriff = Suchbegriff.And(MailKit.Search.SearchQuery.DeliveredAfter(Startdatum))

@@ -11,6 +11,7 @@ Namespace Global.DevExpress.XtraRichEdit
         Implements IDisposable
 
         Public ReadOnly Property Document As New API.Native.Document
+        Public ReadOnly Property Options As New RichEditDocumentServerOptions
 
         ''' <summary>The document as plain text; setting it replaces the document.</summary>
         Public Property Text As String
@@ -42,9 +43,89 @@ Namespace Global.DevExpress.XtraRichEdit
         End Sub
     End Class
 
+    Public Class RichEditDocumentServerOptions
+        Public ReadOnly Property Export As New ExportOptions
+    End Class
+
+    Public Class ExportOptions
+        Public ReadOnly Property Html As New Export.HtmlDocumentExporterOptions
+    End Class
+
+End Namespace
+
+Namespace Global.DevExpress.XtraRichEdit.Export
+    Public Class HtmlDocumentExporterOptions
+        Public Property CssPropertiesExportType As Html.CssPropertiesExportType
+
+        Public Sub CopyFrom(other As HtmlDocumentExporterOptions)
+            CssPropertiesExportType = other.CssPropertiesExportType
+        End Sub
+    End Class
+End Namespace
+
+Namespace Global.DevExpress.XtraRichEdit.Export.Html
+    Public Enum CssPropertiesExportType
+        Style
+        Inline
+    End Enum
 End Namespace
 
 Namespace Global.DevExpress.XtraRichEdit.API.Native
+
+    Public Enum SearchOptions
+        None
+    End Enum
+
+    ''' <summary>A position in the document's HTML body.</summary>
+    Public Class DocumentPosition
+        Friend ReadOnly Offset As Integer
+
+        Friend Sub New(offset As Integer)
+            Me.Offset = offset
+        End Sub
+    End Class
+
+    Public Class DocumentRange
+        Public ReadOnly Property Start As DocumentPosition
+        Friend ReadOnly Length As Integer
+
+        Friend Sub New(start As Integer, length As Integer)
+            Me.Start = New DocumentPosition(start)
+            Me.Length = length
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Text search and edits on the HTML body. A text may be split by tags in the HTML; a deleted
+    ''' or replaced text leaves those tags in place.
+    ''' </summary>
+    Public Class SubDocument
+        Protected _body As String = ""
+
+        Public Function FindAll(text As String, options As SearchOptions) As DocumentRange()
+            Dim pattern As String = String.Join("(?:<[^>]*>)*", text.Select(Function(c) System.Text.RegularExpressions.Regex.Escape(WebUtility.HtmlEncode(c.ToString()))))
+            Return System.Text.RegularExpressions.Regex.Matches(_body, pattern).Select(Function(m) New DocumentRange(m.Index, m.Length)).ToArray()
+        End Function
+
+        Public Sub Delete(range As DocumentRange)
+            Replace(range, "")
+        End Sub
+
+        Public Sub InsertHtmlText(position As DocumentPosition, html As String)
+            _body = _body.Insert(position.Offset, Document.BodyOf(html))
+        End Sub
+
+        Public Sub ReplaceAll(text As String, replaceWith As String, options As SearchOptions)
+            For Each range In FindAll(text, options).Reverse()
+                Replace(range, Document.TextToHtml(replaceWith))
+            Next
+        End Sub
+
+        Private Sub Replace(range As DocumentRange, html As String)
+            Dim tags = System.Text.RegularExpressions.Regex.Matches(_body.Substring(range.Start.Offset, range.Length), "<[^>]*>").Select(Function(m) m.Value)
+            _body = _body.Substring(0, range.Start.Offset) & html & String.Concat(tags) & _body.Substring(range.Start.Offset + range.Length)
+        End Sub
+    End Class
 
     Public Class CharacterProperties
         Public Property FontName As String
@@ -52,7 +133,10 @@ Namespace Global.DevExpress.XtraRichEdit.API.Native
     End Class
 
     Public Class Document
-        Private _body As String = ""
+        Inherits SubDocument
+
+        ''' <summary>Where an editor would put the cursor; a server shows none.</summary>
+        Public Property CaretPosition As DocumentPosition
 
         Public ReadOnly Property DefaultCharacterProperties As New CharacterProperties
 

@@ -229,7 +229,7 @@ CREATE TABLE IF NOT EXISTS Mail_Vorlagen (
 CREATE TABLE IF NOT EXISTS Emails (
   ID INT AUTO_INCREMENT PRIMARY KEY,
   UID VARCHAR(255) NULL, Ordner INT NULL, Postfach INT NULL, Betreff VARCHAR(1000) NULL, Von VARCHAR(1000) NULL,
-  An TEXT NULL, Inhalt LONGTEXT NULL, HatAnhang SMALLINT NULL, Empfangen DATETIME NULL, Gesendet DATETIME NULL,
+  An TEXT NULL, Inhalt LONGTEXT NULL, HatAnhang SMALLINT NULL, Empfangen DATETIME NULL, Gesendet SMALLINT NULL,
   ArchivPfad VARCHAR(1000) NULL, MessageID VARCHAR(1000) NULL, MitarbeiterID INT NULL, AdresseID INT NULL
 )$$
 
@@ -240,7 +240,19 @@ CREATE TABLE IF NOT EXISTS Blacklist (
 
 CREATE TABLE IF NOT EXISTS Emailordner (
   ID INT AUTO_INCREMENT PRIMARY KEY,
-  Bezeichnung VARCHAR(255) NULL
+  PostfachID INT NULL, Bezeichnung VARCHAR(255) NULL, Sort INT NULL
+)$$
+
+CREATE TABLE IF NOT EXISTS Postfaecher (
+  ID INT AUTO_INCREMENT PRIMARY KEY,
+  Mitarbeiter INT NULL, Bezeichnung VARCHAR(255) NULL, Emailadresse VARCHAR(255) NULL, StandardEmailvorlage INT NULL,
+  PosteingangProtokoll INT NULL, MailArchiv VARCHAR(1000) NULL, AutoImport SMALLINT NULL, AutoImport_Gruppen VARCHAR(255) NULL,
+  AutoImport_Mitarbeiter VARCHAR(255) NULL, AutoResponseSenden SMALLINT NULL, AutoResponseVorlageID INT NULL, TLS12 SMALLINT NULL,
+  TicketDefaultArt INT NULL, OAUTH2_ClientID VARCHAR(255) NULL, OAUTH2_TenantID VARCHAR(255) NULL, Regeln TEXT NULL,
+  Posteingang_Server VARCHAR(255) NULL, Posteingang_Port INT NULL, Posteingang_Benutzer VARCHAR(255) NULL,
+  Posteingang_Passwort VARCHAR(255) NULL, Posteingang_SSL SMALLINT NULL, Posteingang_STARTTLS SMALLINT NULL,
+  Postausgang_Server VARCHAR(255) NULL, Postausgang_Port INT NULL, Postausgang_Benutzer VARCHAR(255) NULL,
+  Postausgang_Passwort VARCHAR(255) NULL, Postausgang_SSL SMALLINT NULL, Postausgang_STARTTLS SMALLINT NULL
 )$$
 
 CREATE TABLE IF NOT EXISTS Emailordner_Filter (
