@@ -2,12 +2,9 @@ namespace Services;
 using System.Threading.Tasks;
 using Microsoft.Extensions.Logging;
 using Models;
-using Models.DTO.Kategorien;
 using Models.Email;
 using Models.Extentions;
 using Models.Interfaces;
-using Models.Mail;
-using Models.Requests.Mail;
 
 /// <summary>
 /// Wraps the external ticketsystem mail library for the web API: mailboxes, templates, recipient
@@ -230,7 +227,7 @@ public class EmailManager
         }
 
         // Recipient lists are joined with ';'; an empty list yields an empty string.
-        var mailToSend = new TelviMex.Mail.cl_AFSMail_Inhalt
+        var mailToSend = new TelviMex.Mail.cl_SYRINEXMail_Inhalt
 		{
 			Empfaenger = string.Join(";", email.To),
 			CC = string.Join(";", email.Cc),
@@ -243,7 +240,7 @@ public class EmailManager
 			HatAnhaenge = true
 		};
 
-		var clAFSMail = new TelviMex.Mail.clAFSMail();
+		var clAFSMail = new TelviMex.Mail.clSYRINEXMail();
 		try
 		{
 			var result = clAFSMail.SendMail(mailbox, mailToSend);

@@ -283,11 +283,15 @@ public class Files
             return new QueryResponse<int>(false, ResponseType.Conflict, $"Die hochgeladene Datei existiert bereits ");
         }
 
-        using var browserFetcher = new PuppeteerSharp.BrowserFetcher();
-        // Makes sure a browser is available before launching; this may download one.
-        await browserFetcher.DownloadAsync();
+        // A browser installed on the machine (Browser:ExecutablePath) is used as it is; without
+        // one, a browser is downloaded before launching.
+        string browserPath = AppSettingsHelper.ReadAppSetting<string>("Browser:ExecutablePath", "");
+        if (string.IsNullOrEmpty(browserPath))
+        {
+            await new PuppeteerSharp.BrowserFetcher().DownloadAsync();
+        }
 
-        await using (var browser = await PuppeteerSharp.Puppeteer.LaunchAsync(new PuppeteerSharp.LaunchOptions { Headless = true }))
+        await using (var browser = await PuppeteerSharp.Puppeteer.LaunchAsync(new PuppeteerSharp.LaunchOptions { Headless = true, ExecutablePath = string.IsNullOrEmpty(browserPath) ? null : browserPath, Args = AppSettingsHelper.ReadAppSetting<string>("Browser:Args", "").Split(' ', StringSplitOptions.RemoveEmptyEntries) }))
         await using (var page = await browser.NewPageAsync())
         {
             await page.SetContentAsync(report.Html);

@@ -2,7 +2,6 @@ using Microsoft.AspNetCore.Mvc;
 using Microsoft.Extensions.Configuration;
 using Models;
 using Models.Interfaces;
-using Services.Payment;
 using System;
 
 namespace Services

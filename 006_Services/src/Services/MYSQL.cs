@@ -1,4 +1,4 @@
-using Devart.Data.MySql;
+using MySqlConnector;
 using Models.Interfaces;
 using System.Data.SqlClient;
 using System.Data;
@@ -25,9 +25,9 @@ namespace Services
 
         public MYSQL(string connectionString, IServiceProvider serviceProvider)
         {
-            // Charset and licence key are appended to every connection string, so the caller's
-            // string must not already end in an unterminated key.
-            ConnectionString = connectionString + ";Charset=utf8;License Key=YOUR_DEVART_LICENSE_KEY;";
+            // The charset is appended to every connection string, so the caller's string must not
+            // already end in an unterminated key.
+            ConnectionString = connectionString + ";Charset=utf8;";
             Logger = serviceProvider.GetRequiredService<ILogger<Services.MSSQL>>();
         }
 

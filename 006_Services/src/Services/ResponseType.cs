@@ -12,6 +12,9 @@ namespace Services
         NotFound,
         Conflict,
         Forbidden,
-        ServerError
+        ServerError,
+        notFound = NotFound,
+        success = OK,
+        Error = BadRequest
     }
 }

@@ -7,14 +7,13 @@ using System.Data.SqlClient;
 using static System.Collections.Specialized.BitVector32;
 using Models.Interfaces;
 using static MailKit.MessageSummaryItems;
-using static WebSocketApiController;
+using WebSocketApiController;
 using System.Net.WebSockets;
 using static System.Runtime.CompilerServices.RuntimeHelpers;
 using TelviMex.Basic;
 using static System.Net.WebRequestMethods;
 using File = System.IO.File;
 using TelviMex.Basic.DTO.Settings;
-using Services.AppsettingsViewModel;
 
 namespace Services
 {

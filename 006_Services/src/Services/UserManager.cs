@@ -1,4 +1,3 @@
-using TelviMex.Basic.Logging;
 using Microsoft.Extensions.Configuration;
 using Models.Extentions;
 using Newtonsoft.Json.Linq;

@@ -11,6 +11,7 @@ using System.Threading.Tasks;
 public enum Features
 {
     CustomerLogin = 1,
+    multiMandant_Customer = 2,
 }
 
 namespace Models.Interfaces

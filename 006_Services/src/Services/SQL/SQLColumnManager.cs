@@ -1,4 +1,3 @@
-using TelviMex.Basic.Logging;
 using Microsoft.Extensions.Logging;
 using Newtonsoft.Json.Linq;
 using System.Data.SqlClient;

@@ -6,7 +6,6 @@ using Models.Extentions;
 using Models.Interfaces;
 using Newtonsoft.Json;
 using OneSignal;
-using Services.Interfaces;
 
 namespace Services.Scheduler;
 

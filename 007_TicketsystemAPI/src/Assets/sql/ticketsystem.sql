@@ -160,8 +160,8 @@ CREATE TABLE IF NOT EXISTS Ticket_Anhaenge (
 CREATE TABLE IF NOT EXISTS Ticket_Zeiten (
   ID INT AUTO_INCREMENT PRIMARY KEY,
   Ticket_ID INT NULL, Tickets_ID INT NULL, Mitarbeiter INT NULL, Datum_von DATETIME NULL, Datum_bis DATETIME NULL,
-  Dauer INT NULL, Notiz TEXT NULL, Berechnet INT NULL, TicketArt INT NULL, Telefon_log INT NULL,
-  CustomInterval INT NULL
+  Dauer TIME NULL, Notiz TEXT NULL, Berechnet INT NULL, TicketArt INT NULL, Telefon_log INT NULL,
+  CustomInterval INT NULL, Taetigkeit INT NULL
 )$$
 
 CREATE TABLE IF NOT EXISTS Telefon_log (

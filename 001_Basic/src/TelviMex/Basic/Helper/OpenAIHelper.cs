@@ -25,6 +25,9 @@ namespace TelviMex.Basic.Helper
 
         public event NewMessageHandler? OnNewMessage;
 
+        /// <summary>Address of the chat API; null keeps the client's default.</summary>
+        public static string? BaseDomain { get; set; }
+
         /// <summary>
         /// Returns (true, text) only when every chunk succeeded. API errors become part of the text
         /// and the flag is false. An exception returns (false, exception message).
@@ -45,7 +48,8 @@ namespace TelviMex.Basic.Helper
                 var openAiService = new OpenAIService(new OpenAIOptions()
                 {
                     ApiKey = PublicSettings.Instance.OpenAI.ApiKey,
-                    Organization = PublicSettings.Instance.OpenAI.OrganizationId
+                    Organization = PublicSettings.Instance.OpenAI.OrganizationId,
+                    BaseDomain = BaseDomain ?? new OpenAIOptions().BaseDomain
                 });
 
                 var completionResultAsync = openAiService.ChatCompletion.CreateCompletionAsStream(
@@ -116,7 +120,8 @@ namespace TelviMex.Basic.Helper
                 var openAiService = new OpenAIService(new OpenAIOptions()
                 {
                     ApiKey = PublicSettings.Instance.OpenAI.ApiKey,
-                    Organization = PublicSettings.Instance.OpenAI.OrganizationId
+                    Organization = PublicSettings.Instance.OpenAI.OrganizationId,
+                    BaseDomain = BaseDomain ?? new OpenAIOptions().BaseDomain
                 });
 
                 List<ChatMessage> chatMessages = new List<ChatMessage>();
