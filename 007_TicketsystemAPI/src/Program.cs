@@ -27,10 +27,14 @@ namespace TicketsystemAPI
                 {
                     // Framework categories only log errors, so their routine output stays out of
                     // both console and event log; other categories keep the default levels.
-                    webBuilder.ConfigureLogging(l => l.AddFilter("System", LogLevel.Error)
-                                                .AddFilter("Microsoft", LogLevel.Error)
-                                                .AddConsole()
-                                                .AddEventLog());
+                    // The event log is a Windows service and is only added there.
+                    webBuilder.ConfigureLogging(l =>
+                    {
+                        l.AddFilter("System", LogLevel.Error)
+                         .AddFilter("Microsoft", LogLevel.Error)
+                         .AddConsole();
+                        if (OperatingSystem.IsWindows()) l.AddEventLog();
+                    });
                     // The web root is built from the executable's directory, like the content
                     // root, so front-end files resolve no matter which working directory the
                     // process starts in.

@@ -2,7 +2,6 @@ using TelviMex.Basic.Daten;
 
 
 using TelviMex.Basic.Logic.Ticket;
-using AOApps.Dns;
 using Makaretu.Dns;
 using Microsoft.AspNetCore.Authentication.JwtBearer;
 using Microsoft.AspNetCore.Authorization;
@@ -27,7 +26,6 @@ using TicketsystemAPI;
 using TelviMex.Basic;
 using Services.SQL;
 using Services.HostedServices;
-using TelviMex.Basic.Daten.db;
 
 namespace TicketsystemAPI
 {
@@ -68,9 +66,9 @@ namespace TicketsystemAPI
 
             // Any value other than exactly "MSSQL", including a missing key, selects MySQL for
             // Ticket.
-            Ticket.ConnectionType = settings.ReadAppSetting("TicketsystemDBTypes", "MYSQL") == "MSSQL" ?
+            TelviMex.Basic.Daten.db.Ticket.ConnectionType = settings.ReadAppSetting("TicketsystemDBTypes", "MYSQL") == "MSSQL" ?
                 Database.ConnectionTypes.MSSQL : Database.ConnectionTypes.MYSQL;
-            Ticket.ConnectionString = ticketConnString;
+            TelviMex.Basic.Daten.db.Ticket.ConnectionString = ticketConnString;
 
             // Both share the decrypted connection string; each singleton is constructed only when
             // first resolved.

@@ -1,6 +1,4 @@
 using TelviMex.Basic.Helper;
-using TelviMex.Basic.Models.DB;
-using TelviMex.Basic.Models.Parameter;
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.Mvc;
 using Microsoft.IdentityModel.Tokens;

@@ -31,7 +31,7 @@ namespace TicketsystemAPI.Controllers
         /// </summary>
         [HttpGet("address")]
         [SwaggerOperation(Summary = "Gibt die Adresse zurück dem der anfragene Ansprechpartner zugeordnet ist", Tags = new[] { "Kunde" })]
-        [SwaggerResponse(200, "Adresse des Ansprechpartners", typeof(SwaggerDataResponse<Address.AddressBase>))]
+        [SwaggerResponse(200, "Adresse des Ansprechpartners", typeof(SwaggerDataResponse<Models.Address.AddressBase>))]
         [SwaggerResponse(403, "Keine Zugriffsrechte auf die Recource")]
         [Authorize(Roles = "customer")]
         public async Task<IActionResult> getCurrentAddress(

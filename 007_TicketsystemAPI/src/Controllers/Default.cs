@@ -4,7 +4,6 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.AspNetCore.Hosting;
 using Models;
 using Models.Interfaces;
-using Services.Middleware;
 using Swashbuckle.AspNetCore.Annotations;
 using System.Text.Json.Nodes;
 using Services;

@@ -6,8 +6,6 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Models.Payment;
-using Models.Customers;
-using Models.Employee;
 using Stripe;
 using Http = Microsoft.AspNetCore.Http;
 using Services;

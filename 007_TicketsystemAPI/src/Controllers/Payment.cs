@@ -5,8 +5,6 @@ using Microsoft.AspNetCore.Authorization;
 using System;
 using System.Threading.Tasks;
 using Models.Payment;
-using Models.Customers;
-using Models.Employee;
 using Stripe;
 using StripeModels = Stripe;
 using Http = Microsoft.AspNetCore.Http;

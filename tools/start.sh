@@ -1,0 +1,14 @@
+#!/usr/bin/env bash
+# Starts the ticket system on http://localhost:5080 (Development: Swagger UI at /swagger): MariaDB
+# with the databases created from the schema where they are absent, Debian's chromium for the PDF
+# reports, the stand-ins of stubs/standins on localhost:5090, then the API from its build folder.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+tools/mariadb.sh
+mariadb -e "USE ticketsystem" 2>/dev/null || tools/setup-db.sh
+command -v chromium >/dev/null || (apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq chromium >/dev/null)
+python3 stubs/standins/server.py 5090 &
+trap 'kill $!' EXIT
+dotnet build -v q -nologo 007_TicketsystemAPI/src/TicketsystemAPI.csproj
+cd 007_TicketsystemAPI/src/bin/Debug/net10.0
+ASPNETCORE_ENVIRONMENT=Development dotnet TicketsystemAPI.dll
