@@ -5,10 +5,11 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 tools/mariadb.sh
+tools/mail.sh
 mariadb -e "USE ticketsystem" 2>/dev/null || tools/setup-db.sh
 command -v chromium >/dev/null || (apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq chromium >/dev/null)
 python3 stubs/standins/server.py 5090 &
 trap 'kill $!' EXIT
 dotnet build -v q -nologo 007_TicketsystemAPI/src/TicketsystemAPI.csproj
-cd 007_TicketsystemAPI/src/bin/Debug/net10.0
+cd 007_TicketsystemAPI/src/bin/Debug/net10.0 && mkdir -p Anhaenge
 ASPNETCORE_ENVIRONMENT=Development dotnet TicketsystemAPI.dll
