@@ -64,12 +64,11 @@ public class AutomatedReminderService : IHostedService, IAsyncDisposable
 
     private async void Callback(object? state)
     {
-        // Time bounds are passed as strings in year-day-month order, so the database must parse
-        // that layout for the window to match.
+        // Time bounds are passed as date values, so no database has to parse a date layout.
         var dataTable=await Sql.Select("select ts.ID as WorkstepId, ts.Erinnerung, t.Bezeichnung, t.ID as TicketId from tickets ts JOIN ticket t on t.ID = ts.TICKETID where AutoErinnerung = 1 and Erinnerung BETWEEN @startTime and @endTime", new List<SqlParameter>()
         {
-            new SqlParameter("@startTime", DateTime.Now.ToString("yyyy-dd-MM HH:mm:ss")),
-            new SqlParameter("@endTime", DateTime.Now.AddMinutes(10).ToString("yyyy-dd-MM HH:mm:ss")),
+            new SqlParameter("@startTime", DateTime.Now),
+            new SqlParameter("@endTime", DateTime.Now.AddMinutes(10)),
         });
 
         foreach (DataRow row in dataTable.Rows)
