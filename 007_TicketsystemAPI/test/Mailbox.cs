@@ -4,7 +4,7 @@ using MailKit.Search;
 /// <summary>The inbox of the local user "ticket" (tools/mail.sh) over IMAP.</summary>
 public static class Mailbox
 {
-    public static async Task<int> Count(string subject, TimeSpan wait)
+    public static async Task<int> Count(string subject, TimeSpan wait, int atLeast = 0)
     {
         DateTime until = DateTime.Now + wait;
         int count;
@@ -16,7 +16,7 @@ public static class Mailbox
             await imap.AuthenticateAsync("ticket", "ticket");
             await imap.Inbox.OpenAsync(MailKit.FolderAccess.ReadOnly);
             count = (await imap.Inbox.SearchAsync(SearchQuery.SubjectContains(subject))).Count;
-        } while (count == 0 && DateTime.Now < until);
+        } while (count <= atLeast && DateTime.Now < until);
         return count;
     }
 }
