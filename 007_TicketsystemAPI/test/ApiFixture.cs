@@ -75,6 +75,7 @@ public class ApiFixture : WebApplicationFactory<TicketsystemAPI.Program>
     {
         var claims = new List<Claim> { new("id", id.ToString()), new("firstName", "Erika"), new("lastName", "Muster"), new("userName", "erika@localhost"), new("deviceUID", $"device-{id}"), new("deviceDescription", "Test") };
         claims.AddRange(roles.Select(r => new Claim("role", r)));
+        if (roles.Any(r => r.StartsWith("passwordRecovery"))) claims.Add(new("isPasswordRecovery", "true"));
         var descriptor = new SecurityTokenDescriptor
         {
             Subject = new ClaimsIdentity(claims),
