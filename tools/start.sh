@@ -7,7 +7,7 @@ cd "$(dirname "$0")/.."
 tools/mariadb.sh
 tools/mail.sh
 mariadb -e "USE ticketsystem" 2>/dev/null || tools/setup-db.sh
-command -v chromium >/dev/null || (apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq chromium >/dev/null)
+tools/chromium.sh
 python3 stubs/standins/server.py 5090 &
 trap 'kill $!' EXIT
 dotnet build -v q -nologo 007_TicketsystemAPI/src/TicketsystemAPI.csproj

@@ -4,6 +4,7 @@ set -uo pipefail
 cd "$(dirname "$0")/.."
 tools/mariadb.sh || exit 1
 tools/mail.sh || exit 1
+tools/chromium.sh || exit 1
 mariadb -e "DROP DATABASE IF EXISTS ticketsystem_test; DROP DATABASE IF EXISTS manager_test"
 tools/setup-db.sh _test || exit 1
 log=$(mktemp)
