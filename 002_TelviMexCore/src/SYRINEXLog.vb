@@ -23,7 +23,7 @@ Public Class SYRINEXLog
     Public Shared Sub Write(ByVal txt As String, ByVal Herkunft As Object, Optional Fehler As Boolean = True)
         Try
             'gibt es die datei nicht wird sie vorher angelegt
-            Dim dateiName As String = $"{Environment.UserName}_{Date.Now.ToShortDateString.Replace(".", "_")}_Ticket.log"
+            Dim dateiName As String = $"{Environment.UserName}_{Date.Now.ToString("dd.MM.yyyy").Replace(".", "_")}_Ticket.log"
             Dim pfad = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, $"Log")
             If Not Directory.Exists(pfad) Then
                 Directory.CreateDirectory(pfad)

@@ -29,6 +29,9 @@ Public Class LibraryJobTests
         Next
         Assert.Equal(TimeSpan.FromMinutes(30), position.MinutenOffen)
         Assert.Equal(2.0, zeiten(0).Einheiten)
+
+        Dim vorgang = New TicketsBrechnen.clTicketBerechnen().FromTicket(ticket).Single()
+        Assert.Equal((adresse, 2.0, 30.0, 45.0), (vorgang.Adresse, vorgang.Offen, vorgang.ZeitenOffen, vorgang.ZeitGesamt))
     End Sub
 
     <Fact>

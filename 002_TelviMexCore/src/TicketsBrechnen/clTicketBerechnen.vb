@@ -70,9 +70,21 @@ Public Class clTicketBerechnen
         Return fremdeVorgänge
     End Function
 
+    ''' <summary>
+    ''' Fills the totals AddZeit leaves open: per position Anzahl, the units still to bill; per
+    ''' Vorgang Offen (units still to bill), ZeitenOffen and ZeitGesamt (minutes still to bill and of
+    ''' all times, each rounded to its interval).
+    ''' </summary>
     Private Function CheckVorgaenge(Vorgaenge() As clTemplateVorgang) As clTemplateVorgang()
-
-
+        For Each vorgang In Vorgaenge
+            For Each position In vorgang.Positionen
+                position.Anzahl = position.Zeiten.Where(Function(z) z.Berechnen = clTemplateTicketsZeiten.ZeitZuBerechnen.ZuBerechnen).Sum(Function(z) z.Einheiten)
+                vorgang.Offen += position.Anzahl
+                vorgang.ZeitenOffen += position.MinutenOffen.TotalMinutes
+                vorgang.ZeitGesamt += position.Zeiten.Sum(Function(z) z.DauerIntervall.TotalMinutes)
+            Next
+        Next
+        Return Vorgaenge
     End Function
 
 End Class
