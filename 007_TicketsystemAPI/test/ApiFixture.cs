@@ -43,6 +43,12 @@ public class ApiFixture : WebApplicationFactory<TicketsystemAPI.Program>
             INSERT IGNORE INTO Ansprechpartner (ID, Adresse, Vorname, Name, EMail) VALUES (901,901,'Karl','Kunde','ticket@localhost');
             """, ("@pw", global::Services.Helper.createMD5Hash("Geheim1", true)));
         using var client = CreateClient();
+        UseTestSettings();
+    }
+
+    /// <summary>Points the settings of the Visual Basic parts, which each start loads again, at the test database.</summary>
+    public static void UseTestSettings()
+    {
         PublicSettings.Instance.SQL.db_art = "my";
         PublicSettings.Instance.SQL.db_connstr = Db + ";";
         PublicSettings.Instance.AnhaengePfad.Pfad = Directory.CreateTempSubdirectory("ticketsystem-api").FullName;

@@ -83,10 +83,14 @@ public class TicketTests(ApiFixture api)
         var search = await Data(await employee.GetAsync("api/ticket/quicksearch/content/Postfach voll"), 200);
         Assert.Contains(search.EnumerateArray(), c => c.GetProperty("ticket").GetProperty("id").GetInt32() == ticket);
 
-        await Task.Delay(500);
-        var pushed = await StandInGet("/api/v1/notifications");
-        Assert.Contains(pushed.EnumerateArray(), n => n.GetProperty("data").TryGetProperty("contentId", out var id) && id.GetInt32() == contentId
-            && n.GetProperty("filters")[0].GetProperty("value").GetString() == "902");
+        bool pushed = false;
+        for (int i = 0; i < 20 && !pushed; i++)
+        {
+            await Task.Delay(250);
+            pushed = (await StandInGet("/api/v1/notifications")).EnumerateArray().Any(n => n.GetProperty("data").TryGetProperty("contentId", out var id) && id.GetInt32() == contentId
+                && n.GetProperty("filters")[0].GetProperty("value").GetString() == "902");
+        }
+        Assert.True(pushed);
 
         await Data(await employee.DeleteAsync($"api/ticket/worksteps/content/{contentId}"), 200);
         await Data(await employee.DeleteAsync($"api/ticket/worksteps/content/{contentId}"), 400);
