@@ -23,10 +23,11 @@ namespace Services
         public async Task<QueryResponse<string>> ConvertProfessional(string text, string connectionId)
         {
             var helper = new OpenAIHelper();
-            var pending = new List<Task>();
-            helper.OnNewMessage += message => pending.Add(send(connectionId, message, false));
+            // Each piece is sent after the one before, so they arrive in order.
+            Task sending = Task.CompletedTask;
+            helper.OnNewMessage += message => sending = sending.ContinueWith(_ => send(connectionId, message, false)).Unwrap();
             (bool success, string result) = await helper.WriteProfessional(text);
-            await Task.WhenAll(pending);
+            await sending;
             await send(connectionId, result, true);
             return success
                 ? new QueryResponse<string>(ResponseType.OK, result)
