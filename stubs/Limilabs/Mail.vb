@@ -3,7 +3,6 @@
 ' MailKit, and Outlook .msg files are read with MsgReader.
 Imports System.Collections.ObjectModel
 Imports System.IO
-Imports System.Text.RegularExpressions
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
 Imports MailKit.Security
@@ -171,10 +170,7 @@ Namespace Global.Limilabs.Mail
         ''' <summary>The text body, or the HTML body without its tags where there is no text body.</summary>
         Public Function GetBodyAsText(Optional empty As Boolean = False) As String
             If Message.TextBody IsNot Nothing Then Return Message.TextBody
-            Dim html As String = If(Message.HtmlBody, "")
-            html = Regex.Replace(html, "<(script|style)[^>]*>.*?</\1>", "", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
-            html = Regex.Replace(html, "<br\s*/?>|</p>|</div>", Environment.NewLine, RegexOptions.IgnoreCase)
-            Return Net.WebUtility.HtmlDecode(Regex.Replace(html, "<[^>]+>", ""))
+            Return New Global.DevExpress.XtraRichEdit.RichEditDocumentServer With {.HtmlText = If(Message.HtmlBody, "")}.Text
         End Function
 
         Public Sub Save(path As String)
