@@ -527,8 +527,7 @@ namespace Services
             {
                 return new QueryResponse<TicketTime>(false, ResponseType.Conflict, "Die Zeit läuft seit mehr als 24 Stunden und kann nicht gestoppt werden.");
             }
-            TimeSpan duration = time.TimeTo - time.TimeFrom;
-            paramList.AddRange([new SqlParameter("@to", time.TimeTo), new SqlParameter("@duration", new TimeSpan(duration.Hours, duration.Minutes, duration.Seconds))]);
+            paramList.AddRange([new SqlParameter("@to", time.TimeTo), new SqlParameter("@duration", TimeSpan.FromSeconds(Math.Floor((time.TimeTo - time.TimeFrom).TotalSeconds)))]);
             await Sql.UpdateOrDelete("update ticket_zeiten set Datum_bis = @to, Dauer = @duration, Notiz = COALESCE(@note, Notiz) where ID = @id", paramList);
             time.TicketId = toInt(dt.Rows[0]["Ticket_ID"]);
             time.WorkstepId = toInt(dt.Rows[0]["Tickets_ID"]);
