@@ -38,6 +38,7 @@ class Handler(BaseHTTPRequestHandler):
         self.send_response(status)
         self.send_header("Content-Type", content_type)
         self.send_header("Content-Length", str(len(data)))
+        self.send_header("Connection", "close")
         self.end_headers()
         self.wfile.write(data)
 
@@ -94,6 +95,7 @@ class Handler(BaseHTTPRequestHandler):
         text = text.split(":", 1)[1].strip() if ":" in text else text.strip()
         self.send_response(200)
         self.send_header("Content-Type", "text/event-stream")
+        self.send_header("Connection", "close")
         self.end_headers()
         for i, word in enumerate(text.split(" ")):
             chunk = {"id": "chatcmpl-local", "object": "chat.completion.chunk", "created": int(time.time()),
