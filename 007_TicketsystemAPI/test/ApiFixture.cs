@@ -37,7 +37,7 @@ public class ApiFixture : WebApplicationFactory<TicketsystemAPI.Program>
         Environment.SetEnvironmentVariable("OpenAI__BaseDomain", StandIn + "/");
         Sql("""
             INSERT IGNORE INTO Mitarbeiter (ID, Vorname, Name, Anmeldename, E_Mail, Passwort) VALUES (901,'Erika','Muster','erika','erika@localhost', @pw), (902,'Max','Mann','max','max@localhost', NULL);
-            INSERT IGNORE INTO Ticket_Status (ID, Bezeichnung, Status, Sort, Abgeschlossen, Rueckmeldung) VALUES (901,'Offen',1,1,0,0), (902,'Wartet',2,2,0,1), (903,'Erledigt',3,3,1,0);
+            INSERT IGNORE INTO Ticket_Status (ID, Bezeichnung, Sort, Abgeschlossen, Rueckmeldung) VALUES (901,'Offen',1,0,0), (902,'Wartet',2,0,1), (903,'Erledigt',3,1,0);
             INSERT IGNORE INTO Ticket_Art (ID, Art, Bezeichnung, Intervall, Berechnen) VALUES (901,0,'Support',15,1), (902,1,'Telefon',1,0);
             INSERT IGNORE INTO Adressen (ID, Nummer, Suchbegriff, Firma1, EMail) VALUES (901,'10001','ACME','ACME GmbH','info@acme.localhost');
             INSERT IGNORE INTO Ansprechpartner (ID, Adresse, Vorname, Name, EMail) VALUES (901,901,'Karl','Kunde','ticket@localhost');

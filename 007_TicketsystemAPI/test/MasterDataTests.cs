@@ -30,9 +30,14 @@ public class MasterDataTests(ApiFixture api)
     public async Task Board_BoardsMoveReorderAndTimeline()
     {
         var (ticket, workstep) = await newTicket("Board Ticket");
-        var boards = await Data(await employee.GetAsync("api/ticket/Board?selectedDate=all&searchText=Board Ticket"), 200);
+        var (high, _) = await newTicket("Board Hoch");
+        await Data(await employee.PutAsJsonAsync("api/ticket/save/priority", new { ticketId = ticket, priority = 1 }), 200);
+        await Data(await employee.PutAsJsonAsync("api/ticket/save/priority", new { ticketId = high, priority = 3 }), 200);
+        var boards = await Data(await employee.GetAsync("api/ticket/Board?selectedDate=all&searchText=Board"), 200);
         var open = boards.EnumerateArray().First(b => b.GetProperty("id").GetInt32() == 901);
-        Assert.Contains(open.GetProperty("tickets").EnumerateArray(), t => t.GetProperty("id").GetInt32() == ticket);
+        Assert.Equal([high, ticket], open.GetProperty("tickets").EnumerateArray().Select(t => t.GetProperty("id").GetInt32()));
+        var more = await Data(await employee.GetAsync("api/ticket/Board/offset?boardId=901&offset=1&selectedDate=all&searchText=Board"), 200);
+        Assert.Equal(ticket, more[0].GetProperty("id").GetInt32());
         await Data(await employee.PutAsync($"api/ticket/Board/item/position?ticketId={ticket}&newPosition=1&status=902&closed=false", null), 200);
         Assert.Equal(902, Convert.ToInt32(Sql("select Status_ID from ticket where ID = @id", ("@id", ticket))[0]["Status_ID"]));
         await Data(await employee.PutAsJsonAsync("api/ticket/Board/reorder", new Dictionary<int, int> { [902] = 4, [903] = 5 }), 200);
@@ -93,10 +98,12 @@ public class MasterDataTests(ApiFixture api)
         Assert.Contains("Mail an Kunde", html);
         Assert.Contains("Gruß Erika Muster", html);
         Assert.Contains((await Data(await employee.GetAsync("api/ticket/email/addresses?searchtext=ACME"), 200)).EnumerateArray(), a => a.GetProperty("email").GetString() == "info@acme.localhost");
+        Assert.Contains((await Data(await employee.GetAsync("api/ticket/email/addresses?searchtext=Karl Kunde"), 200)).EnumerateArray(), a => a.GetProperty("email").GetString() == "ticket@localhost");
 
         string subject = "Antwort " + Guid.NewGuid().ToString("N")[..8];
         var entry = await Data(await employee.PostAsJsonAsync("api/ticket/email/send", new { mailboxId = 901, to = new[] { "ticket@localhost" }, cc = new string[0], bcc = new string[0], subject, html = "<p>Toner ist getauscht.</p>", plainText = "Toner ist getauscht.", fileIds = new int[0], ticketId = ticket, workstepId = workstep, user = new { id = 901, firstName = "Erika", lastName = "Muster" } }), 201);
         Assert.True(entry.GetProperty("isMail").GetBoolean());
+        Assert.StartsWith("Erika Muster", entry.GetProperty("userText").GetString());
         Assert.Equal(1, await Mailbox.Count(subject, TimeSpan.FromSeconds(10)));
         await Data(await employee.PostAsJsonAsync("api/ticket/email/send", new { mailboxId = 999999, to = new[] { "ticket@localhost" }, cc = new string[0], bcc = new string[0], subject, fileIds = new int[0] }), 404);
     }

@@ -49,8 +49,10 @@ public class TicketTests(ApiFixture api)
 
         var list = await Data(await employee.GetAsync($"api/ticket/{ticket}/worksteps"), 200);
         Assert.Equal(2, list.GetArrayLength());
+        await Data(await employee.PutAsJsonAsync("api/ticket/save/contactart", new { ticketId = ticket, workstepId = workstep, contactArt = 902 }), 200);
         var single = await Data(await employee.GetAsync($"api/ticket/worksteps/{workstep}"), 200);
         Assert.Equal(5400, single.GetProperty("targetTime").GetInt32());
+        Assert.Equal((902, 1), (single.GetProperty("contactArt").GetProperty("id").GetInt32(), single.GetProperty("contactArt").GetProperty("type").GetInt32()));
         Assert.Equal("Support", single.GetProperty("ticketArt").GetProperty("description").GetString());
         var employees = await Data(await employee.GetAsync($"api/ticket/worksteps/{workstep}/employees"), 200);
         Assert.Equal(901, employees[0].GetProperty("value").GetInt32());
@@ -167,11 +169,12 @@ public class TicketTests(ApiFixture api)
         var (ticket, workstep) = await newTicket("Dateien");
         var form = new MultipartFormDataContent();
         var file = new ByteArrayContent("Hallo Datei"u8.ToArray());
-        form.Add(file, "file", Convert.ToBase64String("notiz.txt"u8.ToArray()));
+        form.Add(file, "file", Convert.ToBase64String("Bestätigung.txt"u8.ToArray()));
         var upload = await Data(await employee.PostAsync($"api/ticket/file?ticketid={ticket}&workstepId={workstep}", form), 201);
         int attachment = upload.GetInt32();
         var download = await api.CreateClient().GetAsync($"api/ticket/attachment/{attachment}?token={Token(901, "employee")}");
         Assert.Equal("Hallo Datei", await download.Content.ReadAsStringAsync());
+        Assert.Equal("Bestätigung.txt", download.Content.Headers.ContentDisposition!.FileNameStar);
         Assert.Equal(System.Net.HttpStatusCode.Unauthorized, (await api.CreateClient().GetAsync($"api/ticket/attachment/{attachment}?token=x.y.z")).StatusCode);
 
         await Data(await employee.PostAsJsonAsync($"api/ticket/{ticket}/worksteps/{workstep}/attachment/article", new { id = 1, number = "A-1", description = "Toner", quantity = 2, toCalculate = true }), 201);
@@ -181,6 +184,7 @@ public class TicketTests(ApiFixture api)
 
         var attachments = (await Data(await employee.GetAsync($"api/ticket/{ticket}"), 200)).GetProperty("attachments");
         Assert.Equal(3, attachments.GetArrayLength());
+        Assert.Contains(attachments.EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == 1);
         await Data(await employee.DeleteAsync($"api/ticket/attachment/{attachment}/{ticket}"), 200);
         await Data(await employee.DeleteAsync($"api/ticket/attachment/{attachment}/{ticket}"), 404);
     }

@@ -43,9 +43,9 @@ namespace Services
             // Tickets with a sort value come first in ascending order, because ordering by the
             // negated value descending puts NULL sorts last. On MSSQL, charindex puts tickets
             // without a given priority word ahead of those with it, so "Hoch" ends up first, then
-            // "Mittel", then "Niedrig". The other dialect orders by boolean comparisons, where
-            // false sorts before true.
-            string sortSQL = isMSSQL ? "order by -t.sort desc , charindex('Niedrig',t.Prioritaet) , charindex('Mittel',t.Prioritaet) , charindex('Hoch',t.Prioritaet), t.LastUpdate desc" : "order by -t.sort desc , t.Prioritaet = 'Hoch' , t.Prioritaet = 'Mittel', t.LastUpdate desc";                
+            // "Mittel", then "Niedrig". The other dialect orders by the same words as boolean
+            // comparisons, where false sorts before true, which gives the same order.
+            string sortSQL = isMSSQL ? "order by -t.sort desc , charindex('Niedrig',t.Prioritaet) , charindex('Mittel',t.Prioritaet) , charindex('Hoch',t.Prioritaet), t.LastUpdate desc" : "order by -t.sort desc , t.Prioritaet = 'Niedrig' , t.Prioritaet = 'Mittel' , t.Prioritaet = 'Hoch', t.LastUpdate desc";                
             var tagSQL = string.IsNullOrEmpty(tags) ? "" : "and nmst.Stichwort in (" + sanitizeIdList(tags) + ")";
             // Without explicit user IDs, the board is limited to the caller taken from the JWT. An
             // input with no parsable ID gives an empty list, which produces "in()".
@@ -170,12 +170,12 @@ namespace Services
         public async Task<QueryResponse<List<BoardTicket>>> getTicketsWithOffset(int boardId, string selectedDate,int offset, string tags, string userIds, string searchText)
         {
             if (boardId == 0) return new QueryResponse<List<BoardTicket>>(false, ResponseType.BadRequest, "Bitte geben Sie einen Status an");
-            string sortSQL = isMSSQL ? "order by -t.sort desc , charindex('Niedrig',t.Prioritaet) , charindex('Mittel',t.Prioritaet) , charindex('Hoch',t.Prioritaet), t.LastUpdate desc" : "order by -t.sort desc , t.Prioritaet = 'Hoch' , t.Prioritaet = 'Mittel', t.LastUpdate desc";
+            string sortSQL = isMSSQL ? "order by -t.sort desc , charindex('Niedrig',t.Prioritaet) , charindex('Mittel',t.Prioritaet) , charindex('Hoch',t.Prioritaet), t.LastUpdate desc" : "order by -t.sort desc , t.Prioritaet = 'Niedrig' , t.Prioritaet = 'Mittel' , t.Prioritaet = 'Hoch', t.LastUpdate desc";
             var tagSQL = string.IsNullOrEmpty(tags) ? "" : "and nmst.Stichwort in (" + sanitizeIdList(tags) + ")";
             var userIdsSQL = !string.IsNullOrEmpty(userIds) ? sanitizeIdList(userIds) : helper.getIdFromJWT().ToString();
             var searchSQL = string.IsNullOrEmpty(searchText) ? "" : "and t.Bezeichnung like @searchText";
             var query = (
-                $@"SELECT DISTINCT t.ID,t.Status_ID AS Status,t.TicketNr,t.Datum,t.Bezeichnung,t.Abgeschlossen,t.Prioritaet,-t.sort AS minusSort,t.LastUpdate, coalesce(NULLIF(a.Firma1, ''), a.Suchbegriff) as Suchbegriff, COALESCE(t.sort,9999) AS Sort,COUNT(DISTINCT ta.ID) AS Anzahl_Dateien " +
+                $@"SELECT DISTINCT t.ID,t.Status_ID AS Status,t.TicketNr,t.Datum,t.Bezeichnung,t.Abgeschlossen,t.Prioritaet,-t.sort AS minusSort,t.LastUpdate, coalesce(NULLIF(a.Firma1, ''), a.Suchbegriff) as Suchbegriff, cast(COALESCE(t.sort,9999) as int) AS Sort,COUNT(DISTINCT ta.ID) AS Anzahl_Dateien " +
                 $@"{(isMSSQL ? ",charindex ('Niedrig',t.Prioritaet) as priorityIndexLow, charindex ('Mittel',t.Prioritaet) as priorityIndexMiddle, charindex ('Hoch',t.Prioritaet) as priorityIndexHigh " : "")}" +
                 $@"FROM ticket t " +
                 $@"JOIN ticket_bearbeiter tb ON tb.Ticket=t.ID " +

@@ -132,7 +132,7 @@ public class EmailManager
         var userMailAdresses = new List<UserMailAdress>();
 
         //mitarbeiter
-        var mitarbeiterTable = await SQL.Select("Select ID, Vorname, Name, E_Mail from mitarbeiter where (E_Mail like @searchText or (Vorname + ' ' + Name) like @searchText) and COALESCE(E_Mail, '') <> '' order by E_Mail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
+        var mitarbeiterTable = await SQL.Select("Select ID, Vorname, Name, E_Mail from mitarbeiter where (E_Mail like @searchText or CONCAT(Vorname, ' ', Name) like @searchText) and COALESCE(E_Mail, '') <> '' order by E_Mail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
 		foreach(System.Data.DataRow row in mitarbeiterTable.Rows)
 		{
 			userMailAdresses.Add(new UserMailAdress
@@ -145,7 +145,7 @@ public class EmailManager
 		}
 
         //ansprechpartner
-        var ansprachpartnerTable = await SQL.Select("Select ID, Vorname, Name, EMail from ansprechpartner where (EMail like @searchText or (Vorname + ' ' + Name) like @searchText) and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
+        var ansprachpartnerTable = await SQL.Select("Select ID, Vorname, Name, EMail from ansprechpartner where (EMail like @searchText or CONCAT(Vorname, ' ', Name) like @searchText) and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
         foreach (System.Data.DataRow row in ansprachpartnerTable.Rows)
         {
             userMailAdresses.Add(new UserMailAdress
@@ -158,7 +158,7 @@ public class EmailManager
         }
 
         //adressen
-        var adressenTable = await SQL.Select("Select ID, Vorname, Name, EMail from adressen where (EMail like @searchText or (Vorname + ' ' + Name) like @searchText)  and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
+        var adressenTable = await SQL.Select("Select ID, Vorname, Name, EMail from adressen where (EMail like @searchText or CONCAT(Vorname, ' ', Name) like @searchText)  and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
         foreach (System.Data.DataRow row in adressenTable.Rows)
         {
             userMailAdresses.Add(new UserMailAdress

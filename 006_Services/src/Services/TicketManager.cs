@@ -61,7 +61,6 @@ namespace Services
             var paramList = new List<SqlParameter>
             {
                 new SqlParameter("@userId", Helper.getIdFromJWT()),
-                new SqlParameter("@state", Helper.getStatusIdByText(state)),
                 new SqlParameter("@search", "%" + searchText + "%"),
                 new SqlParameter("@addressId", addressId),
                 new SqlParameter("@limit", limit),
@@ -77,7 +76,7 @@ namespace Services
                 string observer = observerFilter switch { "editor" => " and COALESCE(tb.Beobachter, 0) = 0", "observer" => " and tb.Beobachter = 1", _ => "" };
                 where += " and exists (select tb.ID from ticket_bearbeiter tb left join gruppen_mitarbeiter gm on gm.Gruppe = tb.Gruppe where tb.Ticket = t.ID and (tb.Mitarbeiter = @userId or gm.Mitarbeiter = @userId)" + observer + ")";
             }
-            if (Helper.getStatusIdByText(state) > 0) where += " and st.Status = @state";
+            where += state switch { "open" => " and COALESCE(st.Abgeschlossen, 0) = 0 and COALESCE(st.Rueckmeldung, 0) = 0", "wait" => " and st.Rueckmeldung = 1", "finish" => " and st.Abgeschlossen = 1", _ => "" };
             if (!string.IsNullOrEmpty(searchText)) where += " and (t.Bezeichnung like @search or t.TicketNR like @search or a.Suchbegriff like @search or a.Firma1 like @search)";
             if (addressId > 0) where += " and t.Adresse = @addressId";
             string order = sortfilter switch { "oldest" => "t.Datum asc, t.ID asc", "lastUpdate" => "t.LastUpdate desc, t.ID desc", _ => "t.Datum desc, t.ID desc" };
@@ -199,7 +198,7 @@ namespace Services
         public async Task<QueryResponse<Workstep>> getSingleWorkstep(int workstepId, string excludedTimeIds)
         {
             var paramList = new List<SqlParameter> { new SqlParameter("@workstepId", workstepId) };
-            DataTable dt = await Sql.Select("select ts.*, ta.Art as TypArt, ta.Bezeichnung as TypBezeichnung, ka.Art as KontaktArt, ka.Bezeichnung as KontaktBezeichnung, " +
+            DataTable dt = await Sql.Select("select ts.*, ta.Art as TypArt, ta.Bezeichnung as TypBezeichnung, ka.Art as KontaktTypArt, ka.Bezeichnung as KontaktBezeichnung, " +
                 "ap.Fremd_ID as apFremd, ap.Anrede as apAnrede, ap.Vorname as apVorname, ap.Name as apName, ap.Abteilung as apAbteilung, ap.Telefon as apTelefon, ap.Handy as apHandy, ap.EMail as apEMail " +
                 "from tickets ts left join Ticket_Art ta on ta.ID = ts.Typ left join Ticket_Art ka on ka.ID = ts.Kontaktart left join ansprechpartner ap on ap.ID = ts.Ansprechpartner where ts.ID = @workstepId", paramList);
             if (dt.Rows.Count == 0)
@@ -209,7 +208,7 @@ namespace Services
             DataRow r = dt.Rows[0];
             ContactPerson? contactPerson = r["Ansprechpartner"] is DBNull ? null : new ContactPerson(toInt(r["Ansprechpartner"]), toInt(r["apFremd"]), toStr(r["apAnrede"]), toStr(r["apVorname"]), toStr(r["apName"]), toStr(r["apAbteilung"]), toStr(r["apTelefon"]), toStr(r["apHandy"]), toStr(r["apEMail"]));
             var workstep = new Workstep(workstepId, toInt(r["Berechnen"]), toInt(r["Status"]), new Art(toInt(r["Typ"]), toInt(r["TypArt"]), toStr(r["TypBezeichnung"])),
-                new Art(toInt(r["Kontaktart"]), toInt(r["KontaktArt"]), toStr(r["KontaktBezeichnung"])), contactPerson, toInt(r["SollZeit"]))
+                new Art(toInt(r["Kontaktart"]), toInt(r["KontaktTypArt"]), toStr(r["KontaktBezeichnung"])), contactPerson, toInt(r["SollZeit"]))
             {
                 TicketId = toInt(r["TICKETID"]),
                 WorkstepName = toStr(r["Bezeichnung"])
@@ -335,7 +334,7 @@ namespace Services
             content.ticketId = toInt(ticket["TICKETID"]);
             content.date = DateTime.Now;
             int userId = Helper.getIdFromJWT();
-            string from = content.IsMail ? content.UserText : content.from?.Description + " / " + content.date;
+            string from = content.IsMail ? content.UserText ?? content.from?.Description : content.from?.Description + " / " + content.date;
             paramList.AddRange([
                 new SqlParameter("@ticketId", content.ticketId),
                 new SqlParameter("@userId", userId),
@@ -623,10 +622,11 @@ namespace Services
 
         private async Task<Attachment[]> getAttachments(int ticketId)
         {
-            DataTable dt = await Sql.Select("select ID, Bezeichnung, Beschreibung, Anzahl, Datum, Tickets_ID, Berechnen from Ticket_Anhaenge where Ticket_ID = @ticketId order by Datum", [new SqlParameter("@ticketId", ticketId)]);
+            DataTable dt = await Sql.Select("select ID, Bezeichnung, Identifikation, Beschreibung, Anzahl, Datum, Tickets_ID, Berechnen from Ticket_Anhaenge where Ticket_ID = @ticketId order by Datum", [new SqlParameter("@ticketId", ticketId)]);
             return dt.Rows.Cast<DataRow>().Select(r => new Attachment(toInt(r["ID"]), toStr(r["Beschreibung"]), toStr(r["Bezeichnung"]), r["Anzahl"] is DBNull ? 0 : Convert.ToDouble(r["Anzahl"]), toDate(r["Datum"]), toInt(r["Tickets_ID"]))
             {
-                ToCalculate = toInt(r["Berechnen"]) == 1
+                ToCalculate = toInt(r["Berechnen"]) == 1,
+                ManagerId = toStr(r["Bezeichnung"]) == "Artikel" ? toInt(r["Identifikation"]) : 0
             }).ToArray();
         }
 

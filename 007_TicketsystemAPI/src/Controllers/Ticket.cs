@@ -575,8 +575,7 @@ namespace TicketsystemAPI.Controllers
             }
             else
             {
-                Response.Headers.Add(Microsoft.Net.Http.Headers.HeaderNames.ContentDisposition, "attachment; filename=" + file.Data.ElementAt(0).Key);
-                return new FileStreamResult(file.Data.ElementAt(0).Value, "application/octet");
+                return new FileStreamResult(file.Data.ElementAt(0).Value, "application/octet") { FileDownloadName = file.Data.ElementAt(0).Key };
             }
         }
 
