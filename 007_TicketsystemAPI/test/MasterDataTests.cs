@@ -20,6 +20,9 @@ public class MasterDataTests(ApiFixture api)
         Assert.Contains((await Data(await employee.GetAsync("api/ticket/editinfo/art"), 200)).EnumerateArray(), a => a.GetProperty("id").GetInt32() == 902 && a.GetProperty("type").GetInt32() == 1);
         Assert.Contains((await Data(await employee.GetAsync("api/ticket/editinfo/ticketstates"), 200)).EnumerateArray(), s => s.GetProperty("id").GetInt32() == 903 && s.GetProperty("closed").GetBoolean());
         Assert.Contains((await Data(await employee.GetAsync("api/ticket/editinfo/employees"), 200))[1].EnumerateArray(), e => e.GetProperty("id").GetInt32() == 902);
+        var created = await Data(await employee.PostAsJsonAsync("api/Settings/employee", new { firstName = "Sina", lastName = "Sicht", eMail = $"sina{Guid.NewGuid():N}@localhost", password = "Geheim1", groups = new int[0], permissions = new[] { "see_other_worktimes" } }), 201);
+        var permissions = (await Data(await employee.GetAsync("api/ticket/editinfo/employees"), 200))[1].EnumerateArray().First(e => e.GetProperty("id").GetInt32() == created.GetProperty("id").GetInt32()).GetProperty("permissions");
+        Assert.Equal(["see_other_worktimes"], permissions.EnumerateArray().Select(p => p.GetString()));
         var template = await Data(await employee.PostAsJsonAsync("api/Settings/tasktemplate", new { description = "Einrichtung" }), 201);
         int templateId = template.GetProperty("id").GetInt32();
         await Data(await employee.PutAsJsonAsync($"api/Settings/tasktemplate/tasks/{templateId}", new[] { new { description = "Konto anlegen" } }), 200);
@@ -60,12 +63,21 @@ public class MasterDataTests(ApiFixture api)
         var found = await Data(await employee.GetAsync("api/Addresses?searchText=Beta AG"), 200);
         Assert.Contains(found.EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == managerId);
         Assert.Equal("Berlin", (await Data(await employee.GetAsync($"api/Addresses/{managerId}"), 200)).GetProperty("town").GetString());
-        await Data(await employee.PutAsJsonAsync("api/Addresses", new { managerId, description = "Beta AG", companyOne = "Beta AG", town = "Potsdam" }), 200);
+        int copy = Convert.ToInt32(Sql("select ID from Adressen where Fremd_ID = @id", ("@id", managerId))[0]["ID"]);
+        Sql("INSERT IGNORE INTO Adressen (ID, Suchbegriff, Ort) VALUES (@id, 'Andere', 'Hamburg')", ("@id", managerId));
+        await Data(await employee.PutAsJsonAsync("api/Addresses", new { managerId, number = "20001", description = "Beta AG", companyOne = "Beta AG", town = "Potsdam", email = "post@beta.localhost" }), 200);
+        var updated = await Data(await employee.GetAsync($"api/Addresses/{managerId}"), 200);
+        Assert.Equal(("Potsdam", "post@beta.localhost"), (updated.GetProperty("town").GetString(), updated.GetProperty("email").GetString()));
+        Assert.Equal("Potsdam", Sql("select Ort from Adressen where ID = @id", ("@id", copy))[0]["Ort"]);
 
         await Data(await employee.PostAsJsonAsync($"api/Addresses/contactpersons/{managerId}", new { firstName = "Berta", lastName = "Beta", email = $"berta{Guid.NewGuid():N}@beta.localhost" }), 201);
         var persons = await Data(await employee.GetAsync($"api/Addresses/contactpersons/{managerId}"), 200);
         Assert.Equal("Berta", persons[0].GetProperty("firstName").GetString());
         await Data(await employee.DeleteAsync($"api/Addresses/{managerId}"), 200);
+        Assert.DoesNotContain((await Data(await employee.GetAsync("api/Addresses?searchText=Beta AG"), 200)).EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == managerId);
+        Assert.Equal(255, Convert.ToInt32(Sql("select Art from Adressen where ID = @id", ("@id", copy))[0]["Art"]));
+        var other = Sql("select Ort, Art from Adressen where ID = @id", ("@id", managerId))[0];
+        Assert.Equal(("Hamburg", DBNull.Value), (other["Ort"], other["Art"]));
     }
 
     [Fact]

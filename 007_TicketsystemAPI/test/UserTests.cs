@@ -16,6 +16,19 @@ public class UserTests(ApiFixture api)
     }
 
     [Fact]
+    public async Task DesktopLogin_OnlyWithItsPassword()
+    {
+        var anonymous = api.CreateClient();
+        var desktop = await Data(await anonymous.PostAsJsonAsync("api/user/login", new { username = "TicketsystemDesktop", password = "desktop-local" }), 200);
+        Assert.True(desktop.TryGetProperty("desktopToken", out _));
+        foreach (var password in new[] { null, "falsch" })
+        {
+            var refused = await anonymous.PostAsJsonAsync("api/user/login", new { username = "TicketsystemDesktop", password });
+            Assert.DoesNotContain("desktopToken", await refused.Content.ReadAsStringAsync());
+        }
+    }
+
+    [Fact]
     public async Task Customer_OnlineAccessCredentialsRecoveryLogin()
     {
         var employee = api.Employee();

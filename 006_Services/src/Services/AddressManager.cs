@@ -178,6 +178,11 @@ namespace Services
             };
 
             string sql = "update adressen set Nummer = @number, Suchbegriff = @description, Anrede = @salutation, Firma1 = @companyOne, Vorname = @firstName, Name = @lastName, Strasse = @street, Land = @country, Plz = @plz, Ort = @town, Telefon = @telefoneOne, Telefon2 = @telefoneTwo, Telefax = @telefax, Handy = @mobile, EMail = @email, Internet = @website where ID = @id";
+            if (hasManagerConnection) {
+                string emailCollumName = (appSettingsHelper.ReadAppSetting<string>("ManagerDBTypes", null) == "MYSQL") ? "`E-Mail`" : "[E-Mail]";
+                if (!await this.managerSQL.UpdateOrDelete(sql.Replace("EMail =", emailCollumName + " =").Replace("where ID", "where Adresse"), paramList)) return new QueryResponse<Address>(false, ResponseType.ServerError, "Fehler beim Speichern der Adress-Daten. Bitte versuchen Sie es später erneut.");
+                sql = sql.Replace("where ID", "where Fremd_ID");
+            }
 
             if (!await this.Sql.UpdateOrDelete(sql, paramList)) return new QueryResponse<Address>(false, ResponseType.ServerError, "Fehler beim Speichern der Adress-Daten. Bitte versuchen Sie es später erneut.");
             return new QueryResponse<Address>(ResponseType.OK, address);
@@ -190,7 +195,10 @@ namespace Services
         /// <param name="id"></param>
         /// <returns></returns>
         public async Task<QueryResponse<object>> deleteAddress(int id) {
-            if(!await this.Sql.UpdateOrDelete("Update adressen set Art = 255 where ID = @id", new List<SqlParameter>() { new SqlParameter("@id", id) })) {
+            if (hasManagerConnection && !await this.managerSQL.UpdateOrDelete("Update adressen set Art = 255 where Adresse = @id", new List<SqlParameter>() { new SqlParameter("@id", id) })) {
+                return new QueryResponse<object>(false, ResponseType.ServerError, "Leider ist beim Löschen der Adresse ein Fehler aufgetreten. Bitte versuchen Sie es später erneut.");
+            }
+            if(!await this.Sql.UpdateOrDelete("Update adressen set Art = 255 where " + (hasManagerConnection ? "Fremd_ID" : "ID") + " = @id", new List<SqlParameter>() { new SqlParameter("@id", id) })) {
                 return new QueryResponse<object>(false, ResponseType.ServerError, "Leider ist beim Löschen der Adresse ein Fehler aufgetreten. Bitte versuchen Sie es später erneut.");
             }
             return new QueryResponse<object>(ResponseType.OK, null);

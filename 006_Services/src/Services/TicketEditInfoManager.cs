@@ -317,9 +317,9 @@ namespace Services
             {
                 permissions.First(d => d.Name == "Zugriff auf Einstellungen").Erlaubt = false;
             }
-            if (!employee.permissions.Any("see_other_worktimes".Contains))
+            if (employee.permissions.Any("see_other_worktimes".Contains))
             {
-                permissions.First(d => d.Name == "Nur eigene Arbeitszeit sehen").Erlaubt = true;
+                permissions.First(d => d.Name == "Nur eigene Arbeitszeit sehen").Erlaubt = false;
             }
             await permissionSrv.SaveRechteFromMitarbeiter(insertedId, permissions);
             if (insertedId == -1)
