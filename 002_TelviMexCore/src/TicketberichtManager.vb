@@ -105,7 +105,7 @@ t.id as ID,
 CONCAT(t.Bezeichnung,' ', ts.Bezeichnung) as Bezeichnung, tz.Datum_von,  tz.Datum_bis, 
 CEILING(
 CEILING (DATEDIFF (SECOND ,tz.Datum_von,tz.Datum_bis) / 60.0) / 
-Case when COALESCE(tz.CustomInterval,ta.Intervall) < 1 then 1 else COALESCE(tz.CustomInterval,ta.Intervall) end) * COALESCE(tz.CustomInterval,ta.Intervall)
+Case when COALESCE(tz.CustomInterval,ta.Intervall,0) < 1 then 1 else COALESCE(tz.CustomInterval,ta.Intervall) end) * Case when COALESCE(tz.CustomInterval,ta.Intervall,0) < 1 then 1 else COALESCE(tz.CustomInterval,ta.Intervall) end
 as DauerMinuten
 from ticket_zeiten tz
 Left Outer Join Tickets ts on tz.Tickets_ID = ts.ID

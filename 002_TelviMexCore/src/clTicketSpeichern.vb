@@ -74,11 +74,14 @@ Public Class clTicketSpeichern
                             For Each ut As clTemplateUnterticket In Ticket.Unterticket
                                 Dim dsT As New DataSet
                                 Dim sqlT As String = ""
-                                Dim felderTT As String = "ID,TICKETID,Typ,Adresse,Email_empfaenger,Email_CC,Kontaktart,Berechnen"
+                                Dim felderTT As String = "ID,TICKETID,Nr,Typ,Adresse,Email_empfaenger,Email_CC,Kontaktart,Berechnen"
                                 If ut.ID = 0 Then
                                     sqlT = String.Format("Select {0} from tickets where ID=0", felderTT)
                                     dsT = db.Ticket.get_Dataset(sqlT, dsT, "Tickets")
                                     dsT.Tables(0).Rows.Add()
+                                    ' A new sub-ticket gets the next number of its ticket, which the mail subject carries.
+                                    ut.Nummer = CInt(db.Ticket.SQLausführen("Select COALESCE(MAX(Nr), 0) + 1 from tickets where TICKETID = @TicketID", New SqlParameter() {New SqlParameter With {.ParameterName = "@TicketID", .Value = Ticket.ID}}).Rows(0)(0))
+                                    dsT.Tables(0).Rows(0)("Nr") = ut.Nummer
                                 Else
                                     sqlT = String.Format("Select {0} from tickets where ID={1}", felderTT, ut.ID)
                                     dsT = db.Ticket.get_Dataset(sqlT, dsT, "Tickets")
@@ -206,10 +209,10 @@ Public Class clTicketSpeichern
                                         ' SaveAttachments logs its own failures and always returns
                                         ' True, so the result is not checked.
                                         If ut.Anhaenge IsNot Nothing Then SaveAttachments(Ticket.ID, ut.ID, ut.Anhaenge)
-                                        Return Ticket.ID
                                     End If
                                 End If
                             Next
+                            Return Ticket.ID
                         End If
                     End If
                 End If

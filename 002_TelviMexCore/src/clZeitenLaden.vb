@@ -33,7 +33,9 @@ Public Class clZeitenLaden
     End Function
     Public Function LoadTimesAdresse(AdressID As Integer, Optional ZeitBerechnen As Boolean = False) As clTemplateTicketsZeiten()
 
-        Return LoadTimes("tz.Adresse=" & AdressID, Nothing, ZeitBerechnen)
+        ' The address of a time is the phone log's, else the ticket's, as ZeitBerechnen computes it.
+        Dim Para() As SqlParameter = {New SqlParameter With {.ParameterName = "AdressID", .Value = AdressID}}
+        Return LoadTimes("COALESCE((Select tl2.Adresse from Telefon_log tl2 where tl2.ID = tz.Telefon_log), (Select t2.Adresse from Ticket t2 where t2.ID = tz.Ticket_ID)) = @AdressID", Para, ZeitBerechnen)
 
     End Function
     Public Function LoadTimesTaetigkeiten(TaetigkeitID As Integer, Optional ZeitBerechnen As Boolean = False) As clTemplateTicketsZeiten()

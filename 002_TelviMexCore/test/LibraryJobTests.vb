@@ -32,6 +32,7 @@ Public Class LibraryJobTests
 
         Dim vorgang = New TicketsBrechnen.clTicketBerechnen().FromTicket(ticket).Single()
         Assert.Equal((adresse, 2.0, 30.0, 45.0), (vorgang.Adresse, vorgang.Offen, vorgang.ZeitenOffen, vorgang.ZeitGesamt))
+        Assert.Equal(45.0, New TicketsBrechnen.clTicketBerechnen().FromAdresse(adresse).Single().ZeitGesamt)
     End Sub
 
     <Fact>
@@ -42,10 +43,16 @@ Public Class LibraryJobTests
         Dim ticket = Insert($"Insert into ticket (Bezeichnung, Adresse, TicketNR) values ('Server', {adresse}, 'T-9')")
         Dim tickets = Insert($"Insert into tickets (TICKETID, Typ, Bezeichnung) values ({ticket}, {art}, 'Update')")
         Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {tickets}, {mb}, '2030-02-03 10:00', '2030-02-03 10:20')")
+        ' A type with interval 0 and a sub-ticket without type keep the minutes as they are.
+        Dim ohneIntervall = Insert($"Insert into tickets (TICKETID, Typ, Bezeichnung) values ({ticket}, {Insert("Insert into Ticket_Art (Bezeichnung, Intervall) values ('Telefon', 0)")}, 'Anruf')")
+        Dim ohneArt = Insert($"Insert into tickets (TICKETID, Bezeichnung) values ({ticket}, 'Notiz')")
+        Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {ohneIntervall}, {mb}, '2030-02-04 10:00', '2030-02-04 10:12')")
+        Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {ohneArt}, {mb}, '2030-02-05 10:00', '2030-02-05 10:25')")
 
         Dim bericht = Await New TicketberichtManager().GetBericht(adresse, New Date(2030, 2, 1), New Date(2030, 2, 28))
 
-        Dim zeit = Assert.Single(bericht.Zeiten)
+        Assert.Equal({12.0, 25.0, 30.0}, bericht.Zeiten.Select(Function(z) z.Dauer.TotalMinutes).OrderBy(Function(m) m).ToArray())
+        Dim zeit = bericht.Zeiten.Single(Function(z) z.Dauer.TotalMinutes = 30)
         Assert.Equal("T-9: Server Update", zeit.Bezeichnung)
         Assert.Equal(TimeSpan.FromMinutes(30), zeit.Dauer)
         Assert.Equal("Ida Bericht", zeit.MitarbeiterName)
@@ -78,5 +85,9 @@ Public Class LibraryJobTests
         Assert.True(html.IndexOf("Zweiter Text") < html.IndexOf("Erster &amp; Text"))
         Dim doc As New DevExpress.XtraRichEdit.RichEditDocumentServer With {.HtmlText = html}
         Assert.Contains("Erster & Text", doc.Text)
+
+        Insert($"Insert into TicketTexte (TicketsID, Datum, Von, PlainText, Art) values ({tickets}, '2030-01-03 09:00', 'Eva', 'Alter Text', 0)")
+        Dim texte = New cl_TicketTexteLaden().GetTicketTexte(0, tickets, "my", "")
+        Assert.Equal("Alter Text", CStr(Assert.Single(texte.Rows.Cast(Of DataRow)())("rtfText")))
     End Sub
 End Class

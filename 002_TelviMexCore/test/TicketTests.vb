@@ -13,7 +13,8 @@ Public Class TicketTests
         ticket.Unterticket = {New clTemplateUnterticket With {
             .Bezeichnung = "Erster Schritt", .Mitarbeiter = {mbID}, .Gruppen = {},
             .Texte = {New clTemplateTicketText With {.Datum = Now, .VonHeader = "Eva", .PlainText = "Papierstau", .HTMLText = "<p>Papierstau</p>", .Mitarbeiter = mbID}},
-            .Anhaenge = {New clTemplateTicketsAnhang With {.Identifikation = "log.txt", .Data = Text.Encoding.UTF8.GetBytes("inhalt")}}}}
+            .Anhaenge = {New clTemplateTicketsAnhang With {.Identifikation = "log.txt", .Data = Text.Encoding.UTF8.GetBytes("inhalt")}}},
+            New clTemplateUnterticket With {.Bezeichnung = "Zweiter Schritt", .Texte = {}}}
 
         Dim id = New clTicketSpeichern().TicketSpeichern(ticket)
 
@@ -21,7 +22,8 @@ Public Class TicketTests
         Dim loaded = New clTicketLaden().LoadTicket(id)
         Assert.Equal("Drucker defekt", loaded.Bezeichnung)
         Assert.False(String.IsNullOrEmpty(loaded.TicketNR))
-        Dim ut = Assert.Single(loaded.Unterticket)
+        Assert.Equal({1, 2}, loaded.Unterticket.Select(Function(u) u.Nummer).OrderBy(Function(n) n).ToArray())
+        Dim ut = loaded.Unterticket.Single(Function(u) u.Nummer = 1)
         Assert.Equal({mbID}, ut.Mitarbeiter)
         Assert.Equal("Papierstau", Assert.Single(ut.Texte).PlainText)
         Dim pfad = CStr(db.Ticket.SQLausführen("Select Identifikation from Ticket_Anhaenge where Ticket_ID=" & id)(0)(0))

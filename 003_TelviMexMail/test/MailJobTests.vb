@@ -105,13 +105,13 @@ Public Class MailJobTests
         Dim ticket = mail.MailZuTicket(New clTemplateTicket, neu, postfach)
         Dim id = mail.MailZuTicket(ticket)
         Assert.True(id > 0)
-        TestMailbox.Insert("Update tickets set Nr = 1 where TICKETID = @id", ("@id", id))
         Dim nummer = TelviMex.Core.db.Ticket.SQLausführen("Select t.TicketNR, ts.Nr from ticket t join tickets ts on ts.TICKETID = t.ID where t.ID=" & id, False).Rows(0)
 
         Dim antwort As New cl_SYRINEXMail_Inhalt With {.Bezeichnung = $"AW: [TicketNr.{nummer("TicketNR")}-{nummer("Nr")}] Drucker defekt", .absender = "kunde@acme.localhost", .PlainText = "jetzt geht er"}
         Assert.Equal(id, New clMailzuTicket().PrüfeMail(postfach, antwort))
         Dim texte = TelviMex.Core.db.Ticket.SQLausführen("Select PlainText from TicketTexteHTML where TicketID=" & id & " order by ID", False)
         Assert.Equal({"geht nicht", "jetzt geht er"}, texte.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
+        Assert.Equal(1, CInt(TelviMex.Core.db.Ticket.SQLausführen("Select Nr from tickets where TICKETID=" & id, False).Rows(0)(0)))
     End Sub
 
     <Fact>

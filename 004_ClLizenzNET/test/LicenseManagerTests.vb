@@ -18,7 +18,7 @@ Public Class LicenseManagerTests
             Assert.All(results, Sub(r)
                                     Assert.False(r.Success)
                                     Assert.NotEqual(0UI, r.ErrorCode)
-                                    Assert.False(String.IsNullOrEmpty(r.Errortext))
+                                    Assert.Contains("verweigert", r.Errortext)
                                 End Sub)
         End Using
     End Sub
@@ -27,7 +27,10 @@ Public Class LicenseManagerTests
     Public Sub GetLicenseReturnsNoRecordAndNoFeatureBit()
         Using manager = LicenseManager.Create()
             manager.SetLicense(FullLicense())
+            Dim results As New List(Of LicenseResult)
+            AddHandler manager.OnResult, Sub(sender, result) results.Add(result)
             Assert.Empty(manager.GetLicense())
+            Assert.True(Assert.Single(results).Success, results(0).Errortext)
             Assert.False(manager.CheckBitSet(-1, 0))
         End Using
     End Sub

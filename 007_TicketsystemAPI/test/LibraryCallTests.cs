@@ -20,10 +20,15 @@ public class LibraryCallTests(ApiFixture api)
             await manager.setLicense("LIZENZ-123");
             Assert.Equal(ResponseTypeOf(await manager.setConnectionString(false, "Server=localhost;Database=gibtesnicht;User ID=x;Password=y", "MYSQL")), global::Services.ResponseType.Conflict);
             Assert.True((await manager.setConnectionString(false, Db.Replace("ticketsystem_test", "manager_test"), "MYSQL")).Success);
+            string desktop = Directory.CreateTempSubdirectory("desktop").FullName;
+            Assert.Equal(global::Services.ResponseType.Conflict, ResponseTypeOf(await manager.setConnectionString(true, Db, "MYSQL", desktop)));
+            File.WriteAllText(Path.Combine(desktop, "TelviMex.exe"), "");
+            Assert.True((await manager.setConnectionString(true, Db, "MYSQL", desktop)).Success);
             await manager.setServerFinding(new Models.Settings.ServerFinding { ServerName = "Büro", DomainName = "", ServerPort = 5080 });
             string written = File.ReadAllText(file);
             Assert.Contains("\"LicenseKey\": \"LIZENZ-123\"", written);
             Assert.Contains("manager_test", written);
+            Assert.Contains("\"TicketsystemDesktopPath\": \"" + desktop, written);
             Assert.Contains("\"ServerName\": \"Buero\"", written);
             Assert.Contains("\"Secret\": \"" + Secret, written);
         }

@@ -64,7 +64,9 @@ public class MasterDataTests(ApiFixture api)
         Assert.Contains(found.EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == managerId);
         Assert.Equal("Berlin", (await Data(await employee.GetAsync($"api/Addresses/{managerId}"), 200)).GetProperty("town").GetString());
         int copy = Convert.ToInt32(Sql("select ID from Adressen where Fremd_ID = @id", ("@id", managerId))[0]["ID"]);
-        Sql("INSERT IGNORE INTO Adressen (ID, Suchbegriff, Ort) VALUES (@id, 'Andere', 'Hamburg')", ("@id", managerId));
+        Sql("INSERT IGNORE INTO Adressen (ID, Suchbegriff) VALUES (@id, 'Andere')", ("@id", managerId));
+        string other() => System.Text.Json.JsonSerializer.Serialize(Sql("select Ort, EMail, Art from Adressen where ID = @id", ("@id", managerId)));
+        string before = other();
         await Data(await employee.PutAsJsonAsync("api/Addresses", new { managerId, number = "20001", description = "Beta AG", companyOne = "Beta AG", town = "Potsdam", email = "post@beta.localhost" }), 200);
         var updated = await Data(await employee.GetAsync($"api/Addresses/{managerId}"), 200);
         Assert.Equal(("Potsdam", "post@beta.localhost"), (updated.GetProperty("town").GetString(), updated.GetProperty("email").GetString()));
@@ -76,8 +78,7 @@ public class MasterDataTests(ApiFixture api)
         await Data(await employee.DeleteAsync($"api/Addresses/{managerId}"), 200);
         Assert.DoesNotContain((await Data(await employee.GetAsync("api/Addresses?searchText=Beta AG"), 200)).EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == managerId);
         Assert.Equal(255, Convert.ToInt32(Sql("select Art from Adressen where ID = @id", ("@id", copy))[0]["Art"]));
-        var other = Sql("select Ort, Art from Adressen where ID = @id", ("@id", managerId))[0];
-        Assert.Equal(("Hamburg", DBNull.Value), (other["Ort"], other["Art"]));
+        Assert.Equal(before, other());
     }
 
     [Fact]

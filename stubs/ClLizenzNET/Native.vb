@@ -56,9 +56,9 @@ Namespace Native
             Return Refused
         End Function
 
-        ''' <summary>Writes a NUL-terminated text in the encoding Marshal.PtrToStringAuto reads.</summary>
+        ''' <summary>Writes a NUL-terminated text in the encoding Marshal.PtrToStringAuto reads: UTF-16 on Windows, UTF-8 elsewhere.</summary>
         Private Shared Sub WriteText(Buffer As IntPtr, Text As String, BufferSize As Integer)
-            Dim encoding As Encoding = If(Marshal.SystemDefaultCharSize = 2, Encoding.Unicode, Encoding.UTF8)
+            Dim encoding As Encoding = If(OperatingSystem.IsWindows(), Encoding.Unicode, Encoding.UTF8)
             Dim bytes As Byte() = encoding.GetBytes(Text & ChrW(0))
             Marshal.Copy(bytes, 0, Buffer, Math.Min(bytes.Length, BufferSize))
         End Sub

@@ -112,10 +112,7 @@ namespace Services
             // Überprüfung von Ticketsystem Path 
             if (isTicketsystem)
             {
-                // A backslash is always inserted, so a folder given with a trailing backslash
-                // yields a doubled separator, and an empty folder yields a path starting at the
-                // drive root.
-                string path = $"{ticketDirectoryPath}\\TelviMex.exe";
+                string path = System.IO.Path.Combine(ticketDirectoryPath, "TelviMex.exe");
                 if (!System.IO.File.Exists(path))
                 {
                     return new QueryResponse<object>(false, ResponseType.Conflict, "Der von Ihnen eingegeben Pfad zum AFS-Ticketsystem schein falsch zu sein. Bitte stellen Sie sicher, dass Sie den Pfad zum Ordner angeben, wo sich die EXE befindet.");
