@@ -22,8 +22,9 @@ namespace Services
         public Notification Notification { get; }
         public TicketNumberManager TicketNumberManager { get; }
         public CustomerLoginService CustomerLoginService { get; }
+        public TicketSaveManager TicketSaveManager { get; }
 
-        public TicketManager(ISQL sql, Helper helper, Mail mail, Notification notification, TicketNumberManager ticketNumberManager, CustomerLoginService customerLoginService)
+        public TicketManager(ISQL sql, Helper helper, Mail mail, Notification notification, TicketNumberManager ticketNumberManager, CustomerLoginService customerLoginService, TicketSaveManager ticketSaveManager)
         {
             Sql = sql;
             Helper = helper;
@@ -31,6 +32,7 @@ namespace Services
             Notification = notification;
             TicketNumberManager = ticketNumberManager;
             CustomerLoginService = customerLoginService;
+            TicketSaveManager = ticketSaveManager;
         }
 
         private static int toInt(object value) => value is null or DBNull ? 0 : Convert.ToInt32(value);
@@ -251,7 +253,7 @@ namespace Services
             }
             paramList.Add(new SqlParameter("@workstepId", workstepId));
             await Sql.Insert("insert into ticket_bearbeiter (Ticket, Tickets, Mitarbeiter, Beobachter) values (@ticketId, @workstepId, @userId, 0)", paramList);
-            await Sql.UpdateOrDelete("update ticket set LastUpdate = @date where ID = @ticketId", paramList);
+            await TicketSaveManager.UpdateLastUpdate(workstep.TicketId);
             return new QueryResponse<WorkStepBase>(ResponseType.Created, new WorkStepBase(workstepId, number, workstep.ContactArt?.Description, new Employee(userId, Helper.getFirstNameFromJWT(), Helper.getLastNameFromJWT()), workstep.WorkstepName));
         }
 
@@ -353,8 +355,7 @@ namespace Services
                 return new QueryResponse<WorkstepContent>(false, ResponseType.ServerError, "Beim Speichern des Eintrags ist leider ein Fehler aufgetreten.");
             }
             content.UserText = from;
-            await Sql.UpdateOrDelete("update ticket set LastUpdate = @date where ID = @ticketId", paramList);
-            await Sql.UpdateOrDelete("update tickets set LastUpdate = @date where ID = @workstepId", paramList);
+            await TicketSaveManager.UpdateLastUpdate(content.ticketId, content.workstepId);
 
             DataTable employees = await Sql.Select("select distinct Mitarbeiter from ticket_bearbeiter where Tickets = @workstepId and Mitarbeiter is not null and Mitarbeiter <> @userId", paramList);
             if (employees.Rows.Count > 0)
