@@ -46,14 +46,13 @@ public class AES_versschlüsseln
 			msDecrypt.Read(IV, 0, IVLength);
 			aesCryptor.IV = IV;
 			aesCryptor.Key = CryptKey;
-			aesCryptor.Padding = PaddingMode.None;
+			aesCryptor.Padding = PaddingMode.PKCS7;
 
 			CryptoStream csDecrypt = new CryptoStream(msDecrypt, aesCryptor.CreateDecryptor(), CryptoStreamMode.Read);
-			byte[] @decrypted = new byte[msDecrypt.Length];
-			csDecrypt.Read(@decrypted, 0, @decrypted.Length);
+			string @decrypted = new StreamReader(csDecrypt, Encoding.UTF8).ReadToEnd();
 			csDecrypt.Close();
 			aesCryptor.Clear();
-			return Encoding.UTF8.GetString(@decrypted);
+			return @decrypted;
 		}
 		catch (Exception ex)
 		{

@@ -22,5 +22,8 @@ public class RechteCodeTests
         var loaded = await code.GetRechteFromMitarbeiter(id);
         Assert.False(cl_RechteCode.RechtFür("Tickets löschen", loaded));
         Assert.True(cl_RechteCode.RechtFür("CRM öffnen", loaded));
+        // Decrypting gives back exactly the text, without padding or trailing zeros.
+        var aes = new AES_versschlüsseln();
+        Assert.Equal("Rechte", aes.Entschlüsseln(aes.Verschlüsseln("Rechte", "pw"), "pw"));
     }
 }

@@ -19,8 +19,9 @@ public class SchedulingHelperTests
         var loaded = Assert.Single(await helper.LoadAppointments(start.AddHours(-1), start.AddHours(2), [4711]));
         Assert.Equal("Wartung", loaded.Subject);
         Assert.Equal(start, loaded.StartDate);
-        // Appointments reaching past the range are not loaded.
-        Assert.Empty(await helper.LoadAppointments(start.AddMinutes(30), start.AddHours(2), [4711]));
+        // Appointments overlapping the range are loaded, those before it are not.
+        Assert.Single(await helper.LoadAppointments(start.AddMinutes(30), start.AddHours(2), [4711]));
+        Assert.Empty(await helper.LoadAppointments(start.AddHours(1), start.AddHours(2), [4711]));
 
         Assert.True(await helper.UpdateAppointmentAsync(appointment.UniqueID, new CustomAppointment { Subject = "Umzug" }));
         loaded = Assert.Single(await helper.LoadAppointments(start.AddHours(-1), start.AddHours(2), [4711]));

@@ -30,11 +30,11 @@ namespace TelviMex.Basic.Helper
         {
             List<CustomAppointment> appointments = new List<CustomAppointment>();
 
-            // Only appointments lying wholly inside the range match. One running from 9:00 to
-            // 11:00 is skipped for a range of 10:00 to 12:00. A null userIds loads every resource.
+            // Every appointment overlapping the range matches. One running from 9:00 to 11:00 is
+            // loaded for a range of 10:00 to 12:00. A null userIds loads every resource.
             // An empty array produces "IN ()", which the server rejects, so the catch returns an
             // empty list.
-            var selectQuery = (userIds == null) ? "SELECT * FROM Appointments WHERE StartDate >= @startDate AND EndDate <= @endDate" : "SELECT * FROM Appointments WHERE ResourceID IN (" + string.Join(",", userIds) + ") AND StartDate >= @startDate AND EndDate <= @endDate";
+            var selectQuery = (userIds == null) ? "SELECT * FROM Appointments WHERE StartDate < @endDate AND EndDate > @startDate" : "SELECT * FROM Appointments WHERE ResourceID IN (" + string.Join(",", userIds) + ") AND StartDate < @endDate AND EndDate > @startDate";
 
             // Both query variants use the same two date parameters. The user IDs are written into
             // the text as integers instead.

@@ -50,7 +50,7 @@ public class TicketNumberManager
 			{
 				string nextID = GetNextTickerNumber();
 				nextID = PadZeros(ref TicketNr, nextID);
-				neueTicketNummer = TicketNr.Replace("{Nummer}", nextID);
+				neueTicketNummer = TicketNr = TicketNr.Replace("{Nummer}", nextID);
 			}
 			if (TicketNr.Contains("{JNummer}"))
 			{
@@ -117,7 +117,7 @@ public class TicketNumberManager
 			{
 				string nextID = await GetNextTickerNumberAsync(0);
 				nextID = PadZeros(ref TicketNr, nextID);
-				neueTicketNummer = TicketNr.Replace("{Nummer}", nextID);
+				neueTicketNummer = TicketNr = TicketNr.Replace("{Nummer}", nextID);
 			}
 			if (TicketNr.Contains("{JNummer}"))
 			{
