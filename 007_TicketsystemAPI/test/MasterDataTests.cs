@@ -1,4 +1,5 @@
 using System.Net.Http.Json;
+using System.Text.Json;
 using static ApiFixture;
 
 /// <summary>Lookups, board, timeline, addresses, articles, e-mail, settings, payment, OpenAI and the public routes.</summary>
@@ -181,5 +182,12 @@ public class MasterDataTests(ApiFixture api)
         Assert.Equal(global::Services.Helper.createMD5Hash("cus_local"), (await Data(await anonymous.GetAsync("api"), 200)).GetProperty("companyIdentifier").GetString());
         Assert.False((await Data(await anonymous.GetAsync("api/config"), 200)).GetProperty("isStandalone").GetBoolean());
         Assert.Contains("data:image/png;base64,", (await Data(await anonymous.GetAsync("api/ticketreport"), 200)).GetProperty("html").GetString());
+
+        // Client error reports sent at the same time all land in LOGS.json.
+        string logs = Path.Combine(Directory.GetCurrentDirectory(), "LOGS.json");
+        File.Delete(logs);
+        var reports = Enumerable.Range(0, 30).Select(i => Task.Run(() => anonymous.PostAsJsonAsync("api/ClientLog", new { message = $"Fehler {i}" })));
+        Assert.All(await Task.WhenAll(reports), r => Assert.Equal(System.Net.HttpStatusCode.OK, r.StatusCode));
+        Assert.Equal(30, JsonDocument.Parse(File.ReadAllText(logs)).RootElement.GetArrayLength());
     }
 }

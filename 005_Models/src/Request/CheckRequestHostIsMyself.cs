@@ -19,9 +19,9 @@ namespace Models.Request
 
         public async Task Invoke(HttpContext context)
         {
-            // RemoteIpAddress can be null, for example on in-process connections, and then this
-            // line throws.
-            var ip = context.Connection.RemoteIpAddress.ToString();
+            // RemoteIpAddress can be null, for example on in-process connections; such a request
+            // is not local and gets the 400.
+            var ip = context.Connection.RemoteIpAddress?.ToString();
             if (!IsLocalIpAddress(ip))
             {
                 // The rest of the pipeline is skipped, so the 400 goes out with an empty body.

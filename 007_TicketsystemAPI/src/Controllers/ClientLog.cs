@@ -26,7 +26,7 @@ namespace TicketsystemAPI.Controllers
             error.Time = System.DateTime.Now;
             error.Uid = System.Guid.NewGuid().ToString();
             error.Type = "Client";
-            error.IP = Request.HttpContext.Connection.RemoteIpAddress.ToString();
+            error.IP = Request.HttpContext.Connection.RemoteIpAddress?.ToString();
             await error.Save();
 
             return Ok("");
