@@ -18,6 +18,7 @@ Public Class CustomImageStreamProvider
                 ' ContentLength is -1 when unknown, which is clamped to 0 as the initial capacity.
                 Dim outStream As New MemoryStream(CInt(Math.Max(wr.ContentLength, 0)))
                 inStream.CopyTo(outStream)
+                wr.Close()
                 ' Rewound so the reader starts at the first byte.
                 outStream.Seek(0, SeekOrigin.Begin)
                 Return outStream

@@ -123,7 +123,7 @@ COALESCE(tl.Bemerkung_Ueberschrift,tl.Bemerkung) as Bezeichnung,
 tl.Datum_von, tl.Datum_bis,
 CEILING(
 CEILING(DATEDIFF (SECOND ,tl.Datum_von,tl.Datum_bis) / 60.0) / 
-COALESCE(ta.Intervall,1) * COALESCE(ta.Intervall,1))
+Case when COALESCE(ta.Intervall,0) < 1 then 1 else ta.Intervall end) * Case when COALESCE(ta.Intervall,0) < 1 then 1 else ta.Intervall end
 as DauerMinuten
 from Telefon_log tl 
 Left Outer join tickets ts on tl.Tickets_ID = ts.ID 
@@ -132,7 +132,7 @@ Left Outer Join mitarbeiter mb on mb.ID = tl.Mitarbeiter
 where COALESCE(tl.Ticket_ID,0) < 1 and tl.Datum_von > @Start and tl.Datum_von < @Ende and tl.Adresse = @Adresse
 and CEILING(
 CEILING (DATEDIFF (SECOND ,tl.Datum_von,tl.Datum_bis) / 60.0) / 
-COALESCE(ta.Intervall,1) * COALESCE(ta.Intervall,1)) >= 1"
+Case when COALESCE(ta.Intervall,0) < 1 then 1 else ta.Intervall end) * Case when COALESCE(ta.Intervall,0) < 1 then 1 else ta.Intervall end >= 1"
         'MySQL special Select:"
         If DB.Ticket.art = "my" Then Sql = Sql.Replace("DATEDIFF", "timestampdiff")
         Dim DTTickets = Await Daten.db.Ticket.SelectAsync(Sql,

@@ -12,6 +12,9 @@ Public Class clFont
     End Sub
     Public Shared Function Load(ByRef c As Color) As Font
         Try
+            ' The color is kept by name: a known color's name, or the ARGB value in hex.
+            Dim farbe = PublicSettings.Instance.DefaultFont.ColorName
+            If farbe <> "" Then c = If(Color.FromName(farbe).IsKnownColor, Color.FromName(farbe), Color.FromArgb(Convert.ToInt32(farbe, 16)))
             Return PublicSettings.Instance.DefaultFont.FromSerializableFont
         Catch ex As Exception
 

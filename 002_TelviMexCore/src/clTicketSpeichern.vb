@@ -74,7 +74,7 @@ Public Class clTicketSpeichern
                             For Each ut As clTemplateUnterticket In Ticket.Unterticket
                                 Dim dsT As New DataSet
                                 Dim sqlT As String = ""
-                                Dim felderTT As String = "ID,TICKETID,Nr,Typ,Adresse,Email_empfaenger,Email_CC,Kontaktart,Berechnen"
+                                Dim felderTT As String = "ID,TICKETID,Nr,Typ,Adresse,Ansprechpartner,Email_empfaenger,Email_CC,Kontaktart,Berechnen"
                                 If ut.ID = 0 Then
                                     sqlT = String.Format("Select {0} from tickets where ID=0", felderTT)
                                     dsT = db.Ticket.get_Dataset(sqlT, dsT, "Tickets")

@@ -121,11 +121,11 @@ Public Class cl_AdressenSync
             Next
             ' Id 0 means no internal contact carries this Zaehler yet.
             If Id = 0 Then
-                db.Ticket.SQLausführen($"Insert Into ansprechpartner (Fremd_ID,adresse,Anrede,Vorname,Name,Telefon,Handy,EMail,Abteilung) VALUES ({row("Zaehler")},{adresse_intern},'{row("Anrede").ToString.Replace("'", "''")}','{row("Vorname").ToString.Replace("'", "''")}','{row("Name").ToString.Replace("'", "''")}','{row("Telefon").ToString.Replace("'", "''")}','{row("Handy").ToString.Replace("'", "''")}','{row("EMail").ToString.Replace("'", "")}','{row("Abteilung").ToString.Replace("'", "''")}')")
+                db.Ticket.SQLausführen($"Insert Into ansprechpartner (Fremd_ID,adresse,Anrede,Vorname,Name,Telefon,Handy,EMail,Abteilung) VALUES ({row("Zaehler")},{adresse_intern},'{row("Anrede").ToString.Replace("'", "''")}','{row("Vorname").ToString.Replace("'", "''")}','{row("Name").ToString.Replace("'", "''")}','{row("Telefon").ToString.Replace("'", "''")}','{row("Handy").ToString.Replace("'", "''")}','{row("EMail").ToString.Replace("'", "''")}','{row("Abteilung").ToString.Replace("'", "''")}')")
             Else
                 ' The update is keyed by Fremd_ID alone and also sets adresse, so a contact with
                 ' this Fremd_ID is moved to this address.
-                db.Ticket.SQLausführen($"Update ansprechpartner set adresse={adresse_intern},Anrede='{row("Anrede").ToString.Replace("'", "''")}',Vorname='{row("Vorname").ToString.Replace("'", "''")}',Name='{row("Name").ToString.Replace("'", "''")}',Telefon='{row("Telefon").ToString.Replace("'", "''")}',Handy='{row("Handy").ToString.Replace("'", "''")}',EMail='{row("EMail").ToString.Replace("'", "")}',Abteilung='{row("Abteilung").ToString.Replace("'", "''")}' Where Fremd_ID={row("Zaehler")}")
+                db.Ticket.SQLausführen($"Update ansprechpartner set adresse={adresse_intern},Anrede='{row("Anrede").ToString.Replace("'", "''")}',Vorname='{row("Vorname").ToString.Replace("'", "''")}',Name='{row("Name").ToString.Replace("'", "''")}',Telefon='{row("Telefon").ToString.Replace("'", "''")}',Handy='{row("Handy").ToString.Replace("'", "''")}',EMail='{row("EMail").ToString.Replace("'", "''")}',Abteilung='{row("Abteilung").ToString.Replace("'", "''")}' Where Fremd_ID={row("Zaehler")}")
             End If
         Next
 

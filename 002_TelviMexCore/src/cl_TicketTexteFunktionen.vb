@@ -121,7 +121,8 @@ Public Class cl_TicketTexteFunktionen
 
         End If
 
-        Return doc.HtmlText
+        AllesNeuAufBauen = doc.HtmlText
+        doc.Dispose()
     End Function
 
 End Class

@@ -57,9 +57,9 @@ Public Class cl_TicketTexteLaden
                     addSQLvgTa = addSQLvgTa & " and tt.VonAdresse > 0"
             End Select
 
-            ' The query filters on TicketsID only, never on TicketID; tID is used just for the
-            ' migration below.
-            Dim sqlFilter As String = "and tt.TicketsID = " & tsID & addSQLvgTa
+            ' A work item's texts are filtered by TicketsID; without a work item (0) the ticket's
+            ' texts are filtered by TicketID.
+            Dim sqlFilter As String = If(tsID = 0, "and tt.TicketID = " & tID, "and tt.TicketsID = " & tsID) & addSQLvgTa
 
             Dim sq As String = "Select tt.*, m.Vorname, m.Name " &
                                "from TicketTexte tt left outer Join mitarbeiter m on tt.Mitarbeiter = m.ID " &
@@ -245,7 +245,7 @@ Public Class cl_TicketTexteLaden
                     If daTI.Rows(0).Item("Vorname") IsNot DBNull.Value Then VonWem = daTI.Rows(0)("Vorname").ToString
                     If daTI.Rows(0).Item("Firma1") IsNot DBNull.Value Then
                         If VonWem <> "" Then VonWem &= " "
-                        VonWem &= daTI.Rows(0)("Vorname").ToString
+                        VonWem &= daTI.Rows(0)("Name").ToString
 
                     End If
 
@@ -307,6 +307,12 @@ Public Class cl_TicketTexteLaden
 
 
                 If nachricht_rtf = "" Then nachricht_rtf = nachricht_txt
+                ' Without a plain text it is taken from the RTF, so the message is not lost.
+                If nachricht_txt = "" And nachricht_rtf <> "" Then
+                    Dim RTD As New DevExpress.XtraRichEdit.RichEditDocumentServer
+                    RTD.RtfText = nachricht_rtf
+                    nachricht_txt = RTD.Text
+                End If
                 ' Messages with neither RTF nor plain text are skipped and stay unmarked.
                 If nachricht_rtf = "" And nachricht_txt = "" Then
                 Else

@@ -201,12 +201,12 @@ Public Class datenbank
 
             sql_conn.Open()
             Dim b_lower As String = befehl.ToUpper
-            ' Lowercase "true" and "false" become 1 and 0 anywhere in the text, also inside string
-            ' literals and identifiers. Other casings stay as they are.
-            befehl = befehl.Replace("true", "1")
-            befehl = befehl.Replace("false", "0")
+            ' The lowercase words "true" and "false" become 1 and 0 outside string literals;
+            ' literals, longer names and other casings stay as they are.
+            befehl = Text.RegularExpressions.Regex.Replace(befehl, "'(?:[^']|'')*'|\btrue\b", Function(m) If(m.Value = "true", "1", m.Value))
+            befehl = Text.RegularExpressions.Regex.Replace(befehl, "'(?:[^']|'')*'|\bfalse\b", Function(m) If(m.Value = "false", "0", m.Value))
 
-            b_lower.Trim()
+            b_lower = b_lower.Trim()
 
             'Fehlerüberprüfung und Connectiontest
             'aktuell kein Connectiontest!!!!
@@ -288,10 +288,10 @@ Public Class datenbank
             End If
         Catch ex As SqlClient.SqlException
 
-            ' Only this error code marks the server as unreachable. The flag is set before SqlLog,
-            ' so this error is not logged, and SQLausführen waits and retries. Other SQL errors
-            ' return Nothing to the caller.
-            If ex.ErrorCode = -2146232060 Then
+            ' Only a connection failure (severity 20 and above) marks the server as unreachable.
+            ' The flag is set before SqlLog, so this error is not logged, and SQLausführen waits
+            ' and retries. Other SQL errors, such as a failed login, return Nothing to the caller.
+            If ex.Class >= 20 Then
                 KeineConnectionZumServer = True
                 SqlLog(ex.Message, befehl)
                 Return Nothing
@@ -327,12 +327,12 @@ Public Class datenbank
         Dim pruefstring = befehl.Replace(" ", "")
         pruefstring = pruefstring.Trim()
         pruefstring = pruefstring.ToLower()
-        ' Only a lowercase " top " followed by digits is rewritten. For example, "select top 10 *
-        ' from t order by a" becomes "select  * from t order by a LIMIT 10". LIMIT is appended at
-        ' the very end, so the command must not already end with a semicolon or its own LIMIT.
-        If pruefstring.Contains("selecttop") Then
+        ' Only a " top " in any casing followed by digits is rewritten. For example, "select top
+        ' 10 * from t order by a" becomes "select  * from t order by a LIMIT 10". LIMIT is appended
+        ' at the very end, so the command must not already end with a semicolon or its own LIMIT.
+        If Text.RegularExpressions.Regex.IsMatch(pruefstring, "selecttop\d") Then
             'Ticket#2024072240000766 – Top durch Limit ersetzen
-            Dim index As Integer = befehl.IndexOf(" top ")
+            Dim index As Integer = befehl.IndexOf(" top ", StringComparison.OrdinalIgnoreCase)
             index = index + 3
 
             Dim abbrechen As Boolean = False
@@ -359,7 +359,7 @@ Public Class datenbank
             Loop
             Dim Topstr = "top " & textZahl
             Dim TOPstr2 = "Top " & textZahl
-            befehl = befehl.Replace(Topstr, "")
+            befehl = befehl.Replace(Topstr, "", StringComparison.OrdinalIgnoreCase)
             befehl = befehl.Replace(TOPstr2, "")
 
             befehl = befehl & " LIMIT " & textZahl
@@ -374,7 +374,7 @@ Public Class datenbank
             sql_conn.Open()
             Dim b_lower As String = befehl.ToUpper
 
-            b_lower.Trim()
+            b_lower = b_lower.Trim()
 
             'Fehlerüberprüfung und Connectiontest
             'aktuell kein Connectiontest!!!!

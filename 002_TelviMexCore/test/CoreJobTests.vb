@@ -75,6 +75,14 @@ Public Class CoreJobTests
     End Sub
 
     <Fact>
+    Public Sub QueriesWithLeadingSpaceOrTopReadRows()
+        Dim adresse = Insert("Insert into adressen (Suchbegriff) values ('Abfrage')")
+        Assert.Equal("Abfrage", db.Ticket.SQLausführen(" " & vbCrLf & "Select Suchbegriff from adressen where ID=" & adresse, False).Rows(0)(0).ToString())
+        Assert.Equal(1, db.Ticket.SQLausführen("SELECT TOP 1 ID FROM adressen", False).Rows.Count)
+        Assert.Equal("ohne", db.Ticket.SQLausführen("select topnr from (select 'ohne' as topnr) t", False).Rows(0)(0).ToString())
+    End Sub
+
+    <Fact>
     Public Sub ReportSettingsFontAndLog()
         IO.Directory.CreateDirectory(IO.Path.Combine(AppContext.BaseDirectory, "Einstellungen"))
         Dim einstellungen As New clEinstellungenTicketbericht With {.PostfachID = 7, .EinstellbarProArt = True}
@@ -87,6 +95,10 @@ Public Class CoreJobTests
         Dim doc As New DevExpress.XtraRichEdit.RichEditDocumentServer With {.HtmlText = "<p>Text</p>"}
         clFont.SetFontToRichEdit(doc)
         Assert.Contains("font-family:'Arial';font-size:11pt", doc.HtmlText)
+        Dim farbe = Drawing.Color.Black
+        PublicSettings.Instance.DefaultFont.ColorName = Drawing.Color.FromArgb(255, 0, 128, 192).Name
+        clFont.Load(farbe)
+        Assert.Equal(Drawing.Color.FromArgb(255, 0, 128, 192).ToArgb(), farbe.ToArgb())
 
         Dim meldung = "Logzeile " & Guid.NewGuid().ToString()
         SYRINEXLog.Write(meldung, Me, False)

@@ -48,10 +48,12 @@ Public Class LibraryJobTests
         Dim ohneArt = Insert($"Insert into tickets (TICKETID, Bezeichnung) values ({ticket}, 'Notiz')")
         Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {ohneIntervall}, {mb}, '2030-02-04 10:00', '2030-02-04 10:12')")
         Insert($"Insert into ticket_zeiten (Ticket_ID, Tickets_ID, Mitarbeiter, Datum_von, Datum_bis) values ({ticket}, {ohneArt}, {mb}, '2030-02-05 10:00', '2030-02-05 10:25')")
+        ' A call is rounded up to its type's interval too.
+        Insert($"Insert into Telefon_log (Adresse, Mitarbeiter, TicketArt, Datum_von, Datum_bis, Bemerkung) values ({adresse}, {mb}, {art}, '2030-02-06 10:00', '2030-02-06 10:10', 'Rückruf')")
 
         Dim bericht = Await New TicketberichtManager().GetBericht(adresse, New Date(2030, 2, 1), New Date(2030, 2, 28))
 
-        Assert.Equal({12.0, 25.0, 30.0}, bericht.Zeiten.Select(Function(z) z.Dauer.TotalMinutes).OrderBy(Function(m) m).ToArray())
+        Assert.Equal({12.0, 15.0, 25.0, 30.0}, bericht.Zeiten.Select(Function(z) z.Dauer.TotalMinutes).OrderBy(Function(m) m).ToArray())
         Dim zeit = bericht.Zeiten.Single(Function(z) z.Dauer.TotalMinutes = 30)
         Assert.Equal("T-9: Server Update", zeit.Bezeichnung)
         Assert.Equal(TimeSpan.FromMinutes(30), zeit.Dauer)
@@ -89,5 +91,17 @@ Public Class LibraryJobTests
         Insert($"Insert into TicketTexte (TicketsID, Datum, Von, PlainText, Art) values ({tickets}, '2030-01-03 09:00', 'Eva', 'Alter Text', 0)")
         Dim texte = New cl_TicketTexteLaden().GetTicketTexte(0, tickets, "my", "")
         Assert.Equal("Alter Text", CStr(Assert.Single(texte.Rows.Cast(Of DataRow)())("rtfText")))
+        ' Without a work item the ticket's own texts are read, not those of every ticket.
+        Dim ticket = Insert("Insert into ticket (Bezeichnung) values ('Ohne Vorgang')")
+        Insert($"Insert into TicketTexte (TicketID, TicketsID, Datum, Von, PlainText, Art) values ({ticket}, 0, '2030-01-04 09:00', 'Eva', 'Zum Ticket', 0)")
+        Insert($"Insert into TicketTexte (TicketID, TicketsID, Datum, Von, PlainText, Art) values ({ticket + 1000}, 0, '2030-01-04 09:00', 'Eva', 'Fremdes Ticket', 0)")
+        texte = New cl_TicketTexteLaden().GetTicketTexte(ticket, 0, "my", "")
+        Assert.Equal("Zum Ticket", CStr(Assert.Single(texte.Rows.Cast(Of DataRow)())("rtfText")))
+
+        ' An old chat message with RTF only is taken over with its text.
+        Dim chat = Insert($"Insert into tickets (TICKETID, Bezeichnung) values ({ticket}, 'Chat')")
+        Insert($"Insert into Chat (TicketsID, Datum, nachricht_rtf) values ({chat}, '2030-01-05 09:00', '{{\\rtf1\\ansi Bitte zurückrufen}}')")
+        Call New cl_TicketTexteLaden().GetTicketTexte(ticket, chat, "my", "")
+        Assert.Equal("Bitte zurückrufen", CStr(db.Ticket.SQLausführen("Select PlainText from TicketTexteHTML where TicketsID=" & chat, False).Rows(0)(0)).Trim())
     End Sub
 End Class

@@ -9,9 +9,10 @@ Public Class TicketTests
     Public Sub NewTicketIsSavedWithNumberAndLoadedBack()
         Dim mbID = TelviMex.Basic.Daten.db.Ticket.Insert("Insert into Mitarbeiter (Vorname, Name) VALUES ('Eva', 'Muster')")
         Dim adresse = CInt(TelviMex.Basic.Daten.db.Ticket.Insert("Insert into adressen (Firma1) values ('Kunde GmbH')"))
+        Dim ap = TelviMex.Basic.Daten.db.Ticket.Insert($"Insert into ansprechpartner (Adresse, Vorname) values ({adresse}, 'Olga')")
         Dim ticket As New clTemplateTicket With {.Bezeichnung = "Drucker defekt", .AdresseID = adresse, .LetzterBearbeiter = mbID, .Datum = Now}
         ticket.Unterticket = {New clTemplateUnterticket With {
-            .Bezeichnung = "Erster Schritt", .Mitarbeiter = {mbID}, .Gruppen = {},
+            .Bezeichnung = "Erster Schritt", .Mitarbeiter = {mbID}, .Gruppen = {}, .Ansprechpartner = ap,
             .Texte = {New clTemplateTicketText With {.Datum = Now, .VonHeader = "Eva", .PlainText = "Papierstau", .HTMLText = "<p>Papierstau</p>", .Mitarbeiter = mbID}},
             .Anhaenge = {New clTemplateTicketsAnhang With {.Identifikation = "log.txt", .Data = Text.Encoding.UTF8.GetBytes("inhalt")}}},
             New clTemplateUnterticket With {.Bezeichnung = "Zweiter Schritt", .Texte = {}}}
@@ -25,9 +26,27 @@ Public Class TicketTests
         Assert.Equal({1, 2}, loaded.Unterticket.Select(Function(u) u.Nummer).OrderBy(Function(n) n).ToArray())
         Dim ut = loaded.Unterticket.Single(Function(u) u.Nummer = 1)
         Assert.Equal({mbID}, ut.Mitarbeiter)
+        Assert.Equal(ap, ut.AnsprechpartnerFull.ID)
         Assert.Equal("Papierstau", Assert.Single(ut.Texte).PlainText)
         Dim pfad = CStr(db.Ticket.SQLausführen("Select Identifikation from Ticket_Anhaenge where Ticket_ID=" & id)(0)(0))
         Assert.Equal("inhalt", IO.File.ReadAllText(pfad))
+    End Sub
+
+    <Fact>
+    Public Sub TemplateModelsReportTheirChanges()
+        Dim ticket As New clTemplateTicket With {.Datum = New Date(2030, 1, 2), .DruckEinstellungen = New clTemplateTicketDruck}
+        Dim adresse As New clTemplateAdresse With {.ID = 7}
+        Dim ap As New clTemplateAnsprechpartner With {.ID = 3, .Vorname = "Olga", .Name = "Kunde"}
+        Dim mb As New clTemplateMitarbeiter With {.Vorname = "Ina", .Name = "Vorlage"}
+        Dim taetigkeit As New clTemplateTaetigkeiten With {.Abgeschlossen = True, .Sort = 2, .Bezeichnung = "Prüfen"}
+        Assert.Contains("Datum", ticket.Changes)
+        Assert.Contains("ID", adresse.Changes)
+        Assert.Equal({"ID", "Vorname", "Name"}, ap.Changes)
+        Assert.Equal({"Vorname", "FullName", "Name"}, mb.Changes)
+        Assert.Equal({"Abgeschlossen", "Sort", "Bezeichnung"}, taetigkeit.Changes)
+        ticket.Changes.Clear()
+        ticket.Datum = New Date(2030, 1, 2)
+        Assert.Empty(ticket.Changes)
     End Sub
 
     <Fact>

@@ -12,6 +12,7 @@ Public Class CustomImageStreamProvider
         Dim antwortStream As Stream = antwort.GetResponseStream()
         Dim speicher As New MemoryStream(CInt(Math.Max(antwort.ContentLength, 0)))
         antwortStream.CopyTo(speicher)
+        antwort.Close()
         speicher.Seek(0, SeekOrigin.Begin)
         Return speicher
     End Function

@@ -35,8 +35,9 @@ Namespace Models
                 Return _iD
             End Get
             Set(ByVal value As Integer)
+                If _iD = value Then Return
                 _iD = value
-                If Not ID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Suchbegriff As String
@@ -47,8 +48,10 @@ Namespace Models
                 Return _suchbegriff
             End Get
             Set(ByVal value As String)
+                ' Compared with String.Equals, so an empty search term replaces Nothing.
+                If String.Equals(_suchbegriff, value) Then Return
                 _suchbegriff = value
-                If Not _suchbegriff = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Nummer() As String
@@ -56,8 +59,9 @@ Namespace Models
                 Return _nummer
             End Get
             Set(ByVal value As String)
+                If _nummer = value Then Return
                 _nummer = value
-                If Not _nummer = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Firma1 As String
@@ -65,8 +69,9 @@ Namespace Models
                 Return _firma1
             End Get
             Set(value As String)
+                If _firma1 = value Then Return
                 _firma1 = value
-                If Not _firma1 = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Anrede() As String
@@ -84,8 +89,9 @@ Namespace Models
                 Return _name
             End Get
             Set(ByVal value As String)
+                If _name = value Then Return
                 _name = value
-                If Not _name = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Vorname() As String
@@ -93,8 +99,9 @@ Namespace Models
                 Return _vorname
             End Get
             Set(ByVal value As String)
+                If _vorname = value Then Return
                 _vorname = value
-                If Not _vorname = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public ReadOnly Property NameKomplett As String
@@ -109,8 +116,9 @@ Namespace Models
                 Return _strasse
             End Get
             Set(ByVal value As String)
+                If _strasse = value Then Return
                 _strasse = value
-                If Not _strasse = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Plz() As String
@@ -118,8 +126,9 @@ Namespace Models
                 Return _plz
             End Get
             Set(ByVal value As String)
+                If _plz = value Then Return
                 _plz = value
-                If Not _plz = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Ort() As String
@@ -127,8 +136,9 @@ Namespace Models
                 Return _ort
             End Get
             Set(ByVal value As String)
+                If _ort = value Then Return
                 _ort = value
-                If Not _ort = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Telefon() As String
@@ -136,8 +146,9 @@ Namespace Models
                 Return _telefon
             End Get
             Set(ByVal value As String)
+                If _telefon = value Then Return
                 _telefon = value
-                If Not _telefon = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Art() As String
@@ -145,8 +156,9 @@ Namespace Models
                 Return _art
             End Get
             Set(ByVal value As String)
+                If _art = value Then Return
                 _art = value
-                If Not _art = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Handy() As String
@@ -154,8 +166,9 @@ Namespace Models
                 Return _handy
             End Get
             Set(ByVal value As String)
+                If _handy = value Then Return
                 _handy = value
-                If Not _handy = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Telefon2() As String
@@ -163,8 +176,9 @@ Namespace Models
                 Return _telefon2
             End Get
             Set(ByVal value As String)
+                If _telefon2 = value Then Return
                 _telefon2 = value
-                If Not _telefon2 = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Telefax() As String
@@ -172,8 +186,9 @@ Namespace Models
                 Return _telefax
             End Get
             Set(ByVal value As String)
+                If _telefax = value Then Return
                 _telefax = value
-                If Not _telefax = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property EMail() As String
@@ -181,8 +196,9 @@ Namespace Models
                 Return _eMail
             End Get
             Set(ByVal value As String)
+                If _eMail = value Then Return
                 _eMail = value
-                If Not _eMail = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Internet() As String
@@ -190,8 +206,9 @@ Namespace Models
                 Return _internet
             End Get
             Set(ByVal value As String)
+                If _internet = value Then Return
                 _internet = value
-                If Not _internet = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
 
@@ -226,8 +243,9 @@ Namespace Models
                 Return _iD
             End Get
             Set(ByVal value As Integer)
+                If _iD = value Then Return
                 _iD = value
-                If Not ID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Name() As String
@@ -235,8 +253,9 @@ Namespace Models
                 Return _name
             End Get
             Set(ByVal value As String)
+                If _name = value Then Return
                 _name = value
-                If Not _name = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Vorname() As String
@@ -244,8 +263,9 @@ Namespace Models
                 Return _vorname
             End Get
             Set(ByVal value As String)
+                If _vorname = value Then Return
                 _vorname = value
-                If Not _vorname = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public ReadOnly Property FullName As String
@@ -428,8 +448,9 @@ Namespace Models
                 Return _iD
             End Get
             Set(ByVal value As Integer)
+                If _iD = value Then Return
                 _iD = value
-                If Not ID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Vorname() As String
@@ -437,9 +458,10 @@ Namespace Models
                 Return _vorname
             End Get
             Set(ByVal value As String)
+                If _vorname = value Then Return
                 _vorname = value
-                BuildFullName()
-                If Not _vorname = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
+                RaisePropertyChanged(NameOf(FullName))
             End Set
         End Property
         Public Property Name() As String
@@ -447,9 +469,10 @@ Namespace Models
                 Return _name
             End Get
             Set(ByVal value As String)
+                If _name = value Then Return
                 _name = value
-                BuildFullName()
-                If Not _name = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
+                RaisePropertyChanged(NameOf(FullName))
             End Set
         End Property
         Public ReadOnly Property FullName As String
@@ -483,8 +506,9 @@ Namespace Models
                 Return _anmeldungErfolgreich
             End Get
             Set(value As Boolean)
+                If _anmeldungErfolgreich = value Then Return
                 _anmeldungErfolgreich = value
-                If Not _anmeldungErfolgreich = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
     End Class
@@ -513,8 +537,9 @@ Namespace Models
                 Return _iD
             End Get
             Set(ByVal value As Integer)
+                If _iD = value Then Return
                 _iD = value
-                If Not ID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Sort() As Integer
@@ -522,8 +547,9 @@ Namespace Models
                 Return _sort
             End Get
             Set(ByVal value As Integer)
+                If _sort = value Then Return
                 _sort = value
-                If Not _sort = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Bezeichnung As String
@@ -531,8 +557,9 @@ Namespace Models
                 Return _bezeichnung
             End Get
             Set(value As String)
+                If _bezeichnung = value Then Return
                 _bezeichnung = value
-                If Not _bezeichnung = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Abgeschlossen As Boolean
@@ -540,8 +567,9 @@ Namespace Models
                 Return _abgeschlossen
             End Get
             Set(value As Boolean)
+                If _abgeschlossen = value Then Return
                 _abgeschlossen = value
-                If Not _abgeschlossen = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Zeiten() As clTemplateTicketsZeiten()
@@ -666,8 +694,9 @@ Namespace Models
                 Return _prioritaet
             End Get
             Set(ByVal value As String)
+                If _prioritaet = value Then Return
                 _prioritaet = value
-                If Not _prioritaet = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Unterticket() As clTemplateUnterticket()
@@ -699,8 +728,9 @@ Namespace Models
                 Return _datum
             End Get
             Set(value As DateTime)
+                If _datum = value Then Return
                 _datum = value
-                If Not _datum = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property AdresseID As Integer
@@ -708,8 +738,9 @@ Namespace Models
                 Return _adresseID
             End Get
             Set(value As Integer)
+                If _adresseID = value Then Return
                 _adresseID = value
-                If Not _adresseID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Adresse As clTemplateAdresse
@@ -726,8 +757,9 @@ Namespace Models
                 Return _ticketNr
             End Get
             Set(value As String)
+                If _ticketNr = value Then Return
                 _ticketNr = value
-                If Not _ticketNr = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Bezeichnung() As String
@@ -735,8 +767,9 @@ Namespace Models
                 Return _bezeichnung
             End Get
             Set(ByVal value As String)
+                If _bezeichnung = value Then Return
                 _bezeichnung = value
-                If Not _bezeichnung = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Abgeschlossen() As Boolean
@@ -744,8 +777,9 @@ Namespace Models
                 Return _abgeschlossen
             End Get
             Set(ByVal value As Boolean)
+                If _abgeschlossen = value Then Return
                 _abgeschlossen = value
-                If Not _abgeschlossen = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property Status() As Integer
@@ -753,8 +787,9 @@ Namespace Models
                 Return _status
             End Get
             Set(ByVal value As Integer)
+                If _status = value Then Return
                 _status = value
-                If Not _status = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property ID() As Integer
@@ -762,8 +797,9 @@ Namespace Models
                 Return _iD
             End Get
             Set(ByVal value As Integer)
+                If _iD = value Then Return
                 _iD = value
-                If Not ID = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property LetzterBearbeiter As Integer
@@ -771,8 +807,9 @@ Namespace Models
                 Return _letzterBearbeiter
             End Get
             Set(value As Integer)
+                If _letzterBearbeiter = value Then Return
                 _letzterBearbeiter = value
-                If Not _letzterBearbeiter = value Then RaisePropertyChanged()
+                RaisePropertyChanged()
             End Set
         End Property
         Public Property DruckEinstellungen As clTemplateTicketDruck
@@ -781,10 +818,9 @@ Namespace Models
             End Get
             Set(value As clTemplateTicketDruck)
                 _druckEinstellungen = value
-                ' Passes the same instance to every subticket. Unterticket must be set first,
-                ' since For Each over Nothing throws, and subtickets assigned afterwards keep
-                ' their own settings.
-                For Each ut In Unterticket
+                ' Passes the same instance to every subticket; without subtickets there is
+                ' nothing to pass on, and subtickets assigned afterwards keep their own settings.
+                For Each ut In If(Unterticket, Array.Empty(Of clTemplateUnterticket)())
                     ut.DruckEinstellungen = value
                 Next
                 RaisePropertyChanged()

@@ -213,7 +213,7 @@ CREATE TABLE IF NOT EXISTS GeoeffneteTickets (
 
 CREATE TABLE IF NOT EXISTS Chat (
   ID INT AUTO_INCREMENT PRIMARY KEY,
-  TicketsID INT NULL, von_Mitarbeiter INT NULL, Datum DATETIME NULL, Text TEXT NULL, Uebernommen SMALLINT NULL
+  TicketsID INT NULL, von_Mitarbeiter INT NULL, Datum DATETIME NULL, nachricht_rtf LONGTEXT NULL, nachricht_txt LONGTEXT NULL, Uebernommen SMALLINT NULL
 )$$
 
 CREATE TABLE IF NOT EXISTS VerbindungenNeu (
