@@ -180,8 +180,8 @@ Public Class clMailsConverter
                     If converter.Type = Limilabs.Mail.MSG.MsgType.Note Then
                         Dim email = converter.CreateMessage
                         Console.WriteLine("Subject: {0}", email.Subject)
-                        Console.WriteLine("Sender name: {0}", email.Sender.Name)
-                        Console.WriteLine("Sender address: {0}", email.Sender.Address)
+                        Console.WriteLine("Sender name: {0}", email.Sender?.Name)
+                        Console.WriteLine("Sender address: {0}", email.Sender?.Address)
                         Console.WriteLine("Attachments: {0}", email.Attachments.Count)
 
                         For Each Anhang In email.Attachments
@@ -201,8 +201,8 @@ Public Class clMailsConverter
     End Function
 
     ''' <summary>
-    ''' Writes the .eml next to the .msg and always returns "". Replace affects every ".msg" in the
-    ''' path, not only the extension. Non-note files produce no output.
+    ''' Writes the .eml next to the .msg, whatever the extension's casing, and always returns "".
+    ''' Non-note files produce no output.
     ''' </summary>
     Public Function ConvertToEML(pfad As String) As String
         Using converter = New Limilabs.Mail.MSG.MsgConverter(pfad)
@@ -210,7 +210,7 @@ Public Class clMailsConverter
 
                 Dim email = converter.CreateMessage
                 Dim file = email.Render
-                Dim emlPfad As String = pfad.Replace(".msg", ".eml")
+                Dim emlPfad As String = IO.Path.ChangeExtension(pfad, ".eml")
 
 
                 email.Save(emlPfad)

@@ -47,8 +47,9 @@ Public Class clMailsSenden
                 ordner = IO.Path.Combine(ordner, "Offen")
             End If
             If Not IO.Directory.Exists(ordner) Then IO.Directory.CreateDirectory(ordner)
-            ' The file name is the current time with dots, colons and spaces removed.
-            ordner = IO.Path.Combine(ordner, Now.ToString("dd.MM.yyyy HH:mm:ss").Replace(".", "").Replace(":", "").Replace(" ", "_") & ".eml")
+            ' The file name is the current time down to fractions of a second, with dots, colons
+            ' and spaces removed, so mails sent within one second keep their own files.
+            ordner = IO.Path.Combine(ordner, Now.ToString("dd.MM.yyyy HH:mm:ss.fffffff").Replace(".", "").Replace(":", "").Replace(" ", "_") & ".eml")
 
             Mail.GesamteEmail.Save(ordner)
 
@@ -138,14 +139,15 @@ Public Class clMailsSenden
                             Dim neupfad As String = IO.Path.Combine(ordner, neudf)
 
                             ' Moving the file out of Offen keeps it from being sent again. The
-                            ' row's ArchivPfad is then pointed at the new location.
+                            ' row's ArchivPfad is then pointed at the new location; it still
+                            ' holds the name from before a "Versuch1" rename.
                             File.Copy(f, neupfad)
                             File.Delete(f)
                             If db.Ticket.art = "my" Then
                                 f = f.Replace("\", "\\")
                                 neupfad = neupfad.Replace("\", "\\")
                             End If
-                            db.Ticket.SQLausführen(String.Format("Update Emails set ArchivPfad ='{0}' where ArchivPfad='{1}'", neupfad.Replace("'", "''"), f.Replace("'", "''")), False)
+                            db.Ticket.SQLausführen(String.Format("Update Emails set ArchivPfad ='{0}' where ArchivPfad='{1}'", neupfad.Replace("'", "''"), f.Replace("Versuch1", "").Replace("'", "''")), False)
 
                         Else
                             Dim pf As String = Path.GetDirectoryName(f)

@@ -93,9 +93,9 @@ Public Class clOAUTH_Microsoft
                         Anmeldung.Postausgang.Passwort = result.AccessToken
 
 
-                        ' The current local time is recorded so the one-hour check above can
-                        ' compare it against DateTime.Now.
-                        _AuthHistory.Add(New MicrosoftTokenSafe With {.Anmeldename = Account.Username, .AccessToken = result.AccessToken, .CreateDate = DateTime.Now})
+                        ' The token's expiry less one hour is recorded, so the one-hour check
+                        ' above stops reusing it once it has expired, also for a cached token.
+                        _AuthHistory.Add(New MicrosoftTokenSafe With {.Anmeldename = Account.Username, .AccessToken = result.AccessToken, .CreateDate = result.ExpiresOn.LocalDateTime.AddHours(-1)})
 
                         Return Anmeldung
                     End If
@@ -168,7 +168,7 @@ Public Class clOAUTH_Microsoft
                 End If
             Catch ex As MsalUiRequiredException
                 ' Handle the exception accordingly
-                SYRINEXLog.Write(ex.InnerException, Me)
+                SYRINEXLog.Write(ex, Me)
 
             End Try
 

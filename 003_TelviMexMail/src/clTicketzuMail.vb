@@ -203,6 +203,7 @@ Public Class clTicketzuMail
         If NeueEmail = False Then
             docFirstRange = CType(Document, SubDocument).FindAll("[Mitarbeiter_Antwort]", SearchOptions.None)
             If docFirstRange.Length > 0 Then 'Füllen der Antwort
+                CType(Document, SubDocument).Delete(docFirstRange(0))
                 If RichEdit_MailErstellung.Text <> "" Then
                     Dim antwort As String = (New RTF2HTML).GetCleanHTML(RichEdit_MailErstellung)
                     CType(Document, SubDocument).InsertHtmlText(docFirstRange(0).Start, antwort)
@@ -229,7 +230,7 @@ Public Class clTicketzuMail
 
             If docFirstRange.Length = 0 Then
                 docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None)
-                ticketHeader = True
+                ticketHeader = docFirstRange.Length > 0
             End If
             If docFirstRange.Length = 0 Then
                 docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None)

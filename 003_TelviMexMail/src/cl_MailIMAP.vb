@@ -177,9 +177,10 @@ Public Class cl_MailIMAP
     Public Function GetFolders(anmeldung As cl_Mail_Postfach) As String
         Dim folders As List(Of FolderInfo)
         Dim imap As Imap = GetImap(anmeldung)
+        If imap Is Nothing Then Return ""
         folders = imap.GetFolders
 
-        Return folders.ToString
+        Return String.Join(";", folders.Select(Function(f) f.Name))
 
     End Function
 

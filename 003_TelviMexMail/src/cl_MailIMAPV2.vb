@@ -16,6 +16,7 @@ Partial Public Class cl_MailIMAPV2
                 imap.ServerCertificateValidationCallback = AddressOf Validate
                 If Anmeldung.Posteingang.Server.ToLower.Contains("office365") Then
                     SYRINEXLog.Write($"IMAP ConnectSSL {Anmeldung.Posteingang.Server}:{Anmeldung.Posteingang.Port}", Me, False)
+                    Anmeldung = New clOAUTH_Microsoft().Login(Anmeldung, True)
                     Dim credentials As New MailKit.Security.SaslMechanismOAuth2(Anmeldung.Emailadresse, Anmeldung.Posteingang.Passwort)
                     imap.Connect("outlook.office365.com", 993, MailKit.Security.SecureSocketOptions.SslOnConnect)
                     imap.Authenticate(credentials)
@@ -23,11 +24,12 @@ Partial Public Class cl_MailIMAPV2
                     If Anmeldung.Posteingang.SSL = False Then
                         SYRINEXLog.Write($"Imap Login ohne SSL {Anmeldung.Posteingang.Server}:{Anmeldung.Posteingang.Port}", Me, False)
                         imap.Connect(Anmeldung.Posteingang.Server, Anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.None)
-                    Else
+                    ElseIf Not Anmeldung.Posteingang.STARTTLS Then
                         SYRINEXLog.Write($"IMAP ConnectSSL {Anmeldung.Posteingang.Server}:{Anmeldung.Posteingang.Port}", Me, False)
                         imap.Connect(Anmeldung.Posteingang.Server, Anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.SslOnConnect)
                     End If
-                    If Anmeldung.Posteingang.STARTTLS Then
+                    ' STARTTLS applies to an SSL mailbox, as in ConnectAndAuthenticate.
+                    If Anmeldung.Posteingang.SSL AndAlso Anmeldung.Posteingang.STARTTLS Then
                         SYRINEXLog.Write($"STARTTLS=True", Me, False)
                         imap.Connect(Anmeldung.Posteingang.Server, Anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.StartTls)
                     End If
@@ -59,6 +61,10 @@ Partial Public Class cl_MailIMAPV2
 
                 If Startdatum <> Nothing Then
                     Suchbegriff = Suchbegriff.And(MailKit.Search.SearchQuery.DeliveredAfter(Startdatum))
+                End If
+                ' After a known id only the mails that came later are searched.
+                If UIDint > 0 Then
+                    Suchbegriff = Suchbegriff.And(MailKit.Search.SearchQuery.Uids(New UniqueIdRange(New UniqueId(CUInt(UIDint + 1)), UniqueId.MaxValue)))
                 End If
 
                 Dim Mails As List(Of UniqueId) = imap.Inbox.Search(Suchbegriff).ToList
@@ -133,7 +139,7 @@ Partial Public Class cl_MailIMAPV2
         Else
             If anmeldung.Posteingang.SSL Then
                 If anmeldung.Posteingang.STARTTLS Then
-                    imap.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable)
+                    imap.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.StartTls)
                 Else
                     imap.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port, MailKit.Security.SecureSocketOptions.SslOnConnect)
                 End If

@@ -13,9 +13,9 @@ Public Class cl_MailPOP3
         Try
             Dim pop3Client As New Limilabs.Client.POP3.Pop3
             If anmeldung.Posteingang.SSL Then
-                pop3Client.ConnectSSL(anmeldung.Posteingang.Server)
+                pop3Client.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port)
             Else
-                pop3Client.Connect(anmeldung.Posteingang.Server)
+                pop3Client.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port)
             End If
 
             pop3Client.UseBestLogin(anmeldung.Posteingang.Benutzer, anmeldung.Posteingang.Passwort)
@@ -44,6 +44,7 @@ Public Class cl_MailPOP3
             End Using
             Return Mails.ToArray
         Catch ex As Exception
+            SYRINEXLog.Write(ex, Me)
         End Try
         Return Nothing
     End Function

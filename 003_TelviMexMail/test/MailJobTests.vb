@@ -47,16 +47,26 @@ Public Class MailJobTests
         Dim postfach = mail.GetPostfach(TestMailbox.NewPostfach(regeln))
         Assert.True(postfach.Regel(cl_Mail_Postfach.RegelNamen.EmailsNurVonServerSenden))
         Dim subject = Betreff("Warteschlange")
+        Dim dbid = TestMailbox.Insert("Insert into Emails (Betreff) values ('warteschlange')")
 
-        Assert.Equal("Gesendet", mail.SendMail(postfach, New cl_SYRINEXMail_Inhalt With {.Empfaenger = "ticket@localhost", .Bezeichnung = subject, .HTMLInhalt = "<p>später</p>"}))
+        Assert.Equal("Gesendet", mail.SendMail(postfach, New cl_SYRINEXMail_Inhalt With {.Empfaenger = "ticket@localhost", .Bezeichnung = subject, .HTMLInhalt = "<p>später</p>", .DBID = dbid}))
+        Assert.Equal("Gesendet", mail.SendMail(postfach, New cl_SYRINEXMail_Inhalt With {.Empfaenger = "ticket@localhost", .Bezeichnung = subject, .HTMLInhalt = "<p>gleich danach</p>"}))
         Dim offen = System.IO.Path.Combine(postfach.MailArchiv, "Postausgang", "Offen")
-        Assert.Single(System.IO.Directory.GetFiles(offen))
+        ' Two mails queued within one second keep two files.
+        Assert.Equal(2, System.IO.Directory.GetFiles(offen).Length)
         Assert.Equal(0, TestMailbox.Count(subject))
 
+        ' A first attempt that fails renames the files; the second one sends them and points the row at the sent file.
+        postfach.Postausgang.Port = 1
+        mail.SendMailFromServer(postfach)
+        Assert.All(System.IO.Directory.GetFiles(offen), Sub(f) Assert.Contains("Versuch1", f))
+        postfach.Postausgang.Port = 25
         mail.SendMailFromServer(postfach)
         Assert.Empty(System.IO.Directory.GetFiles(offen))
-        Warten(subject, 1)
-        Assert.Equal(1, TestMailbox.Count(subject))
+        Warten(subject, 2)
+        Assert.Equal(2, TestMailbox.Count(subject))
+        Dim archiv = TelviMex.Core.db.Ticket.SQLausführen("Select ArchivPfad from Emails where ID=" & dbid, False).Rows(0)(0).ToString()
+        Assert.True(System.IO.File.Exists(archiv), archiv)
     End Sub
 
     <Fact>
@@ -85,6 +95,10 @@ Public Class MailJobTests
         Threading.Thread.Sleep(1500)
 
         mail.LoadNewMailsV2(postfach)
+        ' After a known id only the later mails are listed.
+        Dim empfaenger As New cl_MailIMAPV2
+        Dim alle = empfaenger.GetUIDS(postfach, "0")
+        Assert.Equal({alle.Last()}, empfaenger.GetUIDS(postfach, alle(alle.Length - 2)))
 
         Dim rows = TelviMex.Core.db.Ticket.SQLausführen("Select Betreff, Ordner, ArchivPfad, Von, Inhalt from Emails where Postfach=" & postfach.ID, False).Rows.Cast(Of DataRow).ToList()
         Dim anfrage = rows.Single(Function(r) r("Betreff").ToString() = kunde)
@@ -125,6 +139,11 @@ Public Class MailJobTests
 
         Assert.True(mail.VerbindungTesten(mail.GetPostfach(id)))
         Assert.False(mail.VerbindungTesten(mail.GetPostfach(eigenes)))
+        Assert.Contains("INBOX", New cl_MailIMAP().GetFolders(mail.GetPostfach(id)).Split(";"c))
+        Assert.Equal("", New cl_MailIMAP().GetFolders(mail.GetPostfach(eigenes)))
+        ' STARTTLS without SSL connects once, as the real login does.
+        TestMailbox.Insert("Update Postfaecher set Posteingang_STARTTLS=1 where ID=@id", ("@id", id))
+        Assert.True(mail.VerbindungTesten(mail.GetPostfach(id)))
 
         Dim postfach = mail.GetPostfach(id)
         postfach.Regeln(1).Checked = True
@@ -170,6 +189,14 @@ Public Class MailJobTests
         Assert.Contains("Hallo Olga<b></b>,", html)
         Assert.Contains("zu V-1: Monitor flackert", html)
         Assert.Contains("Ina Vorlage", html)
+
+        ' A reply replaces its placeholder; the history without own mails has no header.
+        Dim eintrag = TestMailbox.Insert("Insert into TicketTexteHTML (TicketID, TicketsID, Datum, Von, HTMLText, VonAdresse) values (@t, @ts, NOW(), 'Ina', '<p>Ist erledigt</p>', 0)", ("@t", ticket), ("@ts", tickets))
+        Dim mitAntwort = TestMailbox.Insert("Insert into Mail_Vorlagen (Bezeichnung, InhaltHTML) values ('Mit Antwort', '<p>[Mitarbeiter_Antwort]</p><p>[KompletterVerlauf_OhneEigeneEmails]</p>')")
+        Dim beantwortet = New clTicketzuMail().MailErstellenFürMail(tickets, mitAntwort, eintrag, False).HTMLInhalt
+        Assert.Contains("Ist erledigt", beantwortet)
+        Assert.DoesNotContain("[Mitarbeiter_Antwort]", beantwortet)
+        Assert.DoesNotContain("Ina:", beantwortet)
 
         Dim antwort = New clTicketzuMail().GetNewMail(vorlage, "Ina Vorlage")
         Assert.Contains("Ina Vorlage", antwort)
