@@ -66,9 +66,9 @@ Public Class clOAUTH_Microsoft
                         Dim Exist = _AuthHistory.Any(Function(x) x.Anmeldename = Account.Username)
                         If Exist Then
                             Dim _Token = _AuthHistory.First(Function(x) x.Anmeldename = Account.Username)
-                            ' A stored token is reused only if it was created within the last
-                            ' hour. An older entry is removed and a new token is fetched
-                            ' silently and stored below.
+                            ' A stored token is reused only until it expires (its recorded
+                            ' time is the expiry less one hour). An older entry is removed and a
+                            ' new token is fetched silently and stored below.
                             If _Token.CreateDate < DateTime.Now.AddHours(-1) Then
                                 _AuthHistory.Remove(_Token)
                             Else
