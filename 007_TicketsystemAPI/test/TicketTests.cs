@@ -1,5 +1,7 @@
 using System.Net.Http.Json;
 using System.Text.Json;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.DependencyInjection;
 using static ApiFixture;
 
 /// <summary>api/ticket and api/ticket/customer: tickets, worksteps, entries, tasks, times, files, calendar, edits, customer portal.</summary>
@@ -187,6 +189,23 @@ public class TicketTests(ApiFixture api)
         Assert.Contains(attachments.EnumerateArray(), a => a.GetProperty("managerId").GetInt32() == 1);
         await Data(await employee.DeleteAsync($"api/ticket/attachment/{attachment}/{ticket}"), 200);
         await Data(await employee.DeleteAsync($"api/ticket/attachment/{attachment}/{ticket}"), 404);
+
+        // With FilePathReplace the file is deleted under its replaced path.
+        string share = Directory.CreateTempSubdirectory("share").FullName;
+        File.WriteAllText(Path.Combine(share, "alt.txt"), "alt");
+        int moved = Convert.ToInt32(Sql("INSERT INTO Ticket_Anhaenge (Ticket_ID, Bezeichnung, Identifikation) VALUES (@t, 'Datei', '/altes-laufwerk/alt.txt'); SELECT LAST_INSERT_ID() AS id", ("@t", ticket))[0]["id"]);
+        var config = api.Services.GetRequiredService<IConfiguration>();
+        config["FilePathReplace:OldPath"] = "/altes-laufwerk";
+        config["FilePathReplace:NewPath"] = share;
+        try
+        {
+            await Data(await employee.DeleteAsync($"api/ticket/attachment/{moved}/{ticket}"), 200);
+            Assert.False(File.Exists(Path.Combine(share, "alt.txt")));
+        }
+        finally
+        {
+            config["FilePathReplace:OldPath"] = config["FilePathReplace:NewPath"] = "";
+        }
     }
 
     [Fact]

@@ -42,6 +42,9 @@ public class UserTests(ApiFixture api)
         await Data(await passwordToken.PutAsJsonAsync("api/user/customer/credantials", new { username = "karl@acme", password = "Start123" }), 200);
         Assert.Equal(global::Services.Helper.createMD5Hash("Start123", true), Sql("SELECT Passwort FROM OnlineAccounts WHERE AnsprechpartnerID = 901")[0]["Passwort"]);
         await Data(await api.CreateClient().PostAsJsonAsync("api/user/login/customer", new { username = "karl@acme", password = "Start123", deviceDescription = "Test" }), 404);
+        // A customer's renewal gives an access token (30 minutes), not another renew token.
+        string renewed = (await Data(await api.Client(Token(901, "customer")).GetAsync("api/user/login/renew"), 200)).GetString()!;
+        Assert.True(new System.IdentityModel.Tokens.Jwt.JwtSecurityTokenHandler().ReadJwtToken(renewed).ValidTo < DateTime.UtcNow.AddHours(1));
 
         before = await Mailbox.Count("Passwort zurücksetzen", TimeSpan.Zero);
         await Data(await api.CreateClient().PostAsync("api/user/passwordrecovery/sendmail?mail=ticket@localhost&url=http://localhost/neu", null), 200);

@@ -416,7 +416,7 @@ namespace Services
                     if (apManagerId == -1) return new QueryResponse<ContactPerson>(false, ResponseType.NotFound, "Die Adresse konnte leider nicht gefunden werden.");
 
                     int newContactPersonId = await this.addContactPersonFromManager(managerId, apManagerId);
-                    if (managerId == -1) return new QueryResponse<ContactPerson>(false, ResponseType.ServerError, "Beim Speichern des Ansprechpartners ist leider ein Fehler aufgetreten.");
+                    if (newContactPersonId == -1) return new QueryResponse<ContactPerson>(false, ResponseType.ServerError, "Beim Speichern des Ansprechpartners ist leider ein Fehler aufgetreten.");
 
                     contactPerson.id = newContactPersonId;
                     contactPerson.ManagerId = managerId;

@@ -92,8 +92,8 @@ namespace Services
         }
 
         /// <summary>
-        /// Takes article.Quantity off the ticket attachment row and then adds the article to the
-        /// workstep through Files.
+        /// Adds the article to the workstep through Files and then takes article.Quantity off the
+        /// ticket attachment row, so a failed add leaves the attachment as it was.
         /// </summary>
         public async Task<QueryResponse<int>> setArticlesToCalculate(ArticleBase article, int ticketId, int workstepId)
         {
@@ -121,6 +121,14 @@ namespace Services
                 return new QueryResponse<int>(false, ResponseType.BadRequest, "Die übergebene Anzahl ist hörer als der tatsächliche Anzahl in der Datenbank. Bitte geben Sie eine kleinere Anzahl ein.");
             }
 
+            // Runs before the attachment row is changed, so nothing is taken off when this fails.
+            var response = await Files.addArticle(article, ticketId, workstepId);
+
+            if (!response.Success)
+            {
+                return new QueryResponse<int>(false, ResponseType.ServerError, response.Message);
+            }
+
             var saveSuccess = false;
             paramList.Add(new SqlParameter("@quantity", attach.Quantity - article.Quantity));
 
@@ -140,15 +148,6 @@ namespace Services
             if (!saveSuccess)
             {
                 return new QueryResponse<int>(false, ResponseType.ServerError, "Beim Speichern der neuen Daten ist leider ein Fehler aufgetreten. Bitte versuchen Sie es erneut");
-            }
-
-            // Runs only after the attachment row has been saved. If this call fails, the reduced
-            // or deleted row is not restored.
-            var response = await Files.addArticle(article, ticketId, workstepId);
-
-            if (!response.Success)
-            {
-                return new QueryResponse<int>(false, ResponseType.ServerError, response.Message);
             }
 
             return new QueryResponse<int>(ResponseType.Created, response.Data);

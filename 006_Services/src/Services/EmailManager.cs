@@ -237,7 +237,7 @@ public class EmailManager
 			HTMLInhalt = email.Html,
 			PlainText = email.PlainText,
 			Anhaenge = filePaths.ToArray(),
-			HatAnhaenge = true
+			HatAnhaenge = filePaths.Count > 0
 		};
 
 		var clAFSMail = new TelviMex.Mail.clSYRINEXMail();

@@ -181,7 +181,7 @@ public class Files
 			return new QueryResponse<object>(false, ResponseType.ServerError, "Beim Löschen der Datei ist leider ein Fehler aufgetreten. Bitter versuchen Sie es erneut.");
         }
 
-		if(System.IO.File.Exists(path))
+		if(System.IO.File.Exists(replacePathByAppsettings(path)))
 		{
 			System.IO.File.Delete(replacePathByAppsettings(path));
 		}

@@ -280,9 +280,9 @@ namespace Services
                 new SqlParameter("@firstName", employee.firstName),
                 new SqlParameter("@lastName", employee.lastName),
                 new SqlParameter("@email", employee.EMail),
-                new SqlParameter("@telefone", employee.Telefone),
-                new SqlParameter("@handy", employee.Handy),
-                new SqlParameter("@fax", employee.Fax),
+                new SqlParameter("@telefone", employee.Telefone ?? ""),
+                new SqlParameter("@handy", employee.Handy ?? ""),
+                new SqlParameter("@fax", employee.Fax ?? ""),
                 new SqlParameter("@password", hashedPassword),
             };
             if (AppSettingsHelper.ReadAppSetting<bool>("Standalone:isStandalone"))
@@ -307,6 +307,10 @@ namespace Services
                 return new QueryResponse<Employee>(false, ResponseType.BadRequest, $"Die angegebene E-Mail-Adresse wird bereits von einem freigegebenen Ansprechpartner ({firstName} {lastName}) verwendet. Bitte geben Sie eine andere ein.");
             }
             int insertedId = await Sql.Insert("insert into mitarbeiter (Vorname, Name, E_Mail, Telefon, Handy, Telefax, Passwort, Anmeldename) VALUES (@firstName, @lastName, @email, @telefone, @handy, @fax, @password, @email)", parameters);
+            if (insertedId == -1)
+            {
+                return new QueryResponse<Employee>(false, ResponseType.ServerError, "Fehler beim erstellen des Mitarbeiters. Bitte versuchen Sie es später erneut.");
+            }
             var groupResult = await SetGroupsToUser(employee.groups, insertedId);
             if (!groupResult)
             {
@@ -322,10 +326,6 @@ namespace Services
                 permissions.First(d => d.Name == "Nur eigene Arbeitszeit sehen").Erlaubt = false;
             }
             await permissionSrv.SaveRechteFromMitarbeiter(insertedId, permissions);
-            if (insertedId == -1)
-            {
-                return new QueryResponse<Employee>(false, ResponseType.ServerError, "Fehler beim erstellen des Mitarbeiters. Bitte versuchen Sie es später erneut.");
-            }
             employee.id = insertedId;
             return new QueryResponse<Employee>(ResponseType.Created, employee);
         }

@@ -162,7 +162,7 @@ public class UserManager
 		{
 			return new QueryResponse<string>(false, ResponseType.Forbidden, "Sie besitzen leider keine Berechtigung mehr um Auf diesen Inhalt zuzugreifen.");
 		}
-		return new QueryResponse<string>(ResponseType.OK, Helper.generateCustomerToken(userId, Helper.getUserNameFromJWT(), Helper.getFirstNameFromJWT(), Helper.getLastNameFromJWT(), true, false, false));
+		return new QueryResponse<string>(ResponseType.OK, Helper.generateCustomerToken(userId, Helper.getUserNameFromJWT(), Helper.getFirstNameFromJWT(), Helper.getLastNameFromJWT(), false, false, false));
 	}
 
 	/// <summary>

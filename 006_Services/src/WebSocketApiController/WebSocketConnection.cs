@@ -71,6 +71,7 @@ namespace WebSocketApiController
 
 
             /********* Sockets for Tickets ***********/
+            // Shared by all hub calls, which run on different threads: every access locks it.
             private static Dictionary<string, List<SocketTicketUser>> groupMembers = new Dictionary<string, List<SocketTicketUser>>();
             public async Task JoinTicketGroup(string groupName)
             {
@@ -86,11 +87,14 @@ namespace WebSocketApiController
                 
 
 
-                if (!groupMembers.ContainsKey(groupName))
+                lock (groupMembers)
                 {
-                    groupMembers[groupName] = new List<SocketTicketUser>();
+                    if (!groupMembers.ContainsKey(groupName))
+                    {
+                        groupMembers[groupName] = new List<SocketTicketUser>();
+                    }
+                    groupMembers[groupName].Add(UserData);
                 }
-                groupMembers[groupName].Add(UserData);
 
 
 
@@ -103,18 +107,35 @@ namespace WebSocketApiController
 
                 if (groupName.StartsWith("ticket_"))
                 {
-                    await RemoveUserfromTicketGroup(Context.ConnectionId);
+                    await RemoveUserfromTicketGroup(Context.ConnectionId, groupName);
                 }
             }
 
-            private async Task RemoveUserfromTicketGroup(string connectionId)
+            /// <summary>
+            /// Removes the connection from the given group, or from every group when none is given.
+            /// </summary>
+            private async Task RemoveUserfromTicketGroup(string connectionId, string groupName = null)
             {
-                foreach (var entry in groupMembers.ToList())
+                List<KeyValuePair<string, List<SocketTicketUser>>> entries;
+                lock (groupMembers) entries = groupMembers.Where(e => groupName == null || e.Key == groupName).ToList();
+                foreach (var entry in entries)
                 {
-                    var index = entry.Value.FindIndex(v => v.connectionId == connectionId);
+                    int index;
+                    lock (groupMembers)
+                    {
+                        index = entry.Value.FindIndex(v => v.connectionId == connectionId);
+                        if (index > -1)
+                        {
+                            entry.Value.RemoveAt(index);
+                            // Remove the list if membership is 0
+                            if (entry.Value.Count == 0)
+                            {
+                                groupMembers.Remove(entry.Key);
+                            }
+                        }
+                    }
                     if (index > -1)
                     {
-                        entry.Value.RemoveAt(index);
 
                         await Clients.OthersInGroup(entry.Key).SendAsync(entry.Key, new SocketMessageData<object>() {
                             data = new
@@ -126,13 +147,6 @@ namespace WebSocketApiController
                             eventName = "Left",
                             complete = true
                         });
-
-
-                        // Remove the list if membership is 0
-                        if(entry.Value.Count == 0)
-                        {
-                            groupMembers.Remove(entry.Key);
-                        }
                     }
                 }
             }
@@ -150,9 +164,12 @@ namespace WebSocketApiController
 
             public List<SocketTicketUser> GetTicketGroupMembers(string groupName)
             {
-                if (groupMembers.ContainsKey(groupName))
+                lock (groupMembers)
                 {
-                    return groupMembers[groupName];
+                    if (groupMembers.ContainsKey(groupName))
+                    {
+                        return groupMembers[groupName].ToList();
+                    }
                 }
                 return new List<SocketTicketUser>();
             }
