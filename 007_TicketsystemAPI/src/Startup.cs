@@ -74,9 +74,9 @@ namespace TicketsystemAPI
             // first resolved.
             services.AddSingleton<MYSQL>(x => new MYSQL(ticketConnString, x));
             services.AddSingleton<MSSQL>(x => new MSSQL(ticketConnString, x));
-            // Here only the exact raw value "MYSQL" selects MySQL; anything else, including a
-            // missing key, resolves MSSQL.
-            services.AddSingleton<ISQL>(builder => Configuration.GetSection("TicketsystemDBTypes").Value == "MYSQL" ? builder.GetRequiredService<MYSQL>() : builder.GetRequiredService<MSSQL>());
+            // The same choice as for Ticket above: only the exact value "MSSQL" resolves MSSQL;
+            // anything else, including a missing key, resolves MySQL.
+            services.AddSingleton<ISQL>(builder => Configuration.GetSection("TicketsystemDBTypes").Value == "MSSQL" ? builder.GetRequiredService<MSSQL>() : builder.GetRequiredService<MYSQL>());
 
 
 
@@ -100,7 +100,8 @@ namespace TicketsystemAPI
             services.AddSingleton<EmailManager>();
             services.AddSingleton<LicenseStripe>();
             services.AddSingleton<OpenAiManager>();
-            services.AddSingleton<WebSocketApiController.WebSocketConnection>();
+            // Transient like every hub: SignalR sets the caller's context on each instance it uses.
+            services.AddTransient<WebSocketApiController.WebSocketConnection>();
             // A missing Standalone key reads as false and resolves License.
             services.AddSingleton<ILicense>(builder => Configuration.GetValue<bool>("Standalone:isStandalone") == false
                 ? builder.GetRequiredService<License>()

@@ -2,6 +2,7 @@ using System.Net.Http.Json;
 using System.Text.Json;
 using Microsoft.AspNetCore.Http.Connections;
 using Microsoft.AspNetCore.SignalR.Client;
+using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Hosting;
 using static ApiFixture;
@@ -21,6 +22,14 @@ public class PipelineTests(ApiFixture api)
         Assert.Contains("<title>Ticketsystem</title>", await client.GetStringAsync("/tickets/12"));
         Assert.Equal(System.Net.HttpStatusCode.NotFound, (await client.GetAsync("/api/unbekannt")).StatusCode);
         Assert.Contains("\"/api/ticket\"", await client.GetStringAsync("/swagger/v1/swagger.json"));
+
+        // A database type in another casing gives MySQL to the ticket library and the SQL service alike.
+        using (var other = api.WithWebHostBuilder(b => b.ConfigureAppConfiguration((_, c) => c.AddInMemoryCollection([new("TicketsystemDBTypes", "MySql")]))))
+        {
+            Assert.IsType<global::Services.MYSQL>(other.Services.GetRequiredService<Models.Interfaces.ISQL>());
+            Assert.Equal(TelviMex.Basic.Daten.Database.ConnectionTypes.MySQL, TelviMex.Basic.Daten.db.Ticket.ConnectionType);
+        }
+        UseTestSettings();
     }
 
     [Fact]

@@ -32,7 +32,7 @@ public class EmailManager
 		// Sets connection details on a static member of the ticketsystem library, so every
 		// instance and request shares them and the last constructor run wins. Any setting value
 		// other than "MSSQL" selects MySQL.
-		TelviMex.Basic.Daten.db.Ticket.ConnectionType = AppSettingsHelper.ReadAppSetting<string>("TicketsystemDBTypes", "MSSQL") == "MSSQL" ? TelviMex.Basic.Daten.Database.ConnectionTypes.MSSQL : TelviMex.Basic.Daten.Database.ConnectionTypes.MySQL;
+		TelviMex.Basic.Daten.db.Ticket.ConnectionType = AppSettingsHelper.ReadAppSetting<string>("TicketsystemDBTypes", "MYSQL") == "MSSQL" ? TelviMex.Basic.Daten.Database.ConnectionTypes.MSSQL : TelviMex.Basic.Daten.Database.ConnectionTypes.MySQL;
 		TelviMex.Basic.Daten.db.Ticket.ConnectionString = AppSettingsHelper.ReadAppSetting<string>("ConnectionStrings:ticketsystem"); 
 	}
 

@@ -17,7 +17,7 @@ namespace Services
             this.appSettingsHelper = appSettingsHelper;
             // The setting defaults to "MSSQL" when it is missing. Any other value switches the
             // query to the Date() syntax.
-            isMSSQL = this.appSettingsHelper.ReadAppSetting("TicketsystemDBTypes", "MSSQL") == "MSSQL";
+            isMSSQL = this.appSettingsHelper.ReadAppSetting("TicketsystemDBTypes", "MYSQL") == "MSSQL";
         }
 
         /// <summary>

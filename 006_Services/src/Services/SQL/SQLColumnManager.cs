@@ -26,7 +26,7 @@ public class SQLColumnManager
 		{
 			Logger.LogError(ex, ex.Message);
 		}
-		isMSSQL = ("MSSQL" == appSettingsHelper.ReadAppSetting<string>("TicketsystemDBTypes", "MSSQL"));
+		isMSSQL = ("MSSQL" == appSettingsHelper.ReadAppSetting<string>("TicketsystemDBTypes", "MYSQL"));
 		Sql = sql;
 	}
 
