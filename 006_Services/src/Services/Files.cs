@@ -181,9 +181,11 @@ public class Files
 			return new QueryResponse<object>(false, ResponseType.ServerError, "Beim Löschen der Datei ist leider ein Fehler aufgetreten. Bitter versuchen Sie es erneut.");
         }
 
-		if(System.IO.File.Exists(replacePathByAppsettings(path)))
+		// The file lies under the replaced path; an empty path names no file, as before.
+		var filePath = path == "" ? path : replacePathByAppsettings(path);
+		if(System.IO.File.Exists(filePath))
 		{
-			System.IO.File.Delete(replacePathByAppsettings(path));
+			System.IO.File.Delete(filePath);
 		}
 
 		return new QueryResponse<object>(ResponseType.OK, "");
