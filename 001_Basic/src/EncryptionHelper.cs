@@ -35,14 +35,14 @@ public static class EncryptionHelper
 	{
 		using Aes aesAlg = Aes.Create();
 		byte[] combinedData = Convert.FromBase64String(encryptedText);
-		byte[] keyBytes = new byte[aesAlg.IV.Length];
-		byte[] encryptedData = new byte[combinedData.Length - keyBytes.Length];
+		byte[] ivBytes = new byte[aesAlg.IV.Length];
+		byte[] encryptedData = new byte[combinedData.Length - ivBytes.Length];
 
-		Buffer.BlockCopy(combinedData, 0, keyBytes, 0, keyBytes.Length);
-		Buffer.BlockCopy(combinedData, keyBytes.Length, encryptedData, 0, encryptedData.Length);
+		Buffer.BlockCopy(combinedData, 0, ivBytes, 0, ivBytes.Length);
+		Buffer.BlockCopy(combinedData, ivBytes.Length, encryptedData, 0, encryptedData.Length);
 
-		byte[] keyBytesArray = Encoding.UTF8.GetBytes(key);
-		using ICryptoTransform decryptor = aesAlg.CreateDecryptor(keyBytesArray, keyBytes);
+		byte[] keyBytes = Encoding.UTF8.GetBytes(key);
+		using ICryptoTransform decryptor = aesAlg.CreateDecryptor(keyBytes, ivBytes);
 		using MemoryStream msDecrypt = new MemoryStream(encryptedData);
 		using CryptoStream csDecrypt = new CryptoStream(msDecrypt, decryptor, CryptoStreamMode.Read);
 		using StreamReader srDecrypt = new StreamReader(csDecrypt);

@@ -28,14 +28,7 @@ public class cl_RechteCode
             new cl_Rechte() { Name = "Stichworte bearbeiten", Erlaubt = AllesErlaubt },
         };
 
-        if (AllesErlaubt)
-        {
-            AllesErlaubt = false;
-        }
-        else if (!AllesErlaubt)
-        {
-            AllesErlaubt = true;
-        }
+        AllesErlaubt = !AllesErlaubt;
 
         _Rechte.Add(new cl_Rechte() { Name = "Nur eigene Tickets sehen/öffnen", Erlaubt = AllesErlaubt });
         _Rechte.Add(new cl_Rechte() { Name = "Nur eigene Tickets sehen/öffnen/anlegen", Erlaubt = AllesErlaubt });
@@ -62,10 +55,10 @@ public class cl_RechteCode
             var rechteencodet = dt.Rows[0]["Rechte"].ToString();
             rechteencodet = CleanInvalidXmlChars(aes.Entschlüsseln(rechteencodet, "PLACEHOLDER_RIGHTS_PASSWORD"));
             var rechte = DeserializeRechte(rechteencodet);
-            var defualtrechte = DefaultRechte(true);
+            var defaultRechte = DefaultRechte(true);
             foreach (var csv in rechte)
             {
-                foreach (var def in defualtrechte)
+                foreach (var def in defaultRechte)
                 {
                     if (csv.Name == def.Name)
                     {
@@ -75,7 +68,7 @@ public class cl_RechteCode
                 }
             }
 
-            return defualtrechte;
+            return defaultRechte;
         }
     }
 

@@ -9,7 +9,7 @@ namespace TelviMex.Basic;
 
 public class PublicSettings : PublicSettingsDTO
 {
-    public new static string SettingsPath;
+    public static string SettingsPath;
     private const string EncryptionKey = "PLACEHOLDER_KEY1";
 
     private static Lazy<PublicSettings> lazyInstance;

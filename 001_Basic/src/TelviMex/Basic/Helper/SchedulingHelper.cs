@@ -151,7 +151,7 @@ namespace TelviMex.Basic.Helper
             {
                 // The affected row count is not checked. An ID that matches no row still returns
                 // true.
-                var i = await Daten.db.Ticket.UpdateAsync(updateQuery, updateParams,token);
+                await Daten.db.Ticket.UpdateAsync(updateQuery, updateParams, token);
                 return true;
             }
             catch (Exception ex)
@@ -171,7 +171,7 @@ namespace TelviMex.Basic.Helper
 
             try
             {
-                var i = Daten.db.Ticket.Update(updateQuery, updateParams);
+                Daten.db.Ticket.Update(updateQuery, updateParams);
                 return true;
             }
             catch (Exception ex)
@@ -314,8 +314,8 @@ namespace TelviMex.Basic.Helper
             // Columns are read by position below, so ID must stay first and Bezeichnung second.
             string sql = "select ID, Bezeichnung from ticket_status ts;";
 
-            using System.Data.DataTable row = await Daten.db.Ticket.SelectAsync(sql, null, default);
-            foreach (System.Data.DataRow r in row.Rows)
+            using System.Data.DataTable dt = await Daten.db.Ticket.SelectAsync(sql, null, default);
+            foreach (System.Data.DataRow r in dt.Rows)
             {
                 var item = new CustomStatus();
                 // Field<int> throws on a NULL ID, while Field<string> returns null for a NULL

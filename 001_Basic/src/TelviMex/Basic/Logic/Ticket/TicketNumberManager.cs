@@ -48,13 +48,13 @@ public class TicketNumberManager
 		{
 			if (TicketNr.Contains("{Nummer}"))
 			{
-				string nextID = GetNextTickerNumber();
+				string nextID = GetNextTicketNumber();
 				nextID = PadZeros(ref TicketNr, nextID);
 				neueTicketNummer = TicketNr = TicketNr.Replace("{Nummer}", nextID);
 			}
 			if (TicketNr.Contains("{JNummer}"))
 			{
-				string nextID = GetNextTickerNumber(DateTime.Now.Year);
+				string nextID = GetNextTicketNumber(DateTime.Now.Year);
 				nextID = PadZeros(ref TicketNr, nextID);
 				neueTicketNummer = TicketNr.Replace("{JNummer}", nextID);
 			}
@@ -115,13 +115,13 @@ public class TicketNumberManager
 		{
 			if (TicketNr.Contains("{Nummer}"))
 			{
-				string nextID = await GetNextTickerNumberAsync(0);
+				string nextID = await GetNextTicketNumberAsync(0);
 				nextID = PadZeros(ref TicketNr, nextID);
 				neueTicketNummer = TicketNr = TicketNr.Replace("{Nummer}", nextID);
 			}
 			if (TicketNr.Contains("{JNummer}"))
 			{
-				string nextID = await GetNextTickerNumberAsync(DateTime.Now.Year);
+				string nextID = await GetNextTicketNumberAsync(DateTime.Now.Year);
 				nextID = PadZeros(ref TicketNr, nextID);
 				neueTicketNummer = TicketNr.Replace("{JNummer}", nextID);
 			}
@@ -152,7 +152,7 @@ public class TicketNumberManager
 		return neueTicketNummer;
 	}
 
-	async Task<string> GetNextTickerNumberAsync(int Jahr = 0)
+	async Task<string> GetNextTicketNumberAsync(int Jahr = 0)
 	{
 		string sJahr = Jahr == 0 ? "Null" : Jahr.ToString();
 		
@@ -176,7 +176,7 @@ public class TicketNumberManager
 		return "0";
 	}
 
-	string GetNextTickerNumber(int Jahr = 0)
+	string GetNextTicketNumber(int Jahr = 0)
 	{
 		string sJahr = Jahr == 0 ? "Null" : Jahr.ToString();
 		var dtNr = db.Ticket.ConnectionType == Database.ConnectionTypes.MySQL ? db.Ticket.Select($"Call SYRINEX_GetNextNumber({sJahr})") : db.Ticket.Select($"execute	[SYRINEX_GetNextNumber] {sJahr}");
@@ -208,7 +208,7 @@ public class TicketNumberManager
 
 				if (int.TryParse(zahl.ToString(), out ziffernanzahl))
 				{
-					template = template.Replace($"x{zahl.ToString()}", "");
+					template = template.Replace($"x{zahl}", "");
 					nextID = DirectlyPadZeros(nextID, ziffernanzahl);
 				}
 			}

@@ -49,10 +49,10 @@ public class AES_versschlüsseln
 			aesCryptor.Padding = PaddingMode.PKCS7;
 
 			CryptoStream csDecrypt = new CryptoStream(msDecrypt, aesCryptor.CreateDecryptor(), CryptoStreamMode.Read);
-			string @decrypted = new StreamReader(csDecrypt, Encoding.UTF8).ReadToEnd();
+			string decrypted = new StreamReader(csDecrypt, Encoding.UTF8).ReadToEnd();
 			csDecrypt.Close();
 			aesCryptor.Clear();
-			return @decrypted;
+			return decrypted;
 		}
 		catch (Exception ex)
 		{
@@ -69,10 +69,10 @@ public class AES_versschlüsseln
 		if (File.Exists(pfad))
 		{
 			FileStream fs = new FileStream(pfad, FileMode.Open);
-			StreamReader sw = new StreamReader(fs);
-			var @decrypted = Entschlüsseln(sw.ReadToEnd(), "PLACEHOLDER_FILE_PASSWORD");
-			sw.Close();
-			return @decrypted;
+			StreamReader sr = new StreamReader(fs);
+			var decrypted = Entschlüsseln(sr.ReadToEnd(), "PLACEHOLDER_FILE_PASSWORD");
+			sr.Close();
+			return decrypted;
 		}
 		else
 		{
