@@ -67,9 +67,9 @@ Public Class AES_versschlüsseln
 
         If File.Exists(pfad) Then
             Dim objfs As New FileStream(pfad, FileMode.Open)
-            Dim sw As New StreamReader(objfs)
-            Dim s As String = Entschlüsseln(sw.ReadToEnd(), "<ENCRYPTION_PASSWORD>")
-            sw.Close()
+            Dim sr As New StreamReader(objfs)
+            Dim s As String = Entschlüsseln(sr.ReadToEnd(), "<ENCRYPTION_PASSWORD>")
+            sr.Close()
             Return s
         Else
 
@@ -97,10 +97,10 @@ Public Class AES_versschlüsseln
 
         End If
 
-        Dim objfs2 As New FileStream(pfad, FileMode.Create)
-        Dim sw2 As New StreamWriter(objfs2)
-        sw2.Write(Verschlüsseln(inhalt, "<ENCRYPTION_PASSWORD>"))
-        sw2.Close()
+        Dim objfs As New FileStream(pfad, FileMode.Create)
+        Dim sw As New StreamWriter(objfs)
+        sw.Write(Verschlüsseln(inhalt, "<ENCRYPTION_PASSWORD>"))
+        sw.Close()
     End Sub
 
 End Class

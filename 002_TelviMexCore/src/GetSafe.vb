@@ -8,7 +8,7 @@ Public Class GetSafe
         If o IsNot DBNull.Value Then
             Dim h As Integer = 0
             Integer.TryParse(o.ToString, h)
-            Return Convert.ToInt32(h)
+            Return h
         Else
             Return 0
         End If
@@ -20,7 +20,7 @@ Public Class GetSafe
         If o IsNot DBNull.Value Then
             Dim h As Integer = 0
             Integer.TryParse(o.ToString, h)
-            Return Convert.ToInt32(h)
+            Return h
         Else
             Return 0
         End If

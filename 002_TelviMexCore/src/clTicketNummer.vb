@@ -17,7 +17,7 @@ Public Class clTicketNummer
     Public Shared ReadOnly Property StandardNummern() As Boolean
         Get
             If _StandardNummer Is Nothing Then
-                Select Case CType(PublicSettings.Instance, DTO.Settings.PublicSettingsDTO).Allgemein.TicketNr
+                Select Case PublicSettings.Instance.Allgemein.TicketNr
                     Case ""
                         _StandardNummer = True
                     Case "{Nummer}"
@@ -26,17 +26,12 @@ Public Class clTicketNummer
                         _StandardNummer = False
                 End Select
             End If
-            Select Case _StandardNummer
-                Case True
-                    Return True
-                Case False
-                    Return False
-            End Select
+            Return _StandardNummer.Value
         End Get
     End Property
 
     Public Shared Function SetNextTicketNummer(ByVal TicketID As Integer) As String
-        Dim TicketNumberManager As Logic.Ticket.TicketNumberManager = New Logic.Ticket.TicketNumberManager
+        Dim TicketNumberManager As New Logic.Ticket.TicketNumberManager
         Return TicketNumberManager.CreateTicketNumber(TicketID)
     End Function
     ''' <summary>
@@ -79,16 +74,13 @@ Public Class clTicketNummer
     ''' <summary>
     ''' Pads "7" with 3 to "007". Longer IDs are returned unchanged.
     ''' </summary>
-    Private Shared Function DirektNullenAuffuellen(ByVal NaechsteID As String, ByVal AnhzahlNullen As Integer) As String
-        If NaechsteID.Length < AnhzahlNullen Then
-            For i2 As Integer = 1 To AnhzahlNullen - NaechsteID.Length
+    Private Shared Function DirektNullenAuffuellen(ByVal NaechsteID As String, ByVal AnzahlNullen As Integer) As String
+        If NaechsteID.Length < AnzahlNullen Then
+            For i As Integer = 1 To AnzahlNullen - NaechsteID.Length
                 NaechsteID = "0" & NaechsteID
             Next
         End If
         Return NaechsteID
     End Function
-
-    Private Sub Test()
-    End Sub
 
 End Class

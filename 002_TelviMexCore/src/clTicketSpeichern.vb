@@ -236,7 +236,7 @@ Public Class clTicketSpeichern
                 ' With Data, the file is written to <AnhaengePfad>\<TicketID>\<Identifikation> and
                 ' that full path is stored. Without Data, Identifikation is stored as given.
                 If Anh.Data Is Nothing = False Then
-                    Dim AnhaengPfad As String = CType(PublicSettings.Instance, TelviMex.Basic.DTO.Settings.PublicSettingsDTO).AnhaengePfad.Pfad
+                    Dim AnhaengPfad As String = PublicSettings.Instance.AnhaengePfad.Pfad
                     AnhaengPfad = IO.Path.Combine(AnhaengPfad, TicketID.ToString)
                     If IO.Directory.Exists(AnhaengPfad) = False Then
                         IO.Directory.CreateDirectory(AnhaengPfad)

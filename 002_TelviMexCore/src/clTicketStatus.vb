@@ -11,7 +11,6 @@ Public Class clTicketStatus
     Public Function Load() As List(Of clTemplateTicketStatus)
         Dim dt As DataTable = db.Ticket.SQLausführen("Select * from Ticket_Status where Geloescht <> 1 or Geloescht is null order by Sort", False)
         Dim lst As New List(Of clTemplateTicketStatus)
-        Dim i As Integer = 0
         For Each row As DataRow In dt.Rows
             Dim t As New clTemplateTicketStatus
             t.ID = GetSafe.ToInt(row.Item("ID"))
@@ -22,7 +21,6 @@ Public Class clTicketStatus
             If row.Item("AutomatischAbschliessen") IsNot DBNull.Value Then t.AutomatischAbschliessen = TimeSpan.FromMinutes(GetSafe.ToInt(row.Item("AutomatischAbschliessen")))
             If row.Item("Reaktionszeit") IsNot DBNull.Value Then t.Reaktionszeit = TimeSpan.FromMinutes(GetSafe.ToInt(row.Item("Reaktionszeit")))
             lst.Add(t)
-            i += 1
         Next
 
         Return lst

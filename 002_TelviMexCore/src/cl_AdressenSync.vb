@@ -86,7 +86,6 @@ Public Class cl_AdressenSync
                 Dim spalte As String = ds.Tables(0).Columns(i4).ColumnName
                 Dim spalte_fremd As String = dt_fremd_daten.Columns(i6).ColumnName
                 If spalte = spalte_fremd Then
-                    Dim a As Type = ds.Tables(0).Columns(i4).DataType
                     ds.Tables(0).Rows(0)(i4) = dt_fremd_daten.Rows(0)(i6)
 
                     Exit For

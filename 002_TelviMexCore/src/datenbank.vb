@@ -200,13 +200,13 @@ Public Class datenbank
             sql_conn = New SqlClient.SqlConnection(connstr)
 
             sql_conn.Open()
-            Dim b_lower As String = befehl.ToUpper
+            Dim b_upper As String = befehl.ToUpper
             ' The lowercase words "true" and "false" become 1 and 0 outside string literals;
             ' literals, longer names and other casings stay as they are.
             befehl = Text.RegularExpressions.Regex.Replace(befehl, "'(?:[^']|'')*'|\btrue\b", Function(m) If(m.Value = "true", "1", m.Value))
             befehl = Text.RegularExpressions.Regex.Replace(befehl, "'(?:[^']|'')*'|\bfalse\b", Function(m) If(m.Value = "false", "0", m.Value))
 
-            b_lower = b_lower.Trim()
+            b_upper = b_upper.Trim()
 
             'Fehlerüberprüfung und Connectiontest
             'aktuell kein Connectiontest!!!!
@@ -215,10 +215,10 @@ Public Class datenbank
 
             ' In VB, And binds tighter than Or. A SELECT therefore counts as a read only if "INTO"
             ' appears nowhere in its upper-cased text, including inside names such as PRINTORDER.
-            ' Everything else takes the ExecuteNonQuery branch. b_lower is the upper-cased text
+            ' Everything else takes the ExecuteNonQuery branch. b_upper is the upper-cased text
             ' from before the true/false replacement.
-            If b_lower.StartsWith("SELECT") And b_lower.IndexOf("INTO") < 0 Or b_lower.StartsWith("TRANSFORM") Or b_lower.StartsWith("SHAPE") Or b_lower.StartsWith("EXECUTE") Or
-                    b_lower.StartsWith("EXEC SYS.SP_HELPINDEX") Then
+            If b_upper.StartsWith("SELECT") And b_upper.IndexOf("INTO") < 0 Or b_upper.StartsWith("TRANSFORM") Or b_upper.StartsWith("SHAPE") Or b_upper.StartsWith("EXECUTE") Or
+                    b_upper.StartsWith("EXEC SYS.SP_HELPINDEX") Then
                 Try
                     tb = New DataTable
                     Dim da As SqlClient.SqlDataAdapter
@@ -372,13 +372,13 @@ Public Class datenbank
         Try
             sql_conn = New MySqlConnection(connstr)
             sql_conn.Open()
-            Dim b_lower As String = befehl.ToUpper
+            Dim b_upper As String = befehl.ToUpper
 
-            b_lower = b_lower.Trim()
+            b_upper = b_upper.Trim()
 
             'Fehlerüberprüfung und Connectiontest
             'aktuell kein Connectiontest!!!!
-            If b_lower.StartsWith("SELECT") And b_lower.IndexOf("INTO") < 0 Or b_lower.StartsWith("TRANSFORM") Or b_lower.StartsWith("SHAPE") Or b_lower.StartsWith("CALL SYRINEX_") Or b_lower.StartsWith("SHOW INDEX FROM") Or b_lower.StartsWith("SHOW PROCEDURE ") Then
+            If b_upper.StartsWith("SELECT") And b_upper.IndexOf("INTO") < 0 Or b_upper.StartsWith("TRANSFORM") Or b_upper.StartsWith("SHAPE") Or b_upper.StartsWith("CALL SYRINEX_") Or b_upper.StartsWith("SHOW INDEX FROM") Or b_upper.StartsWith("SHOW PROCEDURE ") Then
                 Try
                     Dim da As New MySqlDataAdapter
                     If par Is Nothing Then
