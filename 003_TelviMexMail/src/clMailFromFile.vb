@@ -9,7 +9,7 @@ Public Class clMailFromFile
         If System.IO.File.Exists(pfad) Then
 
 
-            Dim mailgen As Limilabs.Mail.MailBuilder = New Limilabs.Mail.MailBuilder
+            Dim mailgen As New MailBuilder
             Dim mail As Limilabs.Mail.IMail = mailgen.CreateFromEmlFile(pfad)
 
 
@@ -20,7 +20,7 @@ Public Class clMailFromFile
     End Function
 
     Public Function OpenMailFile(pfad As String) As String
-        Dim mailgen As Limilabs.Mail.MailBuilder = New Limilabs.Mail.MailBuilder
+        Dim mailgen As New MailBuilder
         Dim mail As Limilabs.Mail.IMail = mailgen.CreateFromEmlFile(pfad)
         Return mail.GetBodyAsHtml(True)
 

@@ -156,16 +156,15 @@ Public Class clMailsConverter
                         Dim ContainerMail As Limilabs.Mail.IMail = MailContainer.Message
                         Dim strComp As String = Dateiname.Remove(Dateiname.LastIndexOf("."))
                         If ContainerMail.Subject = strComp Then
-                            Dim OutpuPath As String = IO.Path.Combine(IO.Path.GetTempPath, "TelviMex")
-                            If Not IO.Directory.Exists(OutpuPath) Then
-                                IO.Directory.CreateDirectory(OutpuPath)
+                            Dim OutputPath As String = IO.Path.Combine(IO.Path.GetTempPath, "TelviMex")
+                            If Not IO.Directory.Exists(OutputPath) Then
+                                IO.Directory.CreateDirectory(OutputPath)
                             End If
-                            OutpuPath = IO.Path.Combine(OutpuPath, Dateiname)
+                            OutputPath = IO.Path.Combine(OutputPath, Dateiname)
                             Dim stream As New IO.MemoryStream()
                             mime.Save(stream)
 
-                            Dim file() As Byte = mime.Data
-                            Return file
+                            Return mime.Data
                         End If
                     Else
                         If mime.FileName = Dateiname Then

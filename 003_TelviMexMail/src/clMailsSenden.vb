@@ -12,7 +12,6 @@ Public Class clMailsSenden
         ' images collected in vis become the mail's visuals.
         If Mail.HTMLInhalt <> "" Then
             Dim vis As New List(Of String)
-            Dim ParseString As String = ""
             Dim rtf As New clRTFMail2HTML(Mail.HTMLInhalt, vis)
             rtf.Export()
             Mail.HTMLInhalt = rtf.html
@@ -122,12 +121,12 @@ Public Class clMailsSenden
         If Anmeldung.Regel(cl_Mail_Postfach.RegelNamen.EmailsNurVonServerSenden) Then
             Dim m As New cl_MailSMTP
             Dim ordner As String = IO.Path.Combine(Anmeldung.MailArchiv, "Postausgang")
-            Dim ordnerxy As String
+            Dim ordnerOffen As String
 
-            ordnerxy = IO.Path.Combine(ordner, "Offen")
-            If IO.Directory.Exists(ordnerxy) Then
+            ordnerOffen = IO.Path.Combine(ordner, "Offen")
+            If IO.Directory.Exists(ordnerOffen) Then
 
-                For Each f As String In IO.Directory.GetFiles(ordnerxy)
+                For Each f As String In IO.Directory.GetFiles(ordnerOffen)
                     If f.EndsWith(".eml") Then
 
 

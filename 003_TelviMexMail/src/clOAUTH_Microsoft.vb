@@ -209,26 +209,23 @@ Public Class clOAUTH_Microsoft
         Try
 
             Dim Options As PublicClientApplicationOptions
-            Dim Options2 As PublicClientApplicationOptions
 
             Options = New PublicClientApplicationOptions()
             Options.ClientId = Anmeldung.OAUTH2_ClientID
             Options.TenantId = Anmeldung.OAUTH2_TenantID
             Options.RedirectUri = "https://login.microsoftonline.com/common/oauth2/nativeclient"
 
-            Options2 = Options
-            Dim publicClientApplication As IPublicClientApplication = PublicClientApplicationBuilder.CreateWithApplicationOptions(Options2).Build()
+            Dim publicClientApplication As IPublicClientApplication = PublicClientApplicationBuilder.CreateWithApplicationOptions(Options).Build()
 
             ' Define the authority and scopes
             Dim scopes As String() = New String() {"email", "offline_access", "https://outlook.office.com/IMAP.AccessAsUser.All", "https://outlook.office.com/POP.AccessAsUser.All", "https://outlook.office.com/SMTP.Send"}
 
             ' Obtain the authentication result
-            Dim result2 As AuthenticationResult = Await publicClientApplication.AcquireTokenInteractive(scopes).ExecuteAsync
-
-            Dim authResult_TypeOfAccount As Type = result2.Account.[GetType]()
+            Dim result As AuthenticationResult = Await publicClientApplication.AcquireTokenInteractive(scopes).ExecuteAsync
 
 
-            Dim oauth2 = New SaslMechanismOAuth2(result2.Account.Username, result2.AccessToken)
+
+            Dim oauth2 = New SaslMechanismOAuth2(result.Account.Username, result.AccessToken)
 
 
             Dim ConnectError As Boolean = False
@@ -250,11 +247,11 @@ Public Class clOAUTH_Microsoft
 
                 ' This is reached only if connect and authenticate did not throw, so stored
                 ' credentials are known to have worked once.
-                Anmeldung.Posteingang.Benutzer = result2.Account.Username
-                Anmeldung.Posteingang.Passwort = result2.AccessToken
+                Anmeldung.Posteingang.Benutzer = result.Account.Username
+                Anmeldung.Posteingang.Passwort = result.AccessToken
 
-                Anmeldung.Postausgang.Benutzer = result2.Account.Username
-                Anmeldung.Postausgang.Passwort = result2.AccessToken
+                Anmeldung.Postausgang.Benutzer = result.Account.Username
+                Anmeldung.Postausgang.Passwort = result.AccessToken
 
                 ConnectError = True
 

@@ -51,8 +51,6 @@ Public Class cl_MailIMAP
 
     End Function
     Private Sub Validate(ByVal sender As Object, ByVal e As Limilabs.Client.ServerCertificateValidateEventArgs)
-        Dim s As String = e.Certificate.Subject
-
         If e.SslPolicyErrors = SslPolicyErrors.None Then
             e.IsValid = True
         Else

@@ -152,7 +152,6 @@ Partial Public Class cl_MailIMAPV2
     End Sub
 
     Private Function Validate(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
-        Dim s As String = certificate.Subject
         If sslPolicyErrors = SslPolicyErrors.None Then
             Return True
         End If

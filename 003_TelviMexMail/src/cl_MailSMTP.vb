@@ -9,8 +9,8 @@ Public Class cl_MailSMTP
 
 	Public Function EmailSenden(Anmeldung As cl_Mail_Postfach, ByRef mail As cl_SYRINEXMail_Inhalt) As String
 		Dim mlc As New clMailsConverter
-		Dim mail2 As Limilabs.Mail.IMail = mlc.SYRINEXMailToiMail(mail, Anmeldung.Bezeichnung, Anmeldung.Emailadresse)
-		Dim Status As String = SendMail(Anmeldung, mail2)
+		Dim email As Limilabs.Mail.IMail = mlc.SYRINEXMailToiMail(mail, Anmeldung.Bezeichnung, Anmeldung.Emailadresse)
+		Dim Status As String = SendMail(Anmeldung, email)
 		Return Status
 	End Function
 
@@ -79,8 +79,6 @@ Public Class cl_MailSMTP
 	''' Accepts the server certificate only when there are no SSL policy errors.
 	''' </summary>
 	Private Sub Validate(sender As Object, e As Limilabs.Client.ServerCertificateValidateEventArgs)
-
-		Dim tmp = e.Certificate.Subject
 
 		If e.SslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
 			e.IsValid = True

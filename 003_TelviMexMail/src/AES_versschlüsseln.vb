@@ -59,11 +59,11 @@ Public Class AES_versschlüsseln
             verschlüsselungsAlgorithmus.IV = initialisierungsvektor
             verschlüsselungsAlgorithmus.Key = hashwert
             Dim kryptostream As New CryptoStream(verschlüsselung, verschlüsselungsAlgorithmus.CreateDecryptor(), CryptoStreamMode.Read)
-            Dim array As Byte() = New Byte(CInt(verschlüsselung.Length - größeDerInitialisierungsvektorin_Byte)) {}
-            Dim array_l As Integer = kryptostream.Read(array, 0, array.Length)
+            Dim entschlüsselt As Byte() = New Byte(CInt(verschlüsselung.Length - größeDerInitialisierungsvektorin_Byte)) {}
+            Dim gelesen As Integer = kryptostream.Read(entschlüsselt, 0, entschlüsselt.Length)
 
             ' Konvertiert die verschlüsselte Message in einen String
-            Entschlüsseln = Encoding.UTF8.GetString(array, 0, array_l)
+            Entschlüsseln = Encoding.UTF8.GetString(entschlüsselt, 0, gelesen)
 
             kryptostream.Close()
             verschlüsselungsAlgorithmus.Clear()
@@ -106,10 +106,10 @@ Public Class AES_versschlüsseln
         End If
 
         Dim dateistream As New IO.FileStream(pfad, IO.FileMode.Create)
-        Dim reader As New IO.StreamWriter(dateistream)
+        Dim writer As New IO.StreamWriter(dateistream)
 
-        reader.Write(Verschlüsseln(inhalt, "ENCRYPTION_PASSWORD_PLACEHOLDER"))
-        reader.Close()
+        writer.Write(Verschlüsseln(inhalt, "ENCRYPTION_PASSWORD_PLACEHOLDER"))
+        writer.Close()
 
 
     End Sub
