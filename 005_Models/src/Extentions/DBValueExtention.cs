@@ -12,11 +12,11 @@ namespace Models.Extentions
         /// The cast is an unboxing cast, so T must match the stored type exactly; for example an
         /// Int64 column read as int throws.
         /// </summary>
-        public static T DBValue<T>(this DataRow value, string columnNamer, T defaultValue = default(T))
+        public static T DBValue<T>(this DataRow row, string columnName, T defaultValue = default(T))
         {
-            if (!Convert.IsDBNull(value[columnNamer]))
+            if (!Convert.IsDBNull(row[columnName]))
             {
-                return (T)value[columnNamer];
+                return (T)row[columnName];
             }
             return defaultValue;
         }
@@ -24,17 +24,17 @@ namespace Models.Extentions
         /// With fromGeneric set, the value is unboxed as K and then converted to T, for example a
         /// long 5 becomes the int 5.
         /// </summary>
-        public static T DBValue<T, K>(this DataRow value, string columnNamer, bool fromGeneric, T defaultValue = default(T))
+        public static T DBValue<T, K>(this DataRow row, string columnName, bool fromGeneric, T defaultValue = default(T))
         {
-            if (!Convert.IsDBNull(value[columnNamer]))
+            if (!Convert.IsDBNull(row[columnName]))
             {
                 if (fromGeneric == false)
                 {
-                    return (T)value[columnNamer];
+                    return (T)row[columnName];
                 }
                 else
                 {
-                    return (T)Convert.ChangeType((K)value[columnNamer], typeof(T));
+                    return (T)Convert.ChangeType((K)row[columnName], typeof(T));
                 }
             }
             return defaultValue;

@@ -20,12 +20,12 @@ namespace Models.Swagger
             {
                 // AllowAnonymous on the action wins over any Authorize attribute, whether on the
                 // action or its controller.
-                var allowAnnon = ctx.ApiDescription.CustomAttributes().Any(a => a is AllowAnonymousAttribute);
+                var allowAnonymous = ctx.ApiDescription.CustomAttributes().Any(a => a is AllowAnonymousAttribute);
                 // Authorization counts if it sits on the action or on the controller class.
                 var authorized = ctx.ApiDescription.CustomAttributes().Any(a => a is AuthorizeAttribute) ||
                                  controllerAction.ControllerTypeInfo.GetCustomAttribute<AuthorizeAttribute>() != null;
 
-                if (!allowAnnon && authorized)
+                if (!allowAnonymous && authorized)
                 {
                     // The empty scope list fits bearer tokens, which carry no OAuth scopes.
                     operation.Security.Add(new OpenApiSecurityRequirement
