@@ -19,7 +19,7 @@ namespace Services
         private bool hasManagerConnection;  //True wenn eine Verbindung zum Manager vorhanden ist.
         private bool isMSSQL;   //boolischer Wert, ob eine MSSQL-Datenbank verwendet wird, andernfalls wird eine MySQL verwendet.
 
-        private IConfiguration Configuation { get; }
+        private IConfiguration Configuration { get; }
         public ISQL Sql { get; }
         public Helper Helper { get; }
         public Mail Mail { get; }
@@ -29,8 +29,8 @@ namespace Services
 
         public Microsoft.Extensions.Logging.ILogger<MSSQL> LoggerMSSQL { get; }
         private CustomerLogin customerLogin { get; set; }
-        public AddressManager(IConfiguration configuation, ISQL sql, Helper helper, Mail mail, IServiceProvider serviceProvider, ILicense license, AppSettingsHelper appSettingsHelper) {
-            this.Configuation = configuation;
+        public AddressManager(IConfiguration configuration, ISQL sql, Helper helper, Mail mail, IServiceProvider serviceProvider, ILicense license, AppSettingsHelper appSettingsHelper) {
+            this.Configuration = configuration;
             this.Sql = sql;
             this.Helper = helper;
             this.Mail = mail;
@@ -38,20 +38,20 @@ namespace Services
             this.License = license;
             this.appSettingsHelper = appSettingsHelper;
 
-            this.customerLogin = Configuation.GetSection("CustomerLogin").Get<CustomerLogin>();
+            this.customerLogin = Configuration.GetSection("CustomerLogin").Get<CustomerLogin>();
 
-            this.isMSSQL = (Configuation.GetSection("TicketsystemDBTypes").Value == "MSSQL" ? true : false);
+            this.isMSSQL = Configuration.GetSection("TicketsystemDBTypes").Value == "MSSQL";
             // ! Manager Datenbank
             if (this.appSettingsHelper.ReadAppSetting<string>("ConnectionStrings:manager", "") == "") return;   //keine Verbindung zum Manager vorhanden
 
-            var managerType = Configuation.GetSection("ManagerDBTypes").Value;  //ändert ob ein MySQl- oder MSSQL DBMS des Managers verwendet wird
+            var managerType = Configuration.GetSection("ManagerDBTypes").Value;  //ändert ob ein MySQl- oder MSSQL DBMS des Managers verwendet wird
             if (managerType == "" || managerType == null) return;    //kein DB-Typ
 
             this.hasManagerConnection = true;
             var managerCns = this.appSettingsHelper.ReadAppSetting<string>("ConnectionStrings:manager", null);
             if (this.appSettingsHelper.ReadAppSetting<bool>("Encrypted", false)) managerCns = AppSettingsHelper.GetDecryptedAppSetting(managerCns);
 
-            this.managerSQL = (managerType == "MYSQL") ? (ISQL)new MYSQL(managerCns, this.ServiceProvider) : (ISQL)new MSSQL(managerCns, this.ServiceProvider);
+            this.managerSQL = (managerType == "MYSQL") ? new MYSQL(managerCns, this.ServiceProvider) : new MSSQL(managerCns, this.ServiceProvider);
         }
 
         /// <summary>
@@ -74,7 +74,7 @@ namespace Services
             if (hasManagerConnection) {
                 sqlQuery = sqlQuery.Replace("[[ID]]", "Adresse");
 
-                if (Configuation.GetSection("ManagerDBTypes").Value == "MSSQL") {
+                if (Configuration.GetSection("ManagerDBTypes").Value == "MSSQL") {
                     sqlQuery = sqlQuery.Replace("[[EMail]]", "[E-Mail]");
                 } else {
                     sqlQuery = sqlQuery.Replace("[[EMail]]", "`E-Mail`");
@@ -120,10 +120,10 @@ namespace Services
             };
 
             if (hasManagerConnection) {
-                string emailCollumName = (appSettingsHelper.ReadAppSetting<string>("ManagerDBTypes", null) == "MYSQL") ? "`E-Mail`" : "[E-Mail]";
+                string emailColumnName = (appSettingsHelper.ReadAppSetting<string>("ManagerDBTypes", null) == "MYSQL") ? "`E-Mail`" : "[E-Mail]";
                 int mandant = this.appSettingsHelper.ReadAppSetting<int>("ManagerMandant", 1);
 
-                string sqlManager = $"insert into adressen (Suchbegriff, Anrede, Firma1, Vorname, Name, Strasse, Land, Plz, Ort, Telefon, Telefon2, Telefax, Handy, {emailCollumName}, Internet, Mandant, Art) " +
+                string sqlManager = $"insert into adressen (Suchbegriff, Anrede, Firma1, Vorname, Name, Strasse, Land, Plz, Ort, Telefon, Telefon2, Telefax, Handy, {emailColumnName}, Internet, Mandant, Art) " +
                     $"VALUES(@description, @salutation, @companyOne, @firstName, @lastName, @street, @country, @plz, @town, @telefoneOne, @telefoneTwo, @telefax, @mobile, @email, @website, {mandant}, 0)";
 
                 int errorCode = await this.managerSQL.Insert(sqlManager, paramList);
@@ -179,8 +179,8 @@ namespace Services
 
             string sql = "update adressen set Nummer = @number, Suchbegriff = @description, Anrede = @salutation, Firma1 = @companyOne, Vorname = @firstName, Name = @lastName, Strasse = @street, Land = @country, Plz = @plz, Ort = @town, Telefon = @telefoneOne, Telefon2 = @telefoneTwo, Telefax = @telefax, Handy = @mobile, EMail = @email, Internet = @website where ID = @id";
             if (hasManagerConnection) {
-                string emailCollumName = (appSettingsHelper.ReadAppSetting<string>("ManagerDBTypes", null) == "MYSQL") ? "`E-Mail`" : "[E-Mail]";
-                if (!await this.managerSQL.UpdateOrDelete(sql.Replace("EMail =", emailCollumName + " =").Replace("where ID", "where Adresse"), paramList)) return new QueryResponse<Address>(false, ResponseType.ServerError, "Fehler beim Speichern der Adress-Daten. Bitte versuchen Sie es später erneut.");
+                string emailColumnName = (appSettingsHelper.ReadAppSetting<string>("ManagerDBTypes", null) == "MYSQL") ? "`E-Mail`" : "[E-Mail]";
+                if (!await this.managerSQL.UpdateOrDelete(sql.Replace("EMail =", emailColumnName + " =").Replace("where ID", "where Adresse"), paramList)) return new QueryResponse<Address>(false, ResponseType.ServerError, "Fehler beim Speichern der Adress-Daten. Bitte versuchen Sie es später erneut.");
                 sql = sql.Replace("where ID", "where Fremd_ID");
             }
 
@@ -213,8 +213,8 @@ namespace Services
             List<SqlParameter> paramList = new List<SqlParameter>();
             paramList.Add(new SqlParameter("@id", id));
 
-            string emailCollumName = this.hasManagerConnection ? (Configuation.GetSection("ManagerDBTypes").Value == "MYSQL" ? "`E-Mail`" : "[E-Mail]") : "EMail";
-            string sql = "select [[ID]] as ID , Nummer, Suchbegriff, Anrede, Firma1, Firma2, Vorname, Name, Titel , Strasse , Plz , Ort , Land , Telefon , Telefon2 , Handy , Telefax , " + emailCollumName + " as EMail, Internet from adressen a  where [[ID]] = @id";
+            string emailColumnName = this.hasManagerConnection ? (Configuration.GetSection("ManagerDBTypes").Value == "MYSQL" ? "`E-Mail`" : "[E-Mail]") : "EMail";
+            string sql = "select [[ID]] as ID , Nummer, Suchbegriff, Anrede, Firma1, Firma2, Vorname, Name, Titel , Strasse , Plz , Ort , Land , Telefon , Telefon2 , Handy , Telefax , " + emailColumnName + " as EMail, Internet from adressen a  where [[ID]] = @id";
 
             DataTable dataTable;
 

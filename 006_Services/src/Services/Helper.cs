@@ -18,7 +18,7 @@ namespace Services
 
         private static IHttpContextAccessor _httpContextAccessor;
 
-        private HttpContext JWTCurrent
+        private HttpContext CurrentContext
         {
             get
             {
@@ -146,15 +146,15 @@ namespace Services
             _httpContextAccessor = httpContextAccessor;
         }
 
-        public string getTokenString() => JWTCurrent.Request.Headers["Authorization"].ToString().Replace("Bearer ", "");
-        public int getIdFromJWT() => Convert.ToInt32(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "id").Value);
-        public string getFirstNameFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "firstName").Value);
-        public string getLastNameFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "lastName").Value);
-        public string getUserNameFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "userName").Value);
-        public string getDeviceUIDFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "deviceUID").Value);
-        public string getDeviceDescriptionFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "deviceDescription").Value);
-        public string getIsPasswordRecoveryFromJWT() => Convert.ToString(JWTCurrent.User.Claims.FirstOrDefault(u => u.Type == "isPasswordRecovery").Value);
-        public bool userIsInRole(string role) => JWTCurrent.User.IsInRole(role);
+        public string getTokenString() => CurrentContext.Request.Headers["Authorization"].ToString().Replace("Bearer ", "");
+        public int getIdFromJWT() => Convert.ToInt32(CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "id").Value);
+        public string getFirstNameFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "firstName").Value;
+        public string getLastNameFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "lastName").Value;
+        public string getUserNameFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "userName").Value;
+        public string getDeviceUIDFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "deviceUID").Value;
+        public string getDeviceDescriptionFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "deviceDescription").Value;
+        public string getIsPasswordRecoveryFromJWT() => CurrentContext.User.Claims.FirstOrDefault(u => u.Type == "isPasswordRecovery").Value;
+        public bool userIsInRole(string role) => CurrentContext.User.IsInRole(role);
 
         public static int getStatusIdByText(string state)
         {

@@ -12,9 +12,6 @@ namespace Services
         NotFound,
         Conflict,
         Forbidden,
-        ServerError,
-        notFound = NotFound,
-        success = OK,
-        Error = BadRequest
+        ServerError
     }
 }

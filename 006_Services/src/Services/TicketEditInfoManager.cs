@@ -193,7 +193,7 @@ namespace Services
         {
             try
             {
-                ((PublicSettingsDTO)PublicSettings.Instance).Allgemein.TicketNr = ticketNumber.Template;
+                PublicSettings.Instance.Allgemein.TicketNr = ticketNumber.Template;
                 PublicSettings.Instance.SaveSettings();
                 return new QueryResponse<object>(ResponseType.OK);
             }
@@ -209,7 +209,7 @@ namespace Services
             {
                 var template = new Models.Swagger.TicketNumberUpdate
                 {
-                    Template = string.IsNullOrEmpty(((PublicSettingsDTO)PublicSettings.Instance).Allgemein.TicketNr) ? "{Nummer}" : ((PublicSettingsDTO)PublicSettings.Instance).Allgemein.TicketNr
+                    Template = string.IsNullOrEmpty(PublicSettings.Instance.Allgemein.TicketNr) ? "{Nummer}" : PublicSettings.Instance.Allgemein.TicketNr
                 };
                 return new QueryResponse<Models.Swagger.TicketNumberUpdate>(ResponseType.OK, template);
             }
@@ -651,7 +651,7 @@ namespace Services
 
         public QueryResponse<object> UpdateOpenAI(TelviMex.Basic.DTO.Settings.OpenAI data)
         {
-            ((PublicSettingsDTO)PublicSettings.Instance).OpenAI = data;
+            PublicSettings.Instance.OpenAI = data;
             PublicSettings.Instance.SaveSettings();
             return new QueryResponse<object>(ResponseType.OK);
         }

@@ -35,12 +35,12 @@ namespace Services
         /// <summary>
         /// Checks that a column name is a plain identifier before it is put into a query.
         /// </summary>
-        private static bool IsValidColumnName(string columne)
+        private static bool IsValidColumnName(string column)
         {
             // The column is accepted only when it starts with a letter or underscore and then has
             // only letters, digits or underscores. So "Status_ID" passes and "a;b" or "1x" fail.
             // This is what stops free text from reaching the query.
-            return !string.IsNullOrEmpty(columne) && Regex.IsMatch(columne, "^[A-Za-z_][A-Za-z0-9_]*$");
+            return !string.IsNullOrEmpty(column) && Regex.IsMatch(column, "^[A-Za-z_][A-Za-z0-9_]*$");
         }
 
         /// <summary>
@@ -74,13 +74,13 @@ namespace Services
         /// <summary>
         /// Updates a property of a workstep-editor-page
         /// </summary>
-        /// <param name="columne">Column in the tickets table in which the data should be updated</param>
+        /// <param name="column">Column in the tickets table in which the data should be updated</param>
         /// <param name="state">Property WorkstepId must be set. (Json data will be deserilized as TicketSaveRequest but using the factory will create the the object needed.) </param>
         /// <param name="value">New value for the column</param>
-        /// <returns>Whether the columnes was updated with success.</returns>
-        public async Task<QueryResponse<object>> updateSingleWorkspaceField(string columne, WorkstepSaveRequest state, object value)
+        /// <returns>Whether the column was updated with success.</returns>
+        public async Task<QueryResponse<object>> updateSingleWorkspaceField(string column, WorkstepSaveRequest state, object value)
         {
-            if (!IsValidColumnName(columne))
+            if (!IsValidColumnName(column))
             {
                 return new QueryResponse<object>(false, ResponseType.BadRequest, "Beim Speichern ist leider ein Fehler aufgetreten");
             }
@@ -90,12 +90,12 @@ namespace Services
             paramList.Add(new System.Data.SqlClient.SqlParameter("@workstepId", state.workstepId));
 
             // Setting progress to 0 or 100 when the Berechnen property is changed.
-            string berechnen_prozent = columne == "Berechnen" ? $", Berechnen_prozent = {((int)value == 0 ? 0 : 100)}" : "";
+            string berechnen_prozent = column == "Berechnen" ? $", Berechnen_prozent = {((int)value == 0 ? 0 : 100)}" : "";
 
             // The column name is only spliced into the SQL after passing IsValidColumnName; the
             // value itself always goes in as @newState. Berechnen_prozent is written as a literal
-            // 0 or 100, so the cast of value to int must hold whenever columne is "Berechnen".
-            if (await Sql.UpdateOrDelete($"update tickets set {columne} = @newState " + berechnen_prozent + " where id = @workstepId", paramList))
+            // 0 or 100, so the cast of value to int must hold whenever column is "Berechnen".
+            if (await Sql.UpdateOrDelete($"update tickets set {column} = @newState " + berechnen_prozent + " where id = @workstepId", paramList))
             {
                 // This cast assumes state is really a TicketSaveRequest; a plain
                 // WorkstepSaveRequest here throws InvalidCastException after the update has
@@ -111,20 +111,20 @@ namespace Services
         /// <summary>
         /// Updates a property of a ticket-editor-page
         /// </summary>
-        /// <param name="columne">Column in the ticket abel in which the info should be updated.</param>
+        /// <param name="column">Column in the ticket abel in which the info should be updated.</param>
         /// <param name="newState">New state of article</param>
         /// <param name="ticketId">The Id of the opened ticket.</param>
         /// <returns>Whether the request was seccussful</returns>
-        public async Task<QueryResponse<object>> updateSingleTicketFiled(string columne, object newState, int ticketId)
+        public async Task<QueryResponse<object>> updateSingleTicketField(string column, object newState, int ticketId)
         {
-            if (!IsValidColumnName(columne))
+            if (!IsValidColumnName(column))
             {
                 return new QueryResponse<object>(false, ResponseType.BadRequest, "Beim Speichern ist leider ein Fehler aufgetreten");
             }
             List<System.Data.SqlClient.SqlParameter> paramList = new List<System.Data.SqlClient.SqlParameter>();
             paramList.Add(new System.Data.SqlClient.SqlParameter("@newState", newState));
             paramList.Add(new System.Data.SqlClient.SqlParameter("@ticketId", ticketId));
-            if (await Sql.UpdateOrDelete("update ticket set " + columne + " = @newState where id = @ticketId", paramList))
+            if (await Sql.UpdateOrDelete("update ticket set " + column + " = @newState where id = @ticketId", paramList))
             {
                 await UpdateLastUpdate(ticketId);
                 return new QueryResponse<object>(ResponseType.OK);
@@ -153,10 +153,10 @@ namespace Services
 
             // This picks the column to match against, either employee or group; IsEmployee decides
             // which one the id fills.
-            string id = ca.IsEmployee ? "Mitarbeiter" : "Gruppe";
+            string column = ca.IsEmployee ? "Mitarbeiter" : "Gruppe";
             if (ca.IsAdd)
             {
-                if (await Sql.Insert($"insert into ticket_bearbeiter(Ticket, Tickets, {id}, Beobachter) values(@ticketId, @workstepId, @id, @observer)", paramList) == -1)
+                if (await Sql.Insert($"insert into ticket_bearbeiter(Ticket, Tickets, {column}, Beobachter) values(@ticketId, @workstepId, @id, @observer)", paramList) == -1)
                 {
                     return new QueryResponse<object>(false, ResponseType.ServerError, "Beim Hinzufügen eines neuen Bearbeiters ist leider ein Fehler aufgetreten.");
                 }
@@ -175,7 +175,7 @@ namespace Services
             }
             // Removal matches on the work step and the editor column only, so every matching row
             // for that editor on this step is deleted, including duplicates.
-            if (!await Sql.UpdateOrDelete($"delete from ticket_bearbeiter where Tickets = @workstepId and {id} = @id", paramList))
+            if (!await Sql.UpdateOrDelete($"delete from ticket_bearbeiter where Tickets = @workstepId and {column} = @id", paramList))
             {
                 return new QueryResponse<object>(false, ResponseType.ServerError, "Beim Löschen eines bestehenden Mitarbeiters ist leider ein Fehler aufgetreten");
             }

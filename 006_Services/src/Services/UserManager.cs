@@ -192,9 +192,9 @@ public class UserManager
 			person = new Models.Super.Person(dt.Rows[0].DBValue<int>("id", 0), dt.Rows[0].DBValue<string?>("Vorname"), dt.Rows[0].DBValue<string?>("Name"));
 			recoverToken = await Helper.generateToken(person.id, person.firstName, person.lastName, "", "", "", false, true, false);
 		}
-		var x = await this.mail.sendPasswordRecoveryMail(url, recoverToken,mail);
-		if(!x.Success){
-			return x;
+		var sendResult = await this.mail.sendPasswordRecoveryMail(url, recoverToken,mail);
+		if(!sendResult.Success){
+			return sendResult;
 		}
 
 		return new QueryResponse<dynamic?>(ResponseType.OK,"");

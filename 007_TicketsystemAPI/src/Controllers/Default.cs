@@ -54,7 +54,7 @@ public class Default : ControllerBase
     [SwaggerOperation(Summary = "Gibt Identifier der hinterlegten Lizenz zurück", Tags = ["Standart"])]
     [SwaggerResponse(StatusCodes.Status200OK, "identifier des Lizenzschlüssels", typeof(CompanyIdentifier))]
     [HttpGet]
-    public IActionResult deafult()
+    public IActionResult getCompanyIdentifier()
     {
 
         // The licence key takes precedence. The Stripe customer id is used only when the key is
@@ -125,7 +125,7 @@ public class Default : ControllerBase
         {
             // The message includes the full path so an administrator can see where the file was
             // expected.
-            return new QueryResponse<object>(false, ResponseType.notFound,
+            return new QueryResponse<object>(false, ResponseType.NotFound,
                 $"Die Template-Datei konnte leider nicht gefunden werden. Bitte wenden Sie sich an den Administrator. ({templatePath})")
                 .handleQueryResponse();
         }
@@ -146,8 +146,8 @@ public class Default : ControllerBase
         {
             // A missing logo fails the whole request instead of returning the template with the
             // placeholder still in it.
-            return new QueryResponse<object>(false, ResponseType.notFound,
-                $"Das Logo Ihres Unternehemens konnte leider nicht gefunden werden. Bitte wenden Sie sich an den Administrator.")
+            return new QueryResponse<object>(false, ResponseType.NotFound,
+                "Das Logo Ihres Unternehemens konnte leider nicht gefunden werden. Bitte wenden Sie sich an den Administrator.")
                 .handleQueryResponse();
         }
 
@@ -156,6 +156,6 @@ public class Default : ControllerBase
         html = html.Replace("{{LOGOPATH}}", "data:image/png;base64," + base64string);
 
         // The template is wrapped in an object so the client reads it from the html property.
-        return new QueryResponse<object>(ResponseType.success, new { html = html }).handleQueryResponse();
+        return new QueryResponse<object>(ResponseType.OK, new { html = html }).handleQueryResponse();
     }
 }

@@ -61,7 +61,7 @@ namespace TicketsystemAPI.Controllers
         {
             // A licence count of zero or below is rejected here, before the service is called.
             if (request.Data <= 0)
-                return new QueryResponse<object>(false, ResponseType.Error, "Falsche Angabe der Anzahl.").handleQueryResponse();
+                return new QueryResponse<object>(false, ResponseType.BadRequest, "Falsche Angabe der Anzahl.").handleQueryResponse();
 
             QueryResponse<object> response = await PaymentSrv.ChangeAmount(request);
             return response.handleQueryResponse();
@@ -74,7 +74,7 @@ namespace TicketsystemAPI.Controllers
         {
             // A null or empty plan name is rejected before the service is called.
             if (String.IsNullOrEmpty(request.Data))
-                return new QueryResponse<object>(false, ResponseType.Error, "Falsche Angabe des Modells.").handleQueryResponse();
+                return new QueryResponse<object>(false, ResponseType.BadRequest, "Falsche Angabe des Modells.").handleQueryResponse();
 
             QueryResponse<object> response = await PaymentSrv.ChangeModell(request);
             return response.handleQueryResponse();

@@ -78,7 +78,7 @@ public class TicketSave : ControllerBase
     {
         // This ticket-level method, not the workstep one, is used here because priority belongs to
         // the ticket.
-        var response = await TsManager.updateSingleTicketFiled("Prioritaet",Helper.getPriorityText(values.priority), values.ticketId);
+        var response = await TsManager.updateSingleTicketField("Prioritaet",Helper.getPriorityText(values.priority), values.ticketId);
 
         return response.handleQueryResponse();
     }
