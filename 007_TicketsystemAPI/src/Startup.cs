@@ -21,7 +21,6 @@ using Services.policy;
 using Services.Scheduler;
 using System.Text;
 using System.Text.Json;
-using TicketsystemAPI;
 
 using TelviMex.Basic;
 using Services.SQL;
@@ -76,7 +75,7 @@ namespace TicketsystemAPI
             services.AddSingleton<MSSQL>(x => new MSSQL(ticketConnString, x));
             // The same choice as for Ticket above: only the exact value "MSSQL" resolves MSSQL;
             // anything else, including a missing key, resolves MySQL.
-            services.AddSingleton<ISQL>(builder => Configuration.GetSection("TicketsystemDBTypes").Value == "MSSQL" ? builder.GetRequiredService<MSSQL>() : builder.GetRequiredService<MYSQL>());
+            services.AddSingleton<ISQL>(provider => Configuration.GetSection("TicketsystemDBTypes").Value == "MSSQL" ? provider.GetRequiredService<MSSQL>() : provider.GetRequiredService<MYSQL>());
 
 
 
@@ -156,29 +155,29 @@ namespace TicketsystemAPI
             {
 
 
-                services.AddAuthentication(ApplicationBuilder =>
+                services.AddAuthentication(options =>
                 {
-                    ApplicationBuilder.DefaultAuthenticateScheme = "Bearer";
-                    ApplicationBuilder.DefaultChallengeScheme = "Bearer";
+                    options.DefaultAuthenticateScheme = "Bearer";
+                    options.DefaultChallengeScheme = "Bearer";
                 })
-               .AddJwtBearer(ApplicationBuilder =>
+               .AddJwtBearer(options =>
                {
                    // Encoding.ASCII turns every non-ASCII character into '?', so whoever signs
                    // tokens must derive the key bytes the same way.
                    var key = Encoding.ASCII.GetBytes(jwtSecret);
-                   ApplicationBuilder.RequireHttpsMetadata = false;
-                   ApplicationBuilder.SaveToken = true;
+                   options.RequireHttpsMetadata = false;
+                   options.SaveToken = true;
                    // A zero ClockSkew removes the default five-minute tolerance, so tokens are
                    // rejected at their exact expiry time.
-                   ApplicationBuilder.TokenValidationParameters = new TokenValidationParameters
+                   options.TokenValidationParameters = new TokenValidationParameters
                    {
                        ValidateIssuerSigningKey = true,
-                       IssuerSigningKey = new Microsoft.IdentityModel.Tokens.SymmetricSecurityKey(key),
+                       IssuerSigningKey = new SymmetricSecurityKey(key),
                        ValidateIssuer = false,
                        ValidateAudience = false,
                        ClockSkew = TimeSpan.Zero
                    };
-                   ApplicationBuilder.Events = new JwtBearerEvents
+                   options.Events = new JwtBearerEvents
                    {
                        OnMessageReceived = context =>
                        {
@@ -253,7 +252,7 @@ namespace TicketsystemAPI
                 // Developer error pages and Swagger are only served in Development.
                 app.UseDeveloperExceptionPage();
                 app.UseSwagger();
-                app.UseSwaggerUI(c => c.SwaggerEndpoint("/swagger/v1/swagger.json", $"TicketsystemAPI v1"));
+                app.UseSwaggerUI(c => c.SwaggerEndpoint("/swagger/v1/swagger.json", "TicketsystemAPI v1"));
             }
             Helper.configJwt(app.ApplicationServices.GetRequiredService<IHttpContextAccessor>());
 
@@ -329,7 +328,7 @@ namespace TicketsystemAPI
                         itemAsHtml.Append(getNoCompleteItem(!string.IsNullOrEmpty(jwtConfigSecret), "Sicherheit(JWT) > Passwort"));
                         // Path is relative to the working directory, like the static_files
                         // provider below.
-                        var body = await File.ReadAllTextAsync($"static_files/no_complete/no_complete.html");
+                        var body = await File.ReadAllTextAsync("static_files/no_complete/no_complete.html");
                         body = body.Replace("{{replaceable}}", itemAsHtml.ToString());
 
                         context.Response.ContentType = "text/html";

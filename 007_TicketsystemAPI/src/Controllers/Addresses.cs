@@ -47,7 +47,7 @@ namespace TicketsystemAPI.Controllers
         [SwaggerOperation(Summary = "Gibt alle Adressen in der Basisvariante", Tags = ["Adressen"])]
         [SwaggerResponse(StatusCodes.Status200OK, "Liste der Adressen", typeof(SwaggerDataResponse<AddressBase[]>))]
         [HttpGet]
-        public async Task<IActionResult> getAllBaseAdresses(
+        public async Task<IActionResult> getAllBaseAddresses(
             [FromQuery, SwaggerParameter("Suchtext für Adressen", Required = true)] string searchText,
             [FromQuery, SwaggerParameter("Wie viele Adressen maximal zurückgegeben werden. Default 50 ", Required = false)] int limit = 0,
             [FromQuery, SwaggerParameter("Wie viele Adressen übersprungen werden sollen. Default 0", Required = false)] int offset = 0)

@@ -131,7 +131,7 @@ namespace TicketsystemAPI.Controllers
         [HttpDelete("ticketstates/{id}")]
         [Authorize(Roles = "employee")]
 
-        public async Task<IActionResult> deleteTicektStats([FromRoute] int id)
+        public async Task<IActionResult> deleteTicketState([FromRoute] int id)
         {
             // The Swagger summary says this marks the state as deleted rather than removing it, so
             // the effect depends on the manager.
@@ -248,7 +248,7 @@ namespace TicketsystemAPI.Controllers
         [SwaggerOperation(Summary = "Löscht eine bestehende Benutzergruppe ", Tags = ["Mitarbeiterverwaltung"])]
         [SwaggerResponse(200, "Benutzergruppe", typeof(SwaggerDataResponse<Models.Employee>))]
         [HttpDelete("employeegroup/{id}")]
-        public async Task<IActionResult> deletEmployeeGroup([FromRoute] int id)
+        public async Task<IActionResult> deleteEmployeeGroup([FromRoute] int id)
         {
 
             // This one takes the group id from the route, unlike update, which reads it from the

@@ -329,7 +329,7 @@ namespace TicketsystemAPI.Controllers
         [SwaggerOperation(Summary = "Für eine neue Tätigkeit dem Arbeitsschritt hinzu", Tags = new[] { "Tätigkeiten" })]
         [SwaggerResponse(201, "Erstellte Tätigkeit mit generierter Id", typeof(SwaggerDataResponse<WTask>))]
         [Authorize(Roles = "employee")]
-        public async Task<IActionResult> addNewTaskToWorstep(
+        public async Task<IActionResult> addNewTaskToWorkstep(
             [FromRoute][SwaggerParameter("Id des Arbeitsschrittes", Required = true)] int workstepid,
             [FromBody][SwaggerRequestBody("Neue Tätigkeit", Required = true)] WTask task
         )

@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using Microsoft.AspNetCore.Authorization;
 
-namespace TicketsystemAPI.Controllers.TicketsystemAPI.Controllers
+namespace TicketsystemAPI.Controllers
 {
     [ApiController]
     [ApiVersion("1.0")]
