@@ -11,14 +11,14 @@ Public Class clEinstellungenTicketbericht
     Public Shared Function Load() As clEinstellungenTicketbericht
         If File.Exists(Einstellungen) Then
             Try
-                Dim Deserializer As New XmlSerializer((GetType(clEinstellungenTicketbericht)))
+                Dim Deserializer As New XmlSerializer(GetType(clEinstellungenTicketbericht))
                 Dim Dateistream As New FileStream(Einstellungen, FileMode.Open)
                 Dim XMLReader As XmlReader
                 XMLReader = XmlReader.Create(Dateistream)
 
-                Dim Order As clEinstellungenTicketbericht = Deserializer.Deserialize(XMLReader)
+                Dim Geladen As clEinstellungenTicketbericht = Deserializer.Deserialize(XMLReader)
                 Dateistream.Close()
-                Return Order
+                Return Geladen
             Catch ex As Exception
                 SYRINEXLog.Write(ex.Message, New clEinstellungenTicketbericht)
             End Try

@@ -54,17 +54,17 @@ Public Class clOnlineAccountManager
             Return 0
         End If
 
-        Dim sqlparamert As New List(Of SqlParameter)
-        sqlparamert.Add(New SqlParameter With {.ParameterName = "AdresseID", .Value = NullToDBNull(AdressID)})
-        sqlparamert.Add(New SqlParameter With {.ParameterName = "AnsprechpartnerID", .Value = NullToDBNull(APID)}) ' da kann Null gespeichert werden
-        sqlparamert.Add(New SqlParameter With {.ParameterName = "Aktiv", .Value = Aktiv})
-        sqlparamert.Add(New SqlParameter With {.ParameterName = "Anmeldename", .Value = UserName.Trim})
-        sqlparamert.Add(New SqlParameter With {.ParameterName = "NeuEingeben", .Value = NeuFragen})
+        Dim parameterListe As New List(Of SqlParameter)
+        parameterListe.Add(New SqlParameter With {.ParameterName = "AdresseID", .Value = NullToDBNull(AdressID)})
+        parameterListe.Add(New SqlParameter With {.ParameterName = "AnsprechpartnerID", .Value = NullToDBNull(APID)}) ' da kann Null gespeichert werden
+        parameterListe.Add(New SqlParameter With {.ParameterName = "Aktiv", .Value = Aktiv})
+        parameterListe.Add(New SqlParameter With {.ParameterName = "Anmeldename", .Value = UserName.Trim})
+        parameterListe.Add(New SqlParameter With {.ParameterName = "NeuEingeben", .Value = NeuFragen})
         If ID <> 0 Then
-            sqlparamert.Add(New SqlParameter With {.ParameterName = "ID", .Value = ID})
+            parameterListe.Add(New SqlParameter With {.ParameterName = "ID", .Value = ID})
         End If
 
-        Dim dt = db.Ticket.SQLausführen(CMD, sqlparamert.ToArray)
+        Dim dt = db.Ticket.SQLausführen(CMD, parameterListe.ToArray)
 
         If ID = 0 Then
             If dt.Rows.Count > 0 Then

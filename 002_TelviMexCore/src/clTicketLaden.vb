@@ -70,36 +70,36 @@ Public Class clTicketLaden
 
         For Each r As DataRow In dt.Rows
 
-            Dim singleTickets As New Models.clTemplateUnterticket
-            singleTickets.ID = GetSafe.ToInt(r("ID"))
-            singleTickets.Bezeichnung = GetSafe.ToStr(r("Bezeichnung"))
-            singleTickets.Kontaktart = GetSafe.ToInt(r("Kontaktart"))
-            singleTickets.KontaktartBezeichnung = GetSafe.ToStr(r("KontaktartBezeichnung"))
-            singleTickets.Art = GetSafe.ToInt(r("Typ"))
-            singleTickets.ArtBezeichnung = GetSafe.ToStr(r("ArtBezeichnung"))
-            singleTickets.Status = GetSafe.ToInt(r("Status"))
-            singleTickets.Berechnen = GetSafe.ToInt(r("Berechnen"))
-            singleTickets.BerechnenProzent = GetSafe.ToInt(r("Berechnen_prozent"))
-            singleTickets.Nummer = GetSafe.ToInt(r("Nr"))
+            Dim unterticket As New Models.clTemplateUnterticket
+            unterticket.ID = GetSafe.ToInt(r("ID"))
+            unterticket.Bezeichnung = GetSafe.ToStr(r("Bezeichnung"))
+            unterticket.Kontaktart = GetSafe.ToInt(r("Kontaktart"))
+            unterticket.KontaktartBezeichnung = GetSafe.ToStr(r("KontaktartBezeichnung"))
+            unterticket.Art = GetSafe.ToInt(r("Typ"))
+            unterticket.ArtBezeichnung = GetSafe.ToStr(r("ArtBezeichnung"))
+            unterticket.Status = GetSafe.ToInt(r("Status"))
+            unterticket.Berechnen = GetSafe.ToInt(r("Berechnen"))
+            unterticket.BerechnenProzent = GetSafe.ToInt(r("Berechnen_prozent"))
+            unterticket.Nummer = GetSafe.ToInt(r("Nr"))
             ' Each ticket_bearbeiter row holds either a staff member or a group. Filtering on the
             ' non-null column splits them into the two arrays. This costs two queries per
             ' sub-ticket.
-            singleTickets.Mitarbeiter = GetSafe.ToIntArray(db.Ticket.SQLausführen($"Select Mitarbeiter from ticket_bearbeiter where Tickets = {singleTickets.ID} And Mitarbeiter Is Not null"))
-            singleTickets.Gruppen = GetSafe.ToIntArray(db.Ticket.SQLausführen($"Select Gruppe from ticket_bearbeiter where Tickets = {singleTickets.ID} And Gruppe Is Not null"))
-            singleTickets.LastUpdate = GetSafe.ToDate(r("LastUpdate"))
-            singleTickets.Termin = GetSafe.ToDate(r("Erinnerung"))
+            unterticket.Mitarbeiter = GetSafe.ToIntArray(db.Ticket.SQLausführen($"Select Mitarbeiter from ticket_bearbeiter where Tickets = {unterticket.ID} And Mitarbeiter Is Not null"))
+            unterticket.Gruppen = GetSafe.ToIntArray(db.Ticket.SQLausführen($"Select Gruppe from ticket_bearbeiter where Tickets = {unterticket.ID} And Gruppe Is Not null"))
+            unterticket.LastUpdate = GetSafe.ToDate(r("LastUpdate"))
+            unterticket.Termin = GetSafe.ToDate(r("Erinnerung"))
 
             ' The details cost further queries per sub-ticket, so skipping them keeps lists of
             ' sub-tickets cheap.
             If OhneDetails = False Then
                 Dim tickzeiten As New clZeitenLaden
-                singleTickets.Zeiten = tickzeiten.LoadTimesTickets(singleTickets.ID, False)
-                singleTickets.Texte = LoadTexts(singleTickets.ID)
-                singleTickets.Taetigkeiten = LoadTaetigkeiten(singleTickets.ID)
+                unterticket.Zeiten = tickzeiten.LoadTimesTickets(unterticket.ID, False)
+                unterticket.Texte = LoadTexts(unterticket.ID)
+                unterticket.Taetigkeiten = LoadTaetigkeiten(unterticket.ID)
             End If
-            singleTickets.AnsprechpartnerFull = New Models.clTemplateAnsprechpartner(GetSafe.ToInt(r("Ansprechpartner")), GetSafe.ToStr(r("ApVorname")), GetSafe.ToStr(r("ApName")))
+            unterticket.AnsprechpartnerFull = New Models.clTemplateAnsprechpartner(GetSafe.ToInt(r("Ansprechpartner")), GetSafe.ToStr(r("ApVorname")), GetSafe.ToStr(r("ApName")))
 
-            tickets.Add(singleTickets)
+            tickets.Add(unterticket)
         Next
 
         Return tickets.ToArray

@@ -18,10 +18,10 @@ Public Class cl_TicketTexteLaden
         tmpDt.Columns.Add("Bearbeiter")
         tmpDt.Columns.Add("ID")
         tmpDt.Columns.Add("VonWem")
-        tmpDt.Columns.Add("Von", Type.GetType("System.Int32"))
+        tmpDt.Columns.Add("Von", GetType(Integer))
         tmpDt.Columns.Add("Mail")
         tmpDt.Columns.Add("Anhang")
-        tmpDt.Columns.Add("Datum", Type.GetType("System.DateTime"))
+        tmpDt.Columns.Add("Datum", GetType(Date))
 
 
         Return tmpDt
@@ -130,8 +130,7 @@ Public Class cl_TicketTexteLaden
 
                 Dim Mail As Boolean = False
                 If dt.Rows(i).Item("Mail") IsNot DBNull.Value Then
-                    Dim tmpObj As Object = dt.Rows(i)("Mail")
-                    Mail = CBool(tmpObj)
+                    Mail = CBool(dt.Rows(i)("Mail"))
                     If Mail = True Then typ = 2
                 End If
 

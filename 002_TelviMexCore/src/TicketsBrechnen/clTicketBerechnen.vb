@@ -65,9 +65,7 @@ Public Class clTicketBerechnen
         Next
 
         ' Callers receive the result of CheckVorgaenge, not the grouped list itself.
-        Dim fremdeVorgänge = CheckVorgaenge(vorgänge.ToArray)
-
-        Return fremdeVorgänge
+        Return CheckVorgaenge(vorgänge.ToArray)
     End Function
 
     ''' <summary>
