@@ -8,7 +8,7 @@ Imports Limilabs.Mail
 Public Class clSYRINEXMail
     Dim PostfachManager As New clPostfachManager
     Private WithEvents MailsEmpfangen As New clMailsEmpfangen
-    Dim MailsSeden As New clMailsSenden
+    Dim MailsSenden As New clMailsSenden
     Public Event WorkEvents(ByVal Info As String)
 
     Public Sub New()
@@ -77,13 +77,13 @@ Public Class clSYRINEXMail
     Public Function SendMail(Anmeldung As cl_Mail_Postfach, Mail As cl_SYRINEXMail_Inhalt) As String
 
 
-        Return MailsSeden.SendMail(Anmeldung, Mail)
+        Return MailsSenden.SendMail(Anmeldung, Mail)
 
     End Function
 
 
     Public Sub SendMailFromServer(Anmeldung As cl_Mail_Postfach)
-        MailsSeden.SendMailFromServer(Anmeldung)
+        MailsSenden.SendMailFromServer(Anmeldung)
     End Sub
 
     Public Function TestPostfaecher(Postfach As cl_Mail_Postfach) As String

@@ -171,13 +171,13 @@ Public Class clTicketzuMail
         Dim Document As Document = Hintergrund_RichEditor.Document
         ' Only the first [Problem_Beschreibung] is replaced. The deleted range's Start stays valid
         ' as the insert position after Delete.
-        Dim docFirstRange() As DocumentRange = CType(Document, SubDocument).FindAll("[Problem_Beschreibung]", SearchOptions.None)
+        Dim docFirstRange() As DocumentRange = Document.FindAll("[Problem_Beschreibung]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
-            CType(Document, SubDocument).Delete(docFirstRange(0))
+            Document.Delete(docFirstRange(0))
             Dim tc_text As New cl_TicketTexteFunktionen
 
             Dim ticket_text As String = tc_text.AllesNeuAufBauen(unterticket, False, True, False, "", True, TicketTextID)
-            CType(Document, SubDocument).InsertHtmlText(docFirstRange(0).Start, ticket_text)
+            Document.InsertHtmlText(docFirstRange(0).Start, ticket_text)
         End If
 
         ' The reply text comes from HTMLText, falling back to PlainText. Either one is assigned as
@@ -201,12 +201,12 @@ Public Class clTicketzuMail
 
         ' For a new mail no reply is inserted. An empty reply text is skipped as well.
         If NeueEmail = False Then
-            docFirstRange = CType(Document, SubDocument).FindAll("[Mitarbeiter_Antwort]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[Mitarbeiter_Antwort]", SearchOptions.None)
             If docFirstRange.Length > 0 Then 'Füllen der Antwort
-                CType(Document, SubDocument).Delete(docFirstRange(0))
+                Document.Delete(docFirstRange(0))
                 If RichEdit_MailErstellung.Text <> "" Then
                     Dim antwort As String = (New RTF2HTML).GetCleanHTML(RichEdit_MailErstellung)
-                    CType(Document, SubDocument).InsertHtmlText(docFirstRange(0).Start, antwort)
+                    Document.InsertHtmlText(docFirstRange(0).Start, antwort)
                 End If
             End If
         End If
@@ -215,34 +215,34 @@ Public Class clTicketzuMail
         ' _OhneEigeneEmails, MitHeader_OhneEigeneEmails, KVMGruppenHeader. Only the first
         ' occurrence of the first variant found is replaced. Any other history placeholders remain
         ' in the text.
-        If CType(Document, SubDocument).FindAll("[KompletterVerlauf]", SearchOptions.None).Length > 0 _
-            Or CType(Document, SubDocument).FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None).Length > 0 _
-            Or CType(Document, SubDocument).FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None).Length > 0 _
-            Or CType(Document, SubDocument).FindAll("[KompletterVerlaufMitHeader_OhneEigeneEmails]", SearchOptions.None).Length > 0 _
-            Or CType(Document, SubDocument).FindAll("[KVMGruppenHeader_OhneEigeneEmails]", SearchOptions.None).Length > 0 Then
+        If Document.FindAll("[KompletterVerlauf]", SearchOptions.None).Length > 0 _
+            Or Document.FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None).Length > 0 _
+            Or Document.FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None).Length > 0 _
+            Or Document.FindAll("[KompletterVerlaufMitHeader_OhneEigeneEmails]", SearchOptions.None).Length > 0 _
+            Or Document.FindAll("[KVMGruppenHeader_OhneEigeneEmails]", SearchOptions.None).Length > 0 Then
 
 
             Dim ticketHeader As Boolean = False
             Dim onlyExtern As Boolean = False
             Dim headerGruppe As String = ""
 
-            docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlauf]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[KompletterVerlauf]", SearchOptions.None)
 
             If docFirstRange.Length = 0 Then
-                docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None)
+                docFirstRange = Document.FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None)
                 ticketHeader = docFirstRange.Length > 0
             End If
             If docFirstRange.Length = 0 Then
-                docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None)
+                docFirstRange = Document.FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None)
                 If docFirstRange.Length > 0 Then
                     onlyExtern = True
                 Else
-                    docFirstRange = CType(Document, SubDocument).FindAll("[KompletterVerlaufMitHeader_OhneEigeneEmails]", SearchOptions.None)
+                    docFirstRange = Document.FindAll("[KompletterVerlaufMitHeader_OhneEigeneEmails]", SearchOptions.None)
                     If docFirstRange.Length > 0 Then
                         ticketHeader = True
                         onlyExtern = True
                     Else
-                        docFirstRange = CType(Document, SubDocument).FindAll("[KVMGruppenHeader_OhneEigeneEmails]", SearchOptions.None)
+                        docFirstRange = Document.FindAll("[KVMGruppenHeader_OhneEigeneEmails]", SearchOptions.None)
                         If docFirstRange.Length > 0 Then
                             ticketHeader = True
                             onlyExtern = True
@@ -261,30 +261,30 @@ Public Class clTicketzuMail
 
 
             If docFirstRange.Length > 0 Then
-                CType(Document, SubDocument).Delete(docFirstRange(0))
+                Document.Delete(docFirstRange(0))
 
 
                 ' Ticket IDs of 0 or less get no history, but the placeholder is still removed.
                 If unterticket > 0 Then
                     Dim tc_text As New cl_TicketTexteFunktionen
                     Dim ticket_text As String = tc_text.AllesNeuAufBauen(unterticket, True, ticketHeader, onlyExtern, headerGruppe, False, 0)
-                    CType(Document, SubDocument).InsertHtmlText(docFirstRange(0).Start, ticket_text)
+                    Document.InsertHtmlText(docFirstRange(0).Start, ticket_text)
                 End If
 
             End If
         End If
 
 
-        If CType(Document, SubDocument).FindAll("[KompletterTicketVerlauf]", SearchOptions.None).Length > 0 _
-            Or CType(Document, SubDocument).FindAll("[KompletterTicketVerlaufMitHeader]", SearchOptions.None).Length > 0 Then
+        If Document.FindAll("[KompletterTicketVerlauf]", SearchOptions.None).Length > 0 _
+            Or Document.FindAll("[KompletterTicketVerlaufMitHeader]", SearchOptions.None).Length > 0 Then
 
             Dim ticketHeader As Boolean = False
 
-            docFirstRange = CType(Document, SubDocument).FindAll("[KompletterTicketVerlauf]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[KompletterTicketVerlauf]", SearchOptions.None)
 
 
             If docFirstRange.Length = 0 Then
-                docFirstRange = CType(Document, SubDocument).FindAll("[KompletterTicketVerlaufMitHeader]", SearchOptions.None)
+                docFirstRange = Document.FindAll("[KompletterTicketVerlaufMitHeader]", SearchOptions.None)
                 ticketHeader = True
             End If
 
@@ -309,8 +309,8 @@ Public Class clTicketzuMail
 
                 Next
 
-                CType(Document, SubDocument).Delete(docFirstRange(0))
-                CType(Document, SubDocument).InsertHtmlText(docFirstRange(0).Start, AllTicketsHtml.HtmlText)
+                Document.Delete(docFirstRange(0))
+                Document.InsertHtmlText(docFirstRange(0).Start, AllTicketsHtml.HtmlText)
             End If
         End If
 
@@ -332,36 +332,36 @@ Public Class clTicketzuMail
                 End If
             End If
         End If
-        CType(Document, SubDocument).ReplaceAll("[Mitarbeiter_Name]", Mitarbeiter_Name, SearchOptions.None)
+        Document.ReplaceAll("[Mitarbeiter_Name]", Mitarbeiter_Name, SearchOptions.None)
 
 
         ' A failed replacement is swallowed and leaves the placeholder in the text.
         Try
-            CType(Document, SubDocument).ReplaceAll("[TICKETID]", dt_ticket.Rows(0).Item("ID").ToString, SearchOptions.None)
+            Document.ReplaceAll("[TICKETID]", dt_ticket.Rows(0).Item("ID").ToString, SearchOptions.None)
         Catch ex As Exception
         End Try
 
         Try
-            CType(Document, SubDocument).ReplaceAll("[Ticketnummer]", dt_ticket.Rows(0).Item("TicketNr").ToString, SearchOptions.None)
+            Document.ReplaceAll("[Ticketnummer]", dt_ticket.Rows(0).Item("TicketNr").ToString, SearchOptions.None)
         Catch ex As Exception
 
         End Try
 
 
         Try
-            CType(Document, SubDocument).ReplaceAll("[TICKETBETREFF]", dt_ticket.Rows(0).Item("Bezeichnung").ToString, SearchOptions.None)
-        Catch ex As Exception
-
-        End Try
-
-        Try
-            CType(Document, SubDocument).ReplaceAll("[SUBTICKETNR]", tickets.Rows(0).Item("Nr").ToString, SearchOptions.None)
+            Document.ReplaceAll("[TICKETBETREFF]", dt_ticket.Rows(0).Item("Bezeichnung").ToString, SearchOptions.None)
         Catch ex As Exception
 
         End Try
 
         Try
-            CType(Document, SubDocument).ReplaceAll("[Arbeitsschritt_Nr]", tickets.Rows(0).Item("Nr").ToString, SearchOptions.None)
+            Document.ReplaceAll("[SUBTICKETNR]", tickets.Rows(0).Item("Nr").ToString, SearchOptions.None)
+        Catch ex As Exception
+
+        End Try
+
+        Try
+            Document.ReplaceAll("[Arbeitsschritt_Nr]", tickets.Rows(0).Item("Nr").ToString, SearchOptions.None)
         Catch ex As Exception
 
         End Try
@@ -370,13 +370,13 @@ Public Class clTicketzuMail
             If tickets.Rows(0).Item("Bezeichnung") Is System.DBNull.Value Then
                 tickets.Rows(0).Item("Bezeichnung") = ""
             End If
-            CType(Document, SubDocument).ReplaceAll("[Arbeitsschritt_Bezeichnung]", tickets.Rows(0).Item("Bezeichnung").ToString, SearchOptions.None)
+            Document.ReplaceAll("[Arbeitsschritt_Bezeichnung]", tickets.Rows(0).Item("Bezeichnung").ToString, SearchOptions.None)
         Catch ex As Exception
 
         End Try
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[ZEITSUBTICKET]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[ZEITSUBTICKET]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
 
             ' The seconds are dropped after the last ":". For example, 01:30:00 becomes 01:30, and
@@ -385,23 +385,23 @@ Public Class clTicketzuMail
             Dim tString As String = Zeit.ToString
             If tString.LastIndexOf(":") > 0 Then tString = tString.Remove(tString.LastIndexOf(":"))
             Try
-                CType(Document, SubDocument).ReplaceAll("[ZEITSUBTICKET]", tString, SearchOptions.None)
+                Document.ReplaceAll("[ZEITSUBTICKET]", tString, SearchOptions.None)
             Catch ex As Exception
             End Try
 
         End If
-        docFirstRange = CType(Document, SubDocument).FindAll("[ZEITGESAMT]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[ZEITGESAMT]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Dim Zeit As TimeSpan = get_gesamtzeit(dt_ticket.Rows(0).Item("ID").ToString, "ticket")
             Try
-                CType(Document, SubDocument).ReplaceAll("[ZEITGESAMT]", Zeit.ToString, SearchOptions.None)
+                Document.ReplaceAll("[ZEITGESAMT]", Zeit.ToString, SearchOptions.None)
             Catch ex As Exception
             End Try
 
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[ZEITLISTE_ALT]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[ZEITLISTE_ALT]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Dim ZeitDB As DataTable = db.Ticket.SQLausführen("select * from ticket_zeiten where Ticket_ID = " & dt_ticket.Rows(0).Item("ID").ToString & " order by Datum_von", False)
             Dim ZeitTextList As String = ""
@@ -415,13 +415,13 @@ Public Class clTicketzuMail
                 End If
             Next
             Try
-                CType(Document, SubDocument).ReplaceAll("[ZEITLISTE_ALT]", ZeitTextList, SearchOptions.None)
+                Document.ReplaceAll("[ZEITLISTE_ALT]", ZeitTextList, SearchOptions.None)
             Catch ex As Exception
 
             End Try
         End If
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[ZEITLISTE]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[ZEITLISTE]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             ' Each duration is rounded up to whole minutes and then up to a multiple of the
             ' interval. The interval is CustomInterval, else the ticket type's Intervall, else 1.
@@ -471,14 +471,14 @@ Public Class clTicketzuMail
             Next
 
             Try
-                CType(Document, SubDocument).ReplaceAll("[ZEITLISTE]", ZeitTextList, SearchOptions.None)
+                Document.ReplaceAll("[ZEITLISTE]", ZeitTextList, SearchOptions.None)
             Catch ex As Exception
 
             End Try
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[TicketStartDatum]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[TicketStartDatum]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
 
             Dim ZeitDB As DataTable = db.Ticket.SQLausführen("select * from ticket_zeiten where Ticket_ID = " & dt_ticket.Rows(0).Item("ID").ToString & " order by Datum_von", False)
@@ -491,7 +491,7 @@ Public Class clTicketzuMail
                 ZeitTextString = d.ToShortDateString
             End If
             Try
-                CType(Document, SubDocument).ReplaceAll("[TicketStartDatum]", ZeitTextString, SearchOptions.None)
+                Document.ReplaceAll("[TicketStartDatum]", ZeitTextString, SearchOptions.None)
             Catch ex As Exception
 
             End Try
@@ -499,12 +499,12 @@ Public Class clTicketzuMail
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[FORTSCHRITT]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[FORTSCHRITT]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Try
                 ' [FORTSCHRITT] takes the subticket's Status column as stored. [STATUS] below
                 ' resolves the parent ticket's Status_ID to its name.
-                CType(Document, SubDocument).ReplaceAll("[FORTSCHRITT]", tickets.Rows(0).Item("Status").ToString, SearchOptions.None)
+                Document.ReplaceAll("[FORTSCHRITT]", tickets.Rows(0).Item("Status").ToString, SearchOptions.None)
             Catch ex As Exception
 
             End Try
@@ -512,7 +512,7 @@ Public Class clTicketzuMail
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[STATUS]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[STATUS]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Try
                 ' [STATUS] stays in the text when Status_ID is null or has no Ticket_Status row.
@@ -521,7 +521,7 @@ Public Class clTicketzuMail
 
                     Dim dt_status As DataTable = db.Ticket.SQLausführen("Select Bezeichnung from Ticket_Status where ID =" & status_id, False)
                     If dt_status.Rows.Count > 0 Then
-                        CType(Document, SubDocument).ReplaceAll("[STATUS]", dt_status.Rows(0).Item(0).ToString, SearchOptions.None)
+                        Document.ReplaceAll("[STATUS]", dt_status.Rows(0).Item(0).ToString, SearchOptions.None)
                     End If
                 End If
 
@@ -532,10 +532,10 @@ Public Class clTicketzuMail
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[TERMIN]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[TERMIN]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Try
-                CType(Document, SubDocument).ReplaceAll("[TERMIN]", tickets.Rows(0).Item("Erinnerung").ToString, SearchOptions.None)
+                Document.ReplaceAll("[TERMIN]", tickets.Rows(0).Item("Erinnerung").ToString, SearchOptions.None)
             Catch ex As Exception
 
             End Try
@@ -543,40 +543,40 @@ Public Class clTicketzuMail
         End If
 
 
-        docFirstRange = CType(Document, SubDocument).FindAll("[TicketGUID]", SearchOptions.None)
+        docFirstRange = Document.FindAll("[TicketGUID]", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Dim GUID = GetSafe.ToStr(dt_ticket.Rows(0).Item("GUID"))
             ' The marker prefix is written even when the GUID is empty.
             GUID = "TicketGUID:" & GUID
-            CType(Document, SubDocument).ReplaceAll("[TicketGUID]", GUID, SearchOptions.None)
+            Document.ReplaceAll("[TicketGUID]", GUID, SearchOptions.None)
         End If
 
         'Ansprechpartner-Daten als Platzhalter hinzufügen.
-        docFirstRange = CType(Document, SubDocument).FindAll("[AP_", SearchOptions.None)
+        docFirstRange = Document.FindAll("[AP_", SearchOptions.None)
         If docFirstRange.Length > 0 Then
             Dim dt_ansprechpartner As DataTable = db.Ticket.SQLausführen("Select ap.* from tickets ts left outer Join Ansprechpartner ap on ts.ansprechpartner = ap.ID Where ts.ID=" & unterticket.ToString, False)
-            docFirstRange = CType(Document, SubDocument).FindAll("[AP_Anrede]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[AP_Anrede]", SearchOptions.None)
             If docFirstRange.Length > 0 Then
                 Dim newStr As String = GetSafe.ToStr(dt_ansprechpartner.Rows(0).Item("Anrede"))
-                CType(Document, SubDocument).ReplaceAll("[AP_Anrede]", newStr, SearchOptions.None)
+                Document.ReplaceAll("[AP_Anrede]", newStr, SearchOptions.None)
             End If
 
-            docFirstRange = CType(Document, SubDocument).FindAll("[AP_Vorname]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[AP_Vorname]", SearchOptions.None)
             If docFirstRange.Length > 0 Then
                 Dim newStr As String = GetSafe.ToStr(dt_ansprechpartner.Rows(0).Item("Vorname"))
-                CType(Document, SubDocument).ReplaceAll("[AP_Vorname]", newStr, SearchOptions.None)
+                Document.ReplaceAll("[AP_Vorname]", newStr, SearchOptions.None)
             End If
 
-            docFirstRange = CType(Document, SubDocument).FindAll("[AP_Name]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[AP_Name]", SearchOptions.None)
             If docFirstRange.Length > 0 Then
                 Dim newStr As String = GetSafe.ToStr(dt_ansprechpartner.Rows(0).Item("Name"))
-                CType(Document, SubDocument).ReplaceAll("[AP_Name]", newStr, SearchOptions.None)
+                Document.ReplaceAll("[AP_Name]", newStr, SearchOptions.None)
             End If
 
-            docFirstRange = CType(Document, SubDocument).FindAll("[AP_Abteilung]", SearchOptions.None)
+            docFirstRange = Document.FindAll("[AP_Abteilung]", SearchOptions.None)
             If docFirstRange.Length > 0 Then
                 Dim newStr As String = GetSafe.ToStr(dt_ansprechpartner.Rows(0).Item("Abteilung"))
-                CType(Document, SubDocument).ReplaceAll("[AP_Abteilung]", newStr, SearchOptions.None)
+                Document.ReplaceAll("[AP_Abteilung]", newStr, SearchOptions.None)
             End If
 
         End If
@@ -675,7 +675,7 @@ Public Class clTicketzuMail
     Public Function GetEMailAnswere(Template As String, HTMLNachricht As String, MitarbeiterName As String) As String
 
         Try
-            Dim richEdit As DevExpress.XtraRichEdit.RichEditDocumentServer = New DevExpress.XtraRichEdit.RichEditDocumentServer()
+            Dim richEdit As New RichEditDocumentServer()
             If Template = "" Then
                 Template = "[Mitarbeiter_Antwort]" & vbLf & vbLf & "Ursprüngliche Nachricht:" & vbLf & "[Problem_Beschreibung]"
                 richEdit.Text = Template
@@ -683,18 +683,18 @@ Public Class clTicketzuMail
                 richEdit.HtmlText = Template
             End If
             Dim Document As DevExpress.XtraRichEdit.API.Native.Document = richEdit.Document
-            Dim docFirstRange() As DevExpress.XtraRichEdit.API.Native.DocumentRange = CType(Document, DevExpress.XtraRichEdit.API.Native.SubDocument).FindAll("[Problem_Beschreibung]", DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
+            Dim docFirstRange() As DevExpress.XtraRichEdit.API.Native.DocumentRange = Document.FindAll("[Problem_Beschreibung]", DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
             If docFirstRange.Length > 0 Then
-                CType(Document, DevExpress.XtraRichEdit.API.Native.SubDocument).Delete(docFirstRange(0))
-                CType(Document, DevExpress.XtraRichEdit.API.Native.SubDocument).InsertHtmlText(docFirstRange(0).Start, HTMLNachricht)
+                Document.Delete(docFirstRange(0))
+                Document.InsertHtmlText(docFirstRange(0).Start, HTMLNachricht)
             End If
             ' ReplaceAll fills every [Mitarbeiter_Name], whereas the other two placeholders handle
             ' only their first occurrence.
-            CType(richEdit.Document, DevExpress.XtraRichEdit.API.Native.SubDocument).ReplaceAll("[Mitarbeiter_Name]", MitarbeiterName, DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
-            docFirstRange = CType(Document, DevExpress.XtraRichEdit.API.Native.SubDocument).FindAll("[Mitarbeiter_Antwort]", DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
+            richEdit.Document.ReplaceAll("[Mitarbeiter_Name]", MitarbeiterName, DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
+            docFirstRange = Document.FindAll("[Mitarbeiter_Antwort]", DevExpress.XtraRichEdit.API.Native.SearchOptions.None)
             If docFirstRange.Length > 0 Then
                 ' The reply placeholder is removed, and the caret is placed where it stood.
-                CType(Document, DevExpress.XtraRichEdit.API.Native.SubDocument).Delete(docFirstRange(0))
+                Document.Delete(docFirstRange(0))
 
                 Document.CaretPosition = docFirstRange(0).Start
 
