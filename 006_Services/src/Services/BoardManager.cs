@@ -116,11 +116,11 @@ namespace Services
             // Runs one query per status column in sequence, each capped at ten rows by "top 10" on
             // MSSQL or "limit 10" otherwise, so a column shows at most ten tickets here and the
             // rest come through getTicketsWithOffset.
-            foreach(string id in UnionTicketsQuery)
+            foreach(string query in UnionTicketsQuery)
             {
                 // The @searchText parameter is always passed, even when searchSQL is empty and the
                 // query has no placeholder for it.
-                foreach(DataRow t in (await Sql.Select(id, new List<SqlParameter>() { new SqlParameter("@searchText", "%" + searchText + "%") })).Rows)
+                foreach(DataRow t in (await Sql.Select(query, new List<SqlParameter>() { new SqlParameter("@searchText", "%" + searchText + "%") })).Rows)
                 {
                     ticketIds.Add(t.DBValue<int>("ID"));
                     int StatusID = t.DBValue<int>("Status");

@@ -145,8 +145,8 @@ public class EmailManager
 		}
 
         //ansprechpartner
-        var ansprachpartnerTable = await SQL.Select("Select ID, Vorname, Name, EMail from ansprechpartner where (EMail like @searchText or CONCAT(Vorname, ' ', Name) like @searchText) and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
-        foreach (System.Data.DataRow row in ansprachpartnerTable.Rows)
+        var ansprechpartnerTable = await SQL.Select("Select ID, Vorname, Name, EMail from ansprechpartner where (EMail like @searchText or CONCAT(Vorname, ' ', Name) like @searchText) and COALESCE(EMail, '') <> '' order by EMail OFFSET @offset ROWS FETCH NEXT @limit ROWS ONLY", parameters);
+        foreach (System.Data.DataRow row in ansprechpartnerTable.Rows)
         {
             userMailAdresses.Add(new UserMailAdress
             {
@@ -184,8 +184,6 @@ public class EmailManager
 		{
 			return new QueryResponse<WorkstepContent>(false, mailSend.ResponseType, mailSend.Message);
 		}
-
-		var mail = new TelviMex.Mail.clMailzuTicket();
 
 		// The sending mailbox's address is recorded in the new work step content.
 		return await TicketManager.createNewWorkstepContent(email.GetWorkstepContent(mailSend.Data.Emailadresse));

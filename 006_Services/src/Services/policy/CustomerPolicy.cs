@@ -45,7 +45,7 @@ public class CustomerPolicy: AuthorizationHandler<CustomerRequirements>
 	   // customer cannot reach a foreign workstep through an own ticket.
 	   if (workStepIdIndex >= 0)
 	   {
-		   var workStepId = Convert.ToInt32((httpContext.Request.RouteValues.Values.ToArray()[workStepIdIndex]));
+		   var workStepId = Convert.ToInt32(httpContext.Request.RouteValues.Values.ToArray()[workStepIdIndex]);
 
 		   //Prüft ob Arbeitschritt in Ticket ist
 		   //SQl
@@ -79,7 +79,7 @@ public class CustomerPolicy: AuthorizationHandler<CustomerRequirements>
 
 	   //Testet ob ticketId von der id des Kunden sichtbar ist und ob die Freigabe für Kunden gegeben ist
 	   //SQL
-	   var recordsCount =
+	   var customerTickets =
 		   await Sql.Select(
 			   "select t.ID from ticket t join adressen a on t.Adresse = a.ID JOIN ansprechpartner ap on ap.adresse = a.ID where ap.ID = @customerId and t.Sichtbar = 1 and t.ID = @ticketId and t.OnlineFreigabe = 1",
 			   new List<SqlParameter>()
@@ -89,7 +89,7 @@ public class CustomerPolicy: AuthorizationHandler<CustomerRequirements>
 			   });
 
 	   //wenn nicht genau ein Datensatz gefunden wurde
-	   if (recordsCount.Rows.Count!=1)
+	   if (customerTickets.Rows.Count!=1)
 	   {
 		   context.Fail();
 		   return;
