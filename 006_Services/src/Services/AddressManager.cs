@@ -441,7 +441,7 @@ namespace Services
         /// Ändert die Berechtigung eines Ansprechpartners anhand des Online-Access Records
         /// </summary>
         /// <param name="onlineAccess"></param>
-        public async Task<QueryResponse<object>> updateOnlinePersmissionByRoute(OnlineAccessRequest onlineAccess) {
+        public async Task<QueryResponse<object>> updateOnlinePermissionByRoute(OnlineAccessRequest onlineAccess) {
             List<SqlParameter> paramList = new List<SqlParameter> { new SqlParameter("@contactPersonID", onlineAccess.ContactPersonID) };
             if (onlineAccess.Active) {
                 // Online Zugriff einrichten

@@ -244,11 +244,11 @@ namespace Services
                     row.DBValue<string>("Telefax"),
                     row.DBValue<string>("Handy")
                 );
-                var db = await Sql.Select("Select Gruppe from gruppen_mitarbeiter where Mitarbeiter = @employeeId", new List<SqlParameter>{
+                var groupTable = await Sql.Select("Select Gruppe from gruppen_mitarbeiter where Mitarbeiter = @employeeId", new List<SqlParameter>{
                     new SqlParameter("@employeeId", employee.id)
                 });
                 var groups = new List<int>();
-                foreach (DataRow dataRow in db.Rows)
+                foreach (DataRow dataRow in groupTable.Rows)
                 {
                     groups.Add(dataRow.DBValue<int>("Gruppe"));
                 }
@@ -382,9 +382,9 @@ namespace Services
                 return new QueryResponse<Employee>(false, ResponseType.ServerError, "Fehler beim Setzen der Benutzergruppen. Die anderen Daten wurden dennoch überschrieben");
             }
             var permissions = await permissionSrv.GetRechteFromMitarbeiter(employee.id);
-            permissions.First(d => d.Name == "Zugriff auf Einstellungen").Erlaubt = employee.permissions.Any("access_settings".Contains)
-;           permissions.First(d => d.Name == "Nur eigene Arbeitszeit sehen").Erlaubt = !employee.permissions.Any("see_other_worktimes".Contains)
-;           await permissionSrv.SaveRechteFromMitarbeiter(employee.id, permissions);
+            permissions.First(d => d.Name == "Zugriff auf Einstellungen").Erlaubt = employee.permissions.Any("access_settings".Contains);
+            permissions.First(d => d.Name == "Nur eigene Arbeitszeit sehen").Erlaubt = !employee.permissions.Any("see_other_worktimes".Contains);
+            await permissionSrv.SaveRechteFromMitarbeiter(employee.id, permissions);
             return new QueryResponse<Employee>(ResponseType.OK, employee);
         }
         #endregion

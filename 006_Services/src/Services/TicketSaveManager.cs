@@ -78,7 +78,7 @@ namespace Services
         /// <param name="state">Property WorkstepId must be set. (Json data will be deserilized as TicketSaveRequest but using the factory will create the the object needed.) </param>
         /// <param name="value">New value for the column</param>
         /// <returns>Whether the column was updated with success.</returns>
-        public async Task<QueryResponse<object>> updateSingleWorkspaceField(string column, WorkstepSaveRequest state, object value)
+        public async Task<QueryResponse<object>> updateSingleWorkstepField(string column, WorkstepSaveRequest state, object value)
         {
             if (!IsValidColumnName(column))
             {

@@ -37,7 +37,7 @@ public class TicketSave : ControllerBase
         // The first argument is the name of the workstep field being written. The same request
         // object is passed along as metadata, and the third argument is the new value. Renaming
         // these string literals changes which field gets updated.
-        var response = await TsManager.updateSingleWorkspaceField("Typ",values,values.artId);
+        var response = await TsManager.updateSingleWorkstepField("Typ",values,values.artId);
 
         return response.handleQueryResponse();
     }
@@ -51,7 +51,7 @@ public class TicketSave : ControllerBase
     {
         // Uses the same single-field update as above. This one writes the flag that decides
         // whether the workstep is billed.
-        var response = await TsManager.updateSingleWorkspaceField("Berechnen", values, values.toCalculateState);
+        var response = await TsManager.updateSingleWorkstepField("Berechnen", values, values.toCalculateState);
 
         return response.handleQueryResponse();
     }
@@ -63,7 +63,7 @@ public class TicketSave : ControllerBase
     [HttpPut("contactart")]
     public async Task<IActionResult> saveContactArt([FromBody, SwaggerRequestBody("Wert und Metadaten der Art", Required = true)] WorkstepContactArtRequest values)
     {
-        var response = await TsManager.updateSingleWorkspaceField("Kontaktart", values, values.contactArt);
+        var response = await TsManager.updateSingleWorkstepField("Kontaktart", values, values.contactArt);
 
         return response.handleQueryResponse();
     }
@@ -92,7 +92,7 @@ public class TicketSave : ControllerBase
     {
         // The route is named "process", but the field written is "Status", meaning the workstep's
         // progress.
-        var response = await TsManager.updateSingleWorkspaceField("Status", values, values.process);
+        var response = await TsManager.updateSingleWorkstepField("Status", values, values.process);
 
         return response.handleQueryResponse();
     }

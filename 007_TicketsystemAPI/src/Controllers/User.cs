@@ -167,7 +167,7 @@ namespace TicketsystemAPI.Controllers
         [Authorize(Roles = "TicketsystemDesktop,employee")]
         public async Task<IActionResult> setCustomerOnlineAccess([FromBody][SwaggerParameter("Passwort welches geupdatet werden soll")] OnlineAccessRequest  onlineAccess)
         {
-            QueryResponse<object> result = await AddressManager.updateOnlinePersmissionByRoute(onlineAccess);
+            QueryResponse<object> result = await AddressManager.updateOnlinePermissionByRoute(onlineAccess);
 
             return result.handleQueryResponse();
         }
